@@ -1,0 +1,401 @@
+Imports System.Collections.Generic
+Imports System.Threading
+Imports Pribero.Devices
+
+Namespace Channels
+''' <summary>
+''' Analog voltage input, used as channels 0 to 3 by the SampleRate setter's casts. Samples arrive
+''' as raw Int16 counts in a ring buffer of 1,000,000 entries and are read through GetData, tracked
+''' by head, tail and wrap counters.
+''' </summary>
+Public Class DI155AnalogVoltageIn
+    Implements IAnalogVoltage
+    Implements IIn
+
+#Region " ctor/dtor "
+    Public Sub New(ByVal device As IDevice)
+        _inputRangeList = New List(Of Range(Of Double))
+        ' Indices run 0 to 999,999. Every wrap test below uses the literal 1,000,000, so resizing
+        ' this buffer means changing those constants as well.
+        _channelBuffer = New Int16(999999) {}
+        _headIndex = 0
+        _tailIndex = 0
+        _Available = 0
+        _Device = device
+        _Enabled = False
+        _Number = 0
+        _AcquisitionMethod = OversamplingMethod.LastPoint
+        _OverSamplingFactor = 1
+
+        ' These are replaced when InputRange is assigned at the end of the constructor. The data
+        ' range of -8192 to 8192 spans the 16384 counts used for the slope.
+        _InputRange.Minimum = -50
+        _InputRange.Maximum = 50
+        _DataRange.Minimum = -8192
+        _DataRange.Maximum = 8192
+        _gainIndex = 0
+        _sampleRate = 100
+        ' Order matters here. A range's position becomes _gainIndex, so reordering or inserting
+        ' entries changes the gain index chosen for a given range.
+        Dim r As Range(Of Double)
+        r = New Range(Of Double)()
+        r.Maximum = 50
+        r.Minimum = -50
+        _inputRangeList.Add(r)
+        Dim r1 As Range(Of Double)
+        r1 = New Range(Of Double)()
+        r1.Maximum = 25
+        r1.Minimum = -25
+        _inputRangeList.Add(r1)
+        Dim r3 As Range(Of Double)
+        r3 = New Range(Of Double)()
+        r3.Maximum = 12.5
+        r3.Minimum = -12.5
+        _inputRangeList.Add(r3)
+        Dim r4 As Range(Of Double)
+        r4 = New Range(Of Double)()
+        r4.Maximum = 10
+        r4.Minimum = -10
+        _inputRangeList.Add(r4)
+        Dim r5 As Range(Of Double)
+        r5 = New Range(Of Double)()
+        r5.Maximum = 6.25
+        r5.Minimum = -6.25
+        _inputRangeList.Add(r5)
+        Dim r6 As Range(Of Double)
+        r6 = New Range(Of Double)()
+        r6.Maximum = 5
+        r6.Minimum = -5
+        _inputRangeList.Add(r6)
+        Dim r7 As Range(Of Double)
+        r7 = New Range(Of Double)()
+        r7.Maximum = 3.125
+        r7.Minimum = -3.125
+        _inputRangeList.Add(r7)
+        Dim r8 As Range(Of Double)
+        r8 = New Range(Of Double)()
+        r8.Maximum = 2.5
+        r8.Minimum = -2.5
+        _inputRangeList.Add(r8)
+
+        ' Assigning through the property rather than the field also sets _gainIndex to 0 and
+        ' computes _slope for ±50.
+        Me.InputRange = r
+    End Sub
+#End Region
+
+    Public Property Enabled() As Boolean Implements IChannel.Enabled
+        Get
+            Return _Enabled
+        End Get
+        Set
+            _Enabled = Value
+        End Set
+    End Property
+    Public ReadOnly Property Number() As Integer Implements IChannel.Number
+        Get
+            Return _Number
+        End Get
+    End Property
+    Public Property SampleRate() As Double Implements IChannel.SampleRate
+        Get
+            ' Returns the rate the device can reach, not the stored request. It throws
+            ' ArgumentException if the stored value is zero or negative.
+            Return GetActualSampleRate(_sampleRate)
+        End Get
+        Set(ByVal Value As Double)
+            ' The rate is shared by the whole device, so the raw request is stored on all seven
+            ' channels. Channels 0 to 3 must be analog inputs, 4 digital, 5 frequency and 6
+            ' counter, or the casts throw InvalidCastException.
+            Dim index As Integer
+            For index = 0 To 3
+                DirectCast(_Device.Channels(index), DI155AnalogVoltageIn)._sampleRate = Value
+            Next index
+            DirectCast(_Device.Channels(4), DI155DigitalIn)._sampleRate = Value
+            DirectCast(_Device.Channels(5), DI155FrequencyIn)._sampleRate = Value
+            DirectCast(_Device.Channels(6), DI155CounterIn)._sampleRate = Value
+        End Set
+    End Property
+    Friend _Number As Integer
+    Private _Device As IDevice
+    Private _Enabled As Boolean
+    Private _AcquisitionMethod As OversamplingMethod
+    Private _OverSamplingFactor As Double
+    Private _InputRange As New Range(Of Double)
+    Private _DataRange As New Range(Of Double)
+    Private _DesiredInputRange As New Range(Of Double)
+    Public Property OversamplingMethod() As OversamplingMethod Implements IAnalogVoltage.OversamplingMethod
+        Get
+            Return _AcquisitionMethod
+        End Get
+        Set
+            Throw New System.NotImplementedException
+        End Set
+    End Property
+    Public Property OversamplingFactor() As Double Implements IAnalogVoltage.OversamplingFactor
+        Get
+            Return _OverSamplingFactor
+        End Get
+        Set
+            Throw New System.NotImplementedException
+        End Set
+    End Property
+    Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
+        Get
+            Return _InputRange
+        End Get
+        Set
+            ' The request is snapped to the nearest supported range. The slope is the span per
+            ' count over 16384 counts: for ±50 that is 100 / 16384, about 0.0061 per count.
+            _InputRange = GetIputRange(value)
+            _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
+        End Set
+    End Property
+    Public ReadOnly Property PossibleInputRanges() As List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
+        Get
+            Return _inputRangeList
+        End Get
+    End Property
+    Public ReadOnly Property DataRange() As Range(Of Double) Implements IChannel.DataRange
+        Get
+            Return _DataRange
+        End Get
+    End Property
+
+    Public ReadOnly Property Available() As Integer Implements IIn.Available
+        Get
+            ' Locks on the device object, as GetData does, so head, tail and wrap counters are
+            ' read as one set.
+            SyncLock _Device
+                _Available = CalculateAvailablePoints()
+                Return _Available
+            End SyncLock
+        End Get
+    End Property
+
+
+    ''' <summary>
+    ''' Copies exactly size raw samples into buffer starting at offset. The loop polls with no wait
+    ''' until enough points arrive, so the call blocks while data is short. Any exception returns
+    ''' -1, including a buffer that is too small or an element type Array.Copy cannot widen Int16
+    ''' to. Points copied in earlier passes stay consumed.
+    ''' </summary>
+    Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
+        Dim pointsNeeded As Integer = size
+        Dim pointsReadyToCalibrate As Integer = 0
+        Dim pointsAvailable As Integer = 0
+        Dim bufferIndex As Integer = offset
+        Try
+            'Wait for the points we need to be available in the channel buffer
+            Do While pointsNeeded > 0
+                SyncLock _Device
+                    pointsAvailable = CalculateAvailablePoints()
+                End SyncLock
+                'while there are points available in the data buffer
+                If pointsAvailable > 0 Then
+                    SyncLock _Device
+                        If pointsAvailable > pointsNeeded Then
+                            pointsReadyToCalibrate = pointsNeeded
+                        Else
+                            pointsReadyToCalibrate = pointsAvailable
+                        End If
+                        ' The read crosses the end of the ring and is split into two copies.
+                        ' Example: tail 999,900 with 300 points takes 100 from the end and 200
+                        ' from index 0, leaving the tail at 200.
+                        If (_tailIndex + pointsReadyToCalibrate) > 1000000 Then
+                            'This is the number of points from _tailIndex to the end of the buffer
+                            Dim firstHalfCount As Integer = (1000000 - _tailIndex)
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstHalfCount)
+                            bufferIndex += firstHalfCount
+
+
+                            'this is the second half of the buffer. points from 0 to _headIndex
+                            Dim secondHalfCount As Integer = pointsReadyToCalibrate - firstHalfCount
+                            System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, secondHalfCount)
+                            bufferIndex += secondHalfCount
+
+                            'At this point we should have already processed the whole buffer
+                            _tailIndex = pointsReadyToCalibrate - firstHalfCount
+                            ' Reading across the end catches up with the producer's wrap, so both
+                            ' wrap counts are made equal.
+                            Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
+                        ElseIf (_tailIndex + pointsReadyToCalibrate) = 1000000 Then
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsReadyToCalibrate)
+                            bufferIndex += pointsReadyToCalibrate
+
+                            ' Ending exactly at the last slot wraps the tail to 0 without a second
+                            ' copy.
+                            _tailIndex = 0
+                            Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
+                        Else
+                            'If _tailIndex is less than the end of the buffer
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsReadyToCalibrate)
+                            bufferIndex += pointsReadyToCalibrate
+
+                            _tailIndex += pointsReadyToCalibrate
+                            ' Entered when the reader had fallen more than one wrap behind.
+                            ' Whichever branch runs, the exchange that follows leaves the wrap
+                            ' counts equal. Later availability then comes from head minus tail
+                            ' alone.
+                            If _previousWrapCount + 1 < _currentWrapCount Then
+                                If _headIndex > _tailIndex Then
+                                    _previousWrapCount = _currentWrapCount
+                                Else
+                                    _previousWrapCount = _currentWrapCount - 1
+                                End If
+                                Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
+                            End If
+                        End If
+                        pointsNeeded -= pointsReadyToCalibrate
+                        pointsReadyToCalibrate = 0
+                    End SyncLock
+                End If
+            Loop
+
+            'In case attempting a call while a read is in progress
+            DirectCast(_Device, DI155)._interleavedTailIndex = _tailIndex * DirectCast(_Device, DI155)._channelsEnabled
+            Return size
+        Catch e As Exception
+            Return -1
+        End Try
+    End Function
+
+    Friend _slope As Double
+    Friend _offset As Double
+    Friend _channelBuffer As Int16()
+    Friend _channelQueue As System.Collections.Queue
+    Friend _headIndex As Integer = 0
+    Friend _tailIndex As Integer = 0
+    Friend _currentWrapCount As Integer = 0
+    Friend _previousWrapCount As Integer = 0
+    Friend _Available As Integer = 0
+    ''' <summary>
+    ''' Unread sample count, derived from the head, tail and wrap counters. Callers hold the device
+    ''' lock.
+    ''' </summary>
+    Private Function CalculateAvailablePoints() As Integer
+        Try
+            ' Same wrap: head minus tail, never below 0. More than one wrap behind: reported as a
+            ' full buffer.
+            If _previousWrapCount = _currentWrapCount Then
+                'All the points are at the end of the buffer
+                Dim availablePoints As Integer = _headIndex - _tailIndex
+                If availablePoints < 0 Then
+                    availablePoints = 0
+                End If
+                Return availablePoints
+            ElseIf _previousWrapCount < _currentWrapCount - 1 Then
+                'Consumer is too slow.
+                Return 1000000
+            ElseIf _previousWrapCount < _currentWrapCount Then
+                'There are points at the beginning of the queue and at the end of the queue.
+                If _headIndex >= _tailIndex Then
+                    'Both lists of points are in order as are the indexes.
+                    Return 1000000
+                Else
+                    'We have passed the end of the array and are back at 0. The tail index wasn't reset
+                    'and the head index isn't the beginning of the list, so we need to add the end of the list
+                    'to the beginning of the list to get the number of points. _tailIndex may be a large number
+                    'and _headIndex will be a small number.
+                    Dim availablePoints As Integer = 1000000 - (_tailIndex - _headIndex)
+                    If availablePoints < 0 Then
+                        availablePoints = 0
+                    End If
+                    Return availablePoints
+                End If
+            End If
+            ' Reached only when the previous wrap count is ahead of the current one.
+            Return -1
+        Catch e As Exception
+            Dim x = e.Message
+            Return -1
+        End Try
+    End Function
+#Region " Gain Index to Range "
+    Friend _inputRangeList As List(Of Range(Of Double))
+    Friend _gainIndex As Integer
+    ''' <summary>
+    ''' Picks the supported range whose maximum is closest to the request. Ties go to the closer
+    ''' minimum, and remaining ties keep the earlier entry. Also sets _gainIndex to the chosen
+    ''' position. Example: ±7 picks ±6.25 at index 4, since |6.25 − 7| = 0.75 beats |5 − 7| = 2.
+    ''' </summary>
+    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Dim tempRange As Range(Of Double)
+        Dim lowestIndex As Integer = 0
+        _gainIndex = 0
+        tempRange = _inputRangeList(0)
+        Dim CurrentMaximumDelta As Double = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum)
+        Dim CurrentMinimumDelta As Double = Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum)
+
+        For Each range As Range(Of Double) In _inputRangeList
+            If CurrentMaximumDelta > Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
+                tempRange = range
+                _gainIndex = lowestIndex
+                CurrentMaximumDelta = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum)
+                CurrentMinimumDelta = Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum)
+            ElseIf CurrentMaximumDelta = Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
+                If CurrentMinimumDelta > Math.Abs(range.Minimum - _DesiredInputRange.Minimum) Then
+                    tempRange = range
+                    _gainIndex = lowestIndex
+                    CurrentMaximumDelta = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum)
+                    CurrentMinimumDelta = Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum)
+                End If
+            End If
+            lowestIndex += 1
+        Next
+        Return tempRange
+    End Function
+
+#End Region
+
+#Region " Sample Rate "
+
+    ''' <summary>
+    ''' Counts enabled channels among 0 to 6. The achievable rate per channel drops as this count
+    ''' grows.
+    ''' </summary>
+    Private Function GetScanListSize() As Integer
+        Dim enabledChannels As Integer = 0
+        For index As Integer = 0 To 6
+            If _Device.Channels(index).Enabled Then
+                enabledChannels += 1
+            End If
+        Next index
+        Return enabledChannels
+    End Function
+
+    Friend _sampleRate As Double = 0
+    ''' <summary>
+    ''' Divisor = CInt(750000 / (channels × desired)), clamped to 75..65535. Actual rate = 750000 /
+    ''' (channels × divisor). Example: 3 channels at 7000 give 35.7, rounded to 36, so about 6944.
+    ''' With one channel the range is 10,000 down to about 11.44.
+    ''' </summary>
+    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        If _desiredSampleRate > 0 Then
+            Dim scanListSize As Integer = GetScanListSize()
+            If scanListSize > 0 Then
+                ' CInt rounds halves to even, so 37.5 becomes 38.
+                Dim rate As Int32 = CInt(750000 / (scanListSize * _desiredSampleRate))
+                If rate < 75 Then
+                    rate = 75
+                ElseIf rate > 65535 Then
+                    rate = 65535
+                End If
+                Return 750000 / (scanListSize * rate)
+            End If
+            ' With no channel enabled the rate is 0 rather than an exception.
+            Return 0
+        End If
+        Throw New ArgumentException
+    End Function
+
+
+#End Region
+    ''' <summary>
+    ''' Being private, this blocks parameterless construction, so every instance is built with a
+    ''' device.
+    ''' </summary>
+    Private Sub New()
+    End Sub
+End Class
+End Namespace

@@ -1,0 +1,6 @@
+public static class Globals
+{
+    // Fields
+    public static UsbHidAppNameSpace.UsbHidApp g_GlobalUsbHidApp;
+
+}

@@ -19,10 +19,10 @@ Public class DI145AnalogVoltageIn
     Friend _Number As Integer
     Private _AcquisitionMethod As Pribero.Channels.OversamplingMethod
     Private _OverSamplingFactor As Double
-    Private _UnitsRange As New Common.Range(Of Double)
-    Private _InputLevel As New Common.Range(Of Double)
-    Private _InputRange As New Common.Range(Of Double)
-    Private _DataRange As New Common.Range(Of Double)
+    Private _UnitsRange As New Range(Of Double)
+    Private _InputLevel As New Range(Of Double)
+    Private _InputRange As New Range(Of Double)
+    Private _DataRange As New Range(Of Double)
     Friend _slope As Double
     Friend _offset As Double
     Friend _channelBuffer() As Short
@@ -125,7 +125,7 @@ Public class DI145AnalogVoltageIn
         End Set
     End Property
 
-    Public ReadOnly Property DataRange() As Common.Range(Of Double) Implements IAnalogVoltage.DataRange
+    Public ReadOnly Property DataRange() As Range(Of Double) Implements IAnalogVoltage.DataRange
         Get
             Return _DataRange
         End Get
@@ -134,27 +134,27 @@ Public class DI145AnalogVoltageIn
     ''' <summary>
     ''' The setter ignores the value, so the range stays at the constructor's ±10.
     ''' </summary>
-    Public Property InputRange() As Common.Range(Of Double) Implements IAnalogVoltage.InputRange
+    Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
         Get
             Return _InputRange
         End Get
-        Set(ByVal Value As Common.Range(Of Double))
+        Set(ByVal Value As Range(Of Double))
         End Set
     End Property
 
     ''' <summary>
     ''' This lists only the current input range, because that range cannot be changed.
     ''' </summary>
-    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Common.Range(Of Double)) Implements IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
-            Dim _returnList As New System.Collections.Generic.List(Of Common.Range(Of Double))
+            Dim _returnList As New System.Collections.Generic.List(Of Range(Of Double))
             _returnList.Add(_InputRange)
             Return _returnList
         End Get
     End Property
 
     '---------------------------------------------------------------------
-    Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+    Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y()
         ' Volts are raw × _slope + _offset; for example, _slope 0.01 and _offset -1 turn raw 150
         ' into 0.5. Both start at 0 and are not set in this class. Any exception, including a null
         ' array, returns Nothing.

@@ -16,10 +16,10 @@ Public Class DI145DigitalIn
     Private _Enabled As Boolean
     Friend _Number As Integer
     Private _AcquisitionMethod As Pribero.Channels.OversamplingMethod
-    Private _UnitsRange As New Common.Range(Of Double)
-    Private _InputLevel As New Common.Range(Of Double)
-    Private _InputRange As New Common.Range(Of Double)
-    Private _DataRange As New Common.Range(Of Double)
+    Private _UnitsRange As New Range(Of Double)
+    Private _InputLevel As New Range(Of Double)
+    Private _InputRange As New Range(Of Double)
+    Private _DataRange As New Range(Of Double)
     Private _OversamplingFactor As Double
     Friend _slope As Double
     Friend _offset As Double
@@ -90,18 +90,18 @@ Public Class DI145DigitalIn
     ''' <summary>
     ''' The range stays at 0 to 3 whatever is assigned.
     ''' </summary>
-    Public Property InputRange() As Common.Range(Of Double)
+    Public Property InputRange() As Range(Of Double)
         Get
             Return _InputRange
         End Get
-        Set(ByVal Value As Common.Range(Of Double))
+        Set(ByVal Value As Range(Of Double))
             'Don't do anything.
         End Set
     End Property
 
-    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Common.Range(Of Double)) Implements IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
-            Dim _returnList As New System.Collections.Generic.List(Of Common.Range(Of Double))
+            Dim _returnList As New System.Collections.Generic.List(Of Range(Of Double))
             _returnList.Add(_InputRange)
             Return _returnList
         End Get
@@ -139,7 +139,7 @@ Public Class DI145DigitalIn
         End Set
     End Property
 
-    Public ReadOnly Property DataRange() As Common.Range(Of Double) Implements IDigital.DataRange
+    Public ReadOnly Property DataRange() As Range(Of Double) Implements IDigital.DataRange
         Get
             Return _DataRange
         End Get

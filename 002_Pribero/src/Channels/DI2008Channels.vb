@@ -130,7 +130,7 @@ Namespace Channels
             End Get
         End Property
 
-        Public Property OversamplingFactor() As Double
+        Public Property OversamplingFactor() As Double Implements IAnalogVoltage.OversamplingFactor
             Get
                 Return _OverSamplingFactor
 
@@ -140,7 +140,7 @@ Namespace Channels
             End Set
         End Property
 
-        Public Property OversamplingMethod() As OversamplingMethod
+        Public Property OversamplingMethod() As OversamplingMethod Implements IAnalogVoltage.OversamplingMethod
             Get
                 Return _AcquisitionMethod
             End Get
@@ -262,7 +262,7 @@ Namespace Channels
             Return i
         End Function
 
-        Public Property InputRange() As Range(Of Double)
+        Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
             Get
                 Return _InputRange
             End Get

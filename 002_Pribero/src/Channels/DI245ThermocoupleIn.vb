@@ -214,12 +214,12 @@ Namespace Channels
             End Try
         End Function
 
-        Public Property InputRange() As Common.Range(Of Double)
+        Public Property InputRange() As Range(Of Double)
             Get
                 Return Me._InputRange
             End Get
 
-            Set(ByVal value As Common.Range(Of Double))
+            Set(ByVal value As Range(Of Double))
 
             End Set
         End Property
@@ -231,7 +231,7 @@ Namespace Channels
             End Get
         End Property
 
-        ReadOnly Property DataRange() As Common.Range(Of Double) Implements Channels.IChannel.DataRange
+        ReadOnly Property DataRange() As Range(Of Double) Implements Channels.IChannel.DataRange
             Get
                 ' Always -2^^13 to +2^^13
                 Return Me._DataRange
@@ -388,8 +388,8 @@ Namespace Channels
         End Function
 
         ''' <summary>
-        ''' Each type maps to a fixed range and a gain index from 0 to 7. R shares its range with
-        ''' Ebar2 but has its own gain index.
+        ''' Each type maps to a fixed range and a gain index from 0 to 7. R and S share one range,
+        ''' each with its own gain index.
         ''' </summary>
         Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
             Dim ipRange As New Range(Of Double)
@@ -402,27 +402,27 @@ Namespace Channels
                     ipRange.Maximum = 1372
                     ipRange.Minimum = -200
                     Me._gainIndex = 3
-                Case TCType.Ebar1
+                Case TCType.T
                     ipRange.Maximum = 400
                     ipRange.Minimum = -200
                     Me._gainIndex = 7
-                Case TCType.L
+                Case TCType.B
                     ipRange.Maximum = 1820
                     ipRange.Minimum = 250
                     Me._gainIndex = 0
-                Case TCType.Ebar2
+                Case TCType.R
                     ipRange.Maximum = 1768
                     ipRange.Minimum = -50
                     Me._gainIndex = 5
-                Case TCType.T
+                Case TCType.E
                     ipRange.Maximum = 1000
                     ipRange.Minimum = -200
                     Me._gainIndex = 1
-                Case TCType.Ebar3
+                Case TCType.N
                     ipRange.Maximum = 1300
                     ipRange.Minimum = -200
                     Me._gainIndex = 4
-                Case TCType.R
+                Case TCType.S
                     ipRange.Maximum = 1768
                     ipRange.Minimum = -50
                     Me._gainIndex = 6

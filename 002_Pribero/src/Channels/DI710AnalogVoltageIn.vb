@@ -147,7 +147,7 @@ Public Class DI710AnalogVoltageIn
     ''' <summary>
     ''' Get all possible input ranges.
     ''' </summary>
-    Public ReadOnly Property PossibleInputRanges As List(Of Range(Of Double)) Implements IAnalogVoltage.PossibleInputRanges, IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges As List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
             ' This returns the list object itself, so a caller's changes alter what GetIputRange
             ' can pick. An emptied list makes the next InputRange set throw.
@@ -236,7 +236,7 @@ Public Class DI710AnalogVoltageIn
     ''' <remarks>The DI710 supports only SingleEnded or Differential.  When PGH option is installed, 
     ''' the device can be configured for differntial operation, else the channel can be configured
     ''' either as Single-Ended or Common reference cahnnel.</remarks>
-    Public Property InputConfiguration As InputConfiguration Implements IAnalogVoltage.InputConfiguration
+    Public Property InputConfiguration As InputConfiguration
         Get
             Return _InputConfiguration
         End Get

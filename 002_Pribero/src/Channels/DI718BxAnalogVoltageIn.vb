@@ -351,7 +351,7 @@ Namespace Channels
             End Set
         End Property
 
-        Public Property InputConfiguration() As InputConfiguration Implements IAnalogVoltage.InputConfiguration
+        Public Property InputConfiguration() As InputConfiguration
             Get
                 Return _InputConfiguration
             End Get

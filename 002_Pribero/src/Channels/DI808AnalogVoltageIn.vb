@@ -118,7 +118,7 @@ Public Class DI808AnalogVoltageIn
         InputRange = New Range(Of Double)
         InputRange = inputrangenumberone
     End Sub
-    Public ReadOnly Property DataRange() As Pribero.Range(Of Double) Implements IAnalogVoltage.DataRange
+    Public ReadOnly Property DataRange() As Range(Of Double) Implements IAnalogVoltage.DataRange
         Get
             Return _DataRange
         End Get
@@ -142,7 +142,7 @@ Public Class DI808AnalogVoltageIn
     ''' The setter always throws, so the constructor values (factor 1, LastPoint) are the only ones
     ''' in effect.
     ''' </summary>
-    Public Property OversamplingFactor() As Double
+    Public Property OversamplingFactor() As Double Implements IAnalogVoltage.OversamplingFactor
         Get
             Return _OverSamplingFactor
         End Get
@@ -151,7 +151,7 @@ Public Class DI808AnalogVoltageIn
         End Set
     End Property
 
-    Public Property OversamplingMethod() As OversamplingMethod
+    Public Property OversamplingMethod() As OversamplingMethod Implements IAnalogVoltage.OversamplingMethod
         Get
             Return _AcquisitionMethod
         End Get
@@ -261,11 +261,11 @@ Public Class DI808AnalogVoltageIn
         End Try
     End Function
 
-    Public Property InputRange() As Pribero.Range(Of Double)
+    Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
         Get
             Return _InputRange
         End Get
-        Set(ByVal value As Pribero.Range(Of Double))
+        Set(ByVal value As Range(Of Double))
             _InputRange = GetIputRange(value)
             ' One count is span/65536, so ±10 V gives 20/65536 ≈ 0.000305 V. The offset is the
             ' range midpoint, which is 0 for every range in the list.
@@ -274,7 +274,7 @@ Public Class DI808AnalogVoltageIn
         End Set
     End Property
 
-    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Pribero.Range(Of Double)) Implements IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
             Return _inputRangeList
         End Get

@@ -115,7 +115,7 @@ Public Class DI808DigitalIn
     ''' </summary>
     Public Property Direction() As IODirection Implements IDigital.Direction
         Get
-            Return Devices.IODirection.Input
+            Return IODirection.Input
         End Get
         Set(ByVal value As IODirection)
             Throw New NotImplementedException

@@ -4,6 +4,7 @@ Namespace Channels
     ''' </summary>
     ''' <remarks></remarks>
     Public Interface IIn
+        Inherits IChannel
         ''' <summary>
         ''' Returns the complete list of all of the possible input ranges available for this channel
         ''' </summary>

@@ -399,7 +399,7 @@ Namespace Connections
         ''' Occurs when new data is available.
         ''' </summary>
         ''' <remarks></remarks>
-        Friend Event NewData As NewDataEventHandler
+        Friend Event NewData As NewDataEventHandler Implements IConnectionIO.NewData
         Protected Overridable Sub OnNewData(ByVal sender As Object, ByVal e As EventArgs)
             ' The sender argument is ignored; Me is always passed.
             RaiseEvent NewData(Me, e)

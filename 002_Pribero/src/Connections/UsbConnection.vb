@@ -255,7 +255,7 @@ Namespace Connections
         ''' Occurs when new data is available.
         ''' </summary>
         ''' <remarks></remarks>
-        Friend Event NewData As NewDataEventHandler
+        Friend Event NewData As NewDataEventHandler Implements IConnectionIO.NewData
         Protected Overridable Sub OnNewData(ByVal sender As Object, ByVal e As EventArgs)
             RaiseEvent NewData(Me, e)
         End Sub

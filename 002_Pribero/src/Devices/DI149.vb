@@ -983,10 +983,10 @@ Namespace Devices
             Dim readDataString As String
             Dim readbytes() As Byte
 
-            ' The gain and offset arrays are sized from the connection's channel count, not from
+            ' The gain and offset arrays are sized from the device's channel count, not from
             ' the scan list.
-            ReDim _gainList(_Connection.ChannelCount - 1)
-            ReDim _offsetList(_Connection.ChannelCount - 1)
+            ReDim _gainList(_Channels.Count - 1)
+            ReDim _offsetList(_Channels.Count - 1)
             Dim slopeDouble, offsetDouble As Double
             Dim index As Integer = 0
 

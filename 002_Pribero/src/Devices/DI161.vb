@@ -182,7 +182,7 @@ Public Class DI161
         'clear out the input buffer
 
         CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-        CType(_Connection, UsbConnection)._SerialPort.Write(ControlChar.NullChar & "N0")
+        CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "N0")
 
 
         Dim timer As New Stopwatch()
@@ -241,7 +241,7 @@ Public Class DI161
                 CType(_Connection, IConnectionIO).Read(tempBuffer, 0, availableBytes)
 
             End If
-            Dim command As String = ControlChar.NullChar & "N0"
+            Dim command As String = ControlChars.NullChar & "N0"
             Dim commandBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(command)
             ' Len equals the byte count because ASCII encodes each character as one byte.
             CType(_Connection, IConnectionIO).Write(commandBytes, 0, Len(command))
@@ -362,7 +362,7 @@ Public Class DI161
 
         End If
 
-        Dim command As String = ControlChar.NullChar & "E06A4"
+        Dim command As String = ControlChars.NullChar & "E06A4"
         CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
 
         Dim timer As New Stopwatch()
@@ -382,7 +382,7 @@ Public Class DI161
 
         End If
 
-        command = ControlChar.NullChar & "Y0008"
+        command = ControlChars.NullChar & "Y0008"
         CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
         ' Stopwatch.Start resumes rather than restarts, so both waits share one 10-second limit.
         timer.Start()
@@ -444,7 +444,7 @@ Public Class DI161
     Private Function GetCalConstantsOld() As Integer
 
         CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-        CType(_Connection, UsbConnection)._SerialPort.Write(ControlChar.NullChar & "E06A4")
+        CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "E06A4")
 
         Dim timer As New Stopwatch()
         timer.Start()
@@ -457,7 +457,7 @@ Public Class DI161
         Dim returnstring As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
         ' clear the input buffer (just in case something is still in the pipe) 
         CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-        CType(_Connection, UsbConnection)._SerialPort.Write(ControlChar.NullChar & "Y0008")
+        CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "Y0008")
         timer.Start()
 
         ' Wait for 29 characters or time-out. 
@@ -515,7 +515,7 @@ Public Class DI161
 
             _scanList.Clear()
 
-            Dim command As String = ControlChar.NullChar & "L00"
+            Dim command As String = ControlChars.NullChar & "L00"
             For Each channel As IChannel In _Channels
                 If channel.Enabled Then
                     _scanList.Add(channel)
@@ -531,13 +531,13 @@ Public Class DI161
                 End If
             Next
 
-            command = command & ControlChar.NullChar
+            command = command & ControlChars.NullChar
             availableBytes = CType(_Connection, IConnectionIO).Available
             If availableBytes > 0 Then
                 Dim tempBuffer(availableBytes - 1) As Byte
                 CType(_Connection, IConnectionIO).Read(tempBuffer, 0, availableBytes)
             End If
-            Dim outCommand As String = ControlChar.NullChar & command
+            Dim outCommand As String = ControlChars.NullChar & command
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(outCommand), 0, Len(outCommand))
 
             Dim _timer As New Stopwatch()
@@ -557,7 +557,7 @@ Public Class DI161
             End If
 
             ' X2 pads to at least two digits; a count of 17 is sent as "11".
-            outCommand = ControlChar.NullChar & "C" & _channelsEnabled.ToString("X2")
+            outCommand = ControlChars.NullChar & "C" & _channelsEnabled.ToString("X2")
 
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(outCommand), 0, Len(outCommand))
             _timer.Restart()
@@ -593,7 +593,7 @@ Public Class DI161
 
             _scanList.Clear()
 
-            Dim command As String = ControlChar.NullChar & "L00"
+            Dim command As String = ControlChars.NullChar & "L00"
             For Each channel As IChannel In _Channels
                 If channel.Enabled Then
                     _scanList.Add(channel)
@@ -609,9 +609,9 @@ Public Class DI161
                 End If
             Next
 
-            command = command & ControlChar.NullChar
+            command = command & ControlChars.NullChar
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-            CType(_Connection, UsbConnection)._SerialPort.Write(ControlChar.NullChar & command)
+            CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & command)
 
             Dim _timer As New Stopwatch()
             _timer.Start()
@@ -623,7 +623,7 @@ Public Class DI161
 
             Dim resp As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
 
-            resp = ControlChar.NullChar & "C" & _channelsEnabled.ToString("X2")
+            resp = ControlChars.NullChar & "C" & _channelsEnabled.ToString("X2")
             _timer.Restart()
             CType(_Connection, UsbConnection)._SerialPort.Write(resp)
             _timer.Start()
@@ -657,7 +657,7 @@ Public Class DI161
     Private Function SetCounterOnDevice1old(ByVal _SampleRate As Double) As Integer
         Try
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-            CType(_Connection, UsbConnection)._SerialPort.Write(ControlChar.NullChar & "E05F2")
+            CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "E05F2")
 
             Dim timer As New Stopwatch()
             timer.Start()
@@ -671,7 +671,7 @@ Public Class DI161
 
             ' clear the input buffer (just in case something is still in the pipe) 
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-            resp = ControlChar.NullChar & "W" & CInt(_ClockDivider(1)).ToString("X4")
+            resp = ControlChars.NullChar & "W" & CInt(_ClockDivider(1)).ToString("X4")
             CType(_Connection, UsbConnection)._SerialPort.Write(resp)
             timer.Start()
 
@@ -684,7 +684,7 @@ Public Class DI161
             resp = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
 
             ' next set CFC1 (the sample rate) divider through the interim counter (the DAC under the hood)
-            resp = ControlChar.NullChar & "W" & CInt(_ClockDivider(0)).ToString("X4")
+            resp = ControlChars.NullChar & "W" & CInt(_ClockDivider(0)).ToString("X4")
             CType(_Connection, UsbConnection)._SerialPort.Write(resp)
             timer.Start()
 
@@ -701,7 +701,7 @@ Public Class DI161
             ' the next command clocks data into the CFC registers
 
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-            CType(_Connection, UsbConnection)._SerialPort.Write(ControlChar.NullChar & "E0600")
+            CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "E0600")
             timer.Restart()
 
             ' We are NOT testing to see if the hardware responded CORRECTLY
@@ -719,7 +719,7 @@ Public Class DI161
 
             ' Now do the LAST step
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
-            resp = ControlChar.NullChar & "W" & CInt(_ClockDivider(1)).ToString("X4")
+            resp = ControlChars.NullChar & "W" & CInt(_ClockDivider(1)).ToString("X4")
             CType(_Connection, UsbConnection)._SerialPort.Write(resp)
             timer.Start()
 
@@ -759,7 +759,7 @@ Public Class DI161
             Dim _timer As New Stopwatch()
 
             ' next set CFC1 (the sample rate) divider through the interim counter (the DAC under the hood)
-            resp = ControlChar.NullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            resp = ControlChars.NullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
 
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(resp), 0, Len(resp))
             _timer.Start()
@@ -780,7 +780,7 @@ Public Class DI161
 
 
             ' first set CFC0 (the sample rate) divider through the interim counter (the DAC under the hood)
-            resp = ControlChar.NullChar & "M" & CInt(_ClockDivider(1)).ToString("X4")
+            resp = ControlChars.NullChar & "M" & CInt(_ClockDivider(1)).ToString("X4")
 
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(resp), 0, Len(resp))
             ' Start resumes the stopwatch, so this wait gets only what is left of the 10 seconds
@@ -828,7 +828,7 @@ Public Class DI161
             Dim _timer As New Stopwatch()
 
             ' next set CFC1 (the sample rate) divider through the interim counter (the DAC under the hood)
-            resp = ControlChar.NullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            resp = ControlChars.NullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
 
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(resp), 0, Len(resp))
             _timer.Start()
@@ -851,7 +851,7 @@ Public Class DI161
             End If
 
             ' first set CFC0 (the sample rate) divider through the interim counter (the DAC under the hood)
-            resp = ControlChar.NullChar & "M" & CInt(_ClockDivider(1)).ToString("X4")
+            resp = ControlChars.NullChar & "M" & CInt(_ClockDivider(1)).ToString("X4")
 
             CType(_Connection, UsbConnection)._SerialPort.Write(resp)
             _timer.Restart()
@@ -1628,7 +1628,7 @@ Public Class DI161
             _avaialableScans = 0
 
             ' start data acquisition on the device
-            Dim startcmd As String = ControlChar.NullChar & "S1"
+            Dim startcmd As String = ControlChars.NullChar & "S1"
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(startcmd), 0, Len(startcmd))
 
             Dim chk_start As String = "S1"
@@ -1685,7 +1685,7 @@ Public Class DI161
     ''' throws NotImplementedException and leaves both flags set.
     ''' </summary>
     Public Sub [Stop]() Implements IDevice.Stop
-        Dim _stopCMD As String = ControlChar.NullChar & "T0"
+        Dim _stopCMD As String = ControlChars.NullChar & "T0"
 
         If GetType(IConnectionIO).IsAssignableFrom(Me._Connection.GetType) Then
             CType(Me._Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(_stopCMD), 0, Len(_stopCMD))

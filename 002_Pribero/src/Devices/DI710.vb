@@ -375,12 +375,12 @@ Namespace Devices
                 If Not _Connection.IsConnected Then
                     _Connection.Connect()
                 End If
-                If _Connection.Available > 0 Then
+                If CType(_Connection, IConnectionIO).Available > 0 Then
 
-                    outBufferSize = _Connection.Available
+                    outBufferSize = CType(_Connection, IConnectionIO).Available
 
                     outBuffer = New Byte(outBufferSize - 1) {}
-                    bytesRead = _Connection.Read(outBuffer, 0, outBufferSize)
+                    bytesRead = CType(_Connection, IConnectionIO).Read(outBuffer, 0, outBufferSize)
                     outBufferString = Encoding.ASCII.GetString(outBuffer)
                 End If
 
@@ -423,7 +423,7 @@ Namespace Devices
 
                 ' Sends the start command, then waits for "S1" to come back. From then on, bytes
                 ' are binary samples.
-                _Connection.Write(Encoding.ASCII.GetBytes(messageString), 0, Len(messageString))
+                CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(messageString), 0, Len(messageString))
                 messageString = "S1"
                 buffer = New Byte(0) {}
                 responseString = ""
@@ -434,8 +434,8 @@ Namespace Devices
                 Do While Not foundStatusMessage
 
                     Thread.Sleep(5)
-                    If _Connection.Available > 0 Then
-                        bytesRead = _Connection.Read(buffer, 0, 1)
+                    If CType(_Connection, IConnectionIO).Available > 0 Then
+                        bytesRead = CType(_Connection, IConnectionIO).Read(buffer, 0, 1)
                         responseString = responseString & Encoding.ASCII.GetString(buffer)
                         If responseString = messageString Then
                             foundStatusMessage = True
@@ -471,10 +471,10 @@ Namespace Devices
             If GetType(IConnectionIO).IsAssignableFrom(_Connection.GetType) Then
                 CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(outBufferString), 0, Len(outBufferString))
                 Thread.Sleep(100)
-                If _Connection.Available > 0 Then
-                    outBufferSize = _Connection.Available
+                If CType(_Connection, IConnectionIO).Available > 0 Then
+                    outBufferSize = CType(_Connection, IConnectionIO).Available
                     outBuffer = New Byte(outBufferSize) {}
-                    _Connection.Read(outBuffer, 0, outBufferSize)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, outBufferSize)
                 End If
             Else
                 Throw New NotImplementedException
@@ -584,26 +584,26 @@ Namespace Devices
             Try
                 ' flish an leftover input before sending command
 
-                bufferSize = _Connection.Available
+                bufferSize = CType(_Connection, IConnectionIO).Available
                 If bufferSize > 0 Then
                     localBuffer = New Byte(bufferSize - 1) {}
-                    _Connection.Read(localBuffer, 0, bufferSize)
+                    CType(_Connection, IConnectionIO).Read(localBuffer, 0, bufferSize)
 
                 End If
                 ' send the N0 command
 
                 outbufferstring = ChrW(0) & "N0"
                 outBuffer = Encoding.ASCII.GetBytes(outbufferstring)
-                _Connection.Write(outBuffer, 0, Len(outbufferstring))
+                CType(_Connection, IConnectionIO).Write(outBuffer, 0, Len(outbufferstring))
                 sw = New Stopwatch
                 sw.Start()
-                Do While _Connection.Available < 12
+                Do While CType(_Connection, IConnectionIO).Available < 12
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()
-                bufferSize = _Connection.Available
+                bufferSize = CType(_Connection, IConnectionIO).Available
                 buffer = New Byte(bufferSize - 1) {}
-                _Connection.Read(buffer, 0, bufferSize)
+                CType(_Connection, IConnectionIO).Read(buffer, 0, bufferSize)
                 Dim localbuffer2() As Byte
                 localbuffer2 = GetBytesAfterSignature(buffer, Encoding.ASCII.GetBytes("N0"), 0, 8)
                 outbufferstring = Encoding.ASCII.GetString(localbuffer2)
@@ -688,40 +688,40 @@ Namespace Devices
             Dim outStrings() As String
             Dim operString As String
 
-            numberOfBytes = _Connection.Available
+            numberOfBytes = CType(_Connection, IConnectionIO).Available
             If numberOfBytes > 0 Then
                 buffer = New Byte(numberOfBytes - 1) {}
-                _Connection.Read(buffer, 0, numberOfBytes)
+                CType(_Connection, IConnectionIO).Read(buffer, 0, numberOfBytes)
             End If
 
             bufferString = ChrW(0) & "E06A4"
-            _Connection.Write(Encoding.ASCII.GetBytes(bufferString), 0, Len(bufferString))
+            CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(bufferString), 0, Len(bufferString))
             sw = New Stopwatch
             sw.Start()
 
-            Do While (_Connection.Available < 5) And (sw.ElapsedMilliseconds < 10000)
+            Do While (CType(_Connection, IConnectionIO).Available < 5) And (sw.ElapsedMilliseconds < 10000)
                 Thread.Sleep(10)
             Loop
             sw.Stop()
-            numberOfBytes = _Connection.Available
+            numberOfBytes = CType(_Connection, IConnectionIO).Available
             If numberOfBytes >= 0 Then
                 buffer = New Byte(numberOfBytes - 1) {}
-                _Connection.Read(buffer, 0, numberOfBytes)
+                CType(_Connection, IConnectionIO).Read(buffer, 0, numberOfBytes)
             End If
 
             bufferString = ChrW(0) & "Y0008"
-            _Connection.Write(Encoding.ASCII.GetBytes(bufferString), 0, Len(bufferString))
+            CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(bufferString), 0, Len(bufferString))
             ' Start resumes the stopwatch without resetting it, so both waits share one 10-second
             ' budget.
             sw.Start()
-            Do While (_Connection.Available < 29) And (sw.ElapsedMilliseconds < 10000)
+            Do While (CType(_Connection, IConnectionIO).Available < 29) And (sw.ElapsedMilliseconds < 10000)
                 Thread.Sleep(10)
             Loop
             sw.Stop()
-            numberOfBytes = _Connection.Available
+            numberOfBytes = CType(_Connection, IConnectionIO).Available
             If numberOfBytes >= 0 Then
                 buffer = New Byte(numberOfBytes - 1) {}
-                _Connection.Read(buffer, 0, numberOfBytes)
+                CType(_Connection, IConnectionIO).Read(buffer, 0, numberOfBytes)
                 bufferString = Encoding.ASCII.GetString(buffer)
             Else
                 bufferString = ""
@@ -838,48 +838,48 @@ Namespace Devices
 
                 messageString = messageString & ChrW(0)
                 ' first flush incoming buffer from stale data
-                i = _Connection.Available
+                i = CType(_Connection, IConnectionIO).Available
 
                 If i > 0 Then
                     outBuffer = New Byte(i - 1) {}
-                    _Connection.Read(outBuffer, 0, i)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, i)
                 End If
                 ' then issue command to zero out stale scanlist
                 ret = ChrW(0) & messageString
                 ' ret carries an extra leading ChrW(0) ahead of the one already at the start of
                 ' messageString.
-                _Connection.Write(Encoding.ASCII.GetBytes(ret), 0, Len(ret))
+                CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(ret), 0, Len(ret))
                 sw = New Stopwatch
                 sw.Start()
                 ' This waits for the echo or 10 seconds, whichever comes first. A timeout is not
                 ' treated as failure.
-                Do While (_Connection.Available < messageString.Count() - 2 And sw.ElapsedMilliseconds < 10000)
+                Do While (CType(_Connection, IConnectionIO).Available < messageString.Count() - 2 And sw.ElapsedMilliseconds < 10000)
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()
 
-                i = _Connection.Available()
+                i = CType(_Connection, IConnectionIO).Available()
 
 
                 If i >= 0 Then
                     outBuffer = New Byte(i - 1) {}
-                    _Connection.Read(outBuffer, 0, i)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, i)
                 End If
                 ' next command sets the number of channels in the scan list to the number enabled
 
                 ret = ChrW(0) & "C" & _channelsEnabled.ToString("X2")
                 ' The count sent is the value _channelsEnabled holds before Start assigns this
                 ' method's result. Example: 3 gives "C03".
-                _Connection.Write(Encoding.ASCII.GetBytes(ret), 0, Len(ret))
+                CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(ret), 0, Len(ret))
                 sw.Restart()
-                Do While (_Connection.Available < 3) And (sw.ElapsedMilliseconds < 10000)
+                Do While (CType(_Connection, IConnectionIO).Available < 3) And (sw.ElapsedMilliseconds < 10000)
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()
-                i = _Connection.Available
+                i = CType(_Connection, IConnectionIO).Available
                 If i >= 0 Then
                     outBuffer = New Byte(i - 1) {}
-                    _Connection.Read(outBuffer, 0, i)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, i)
                 End If
 
                 Return _scanList.Count
@@ -1020,40 +1020,40 @@ Namespace Devices
                 Dim sw As Stopwatch
                 Dim numberOfBytes As Integer
                 Dim outBuffer() As Byte
-                numberOfBytes = _Connection.Available
+                numberOfBytes = CType(_Connection, IConnectionIO).Available
                 If numberOfBytes > 0 Then
                     outBuffer = New Byte(numberOfBytes - 1) {}
-                    _Connection.Read(outBuffer, 0, numberOfBytes)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, numberOfBytes)
 
                 End If
 
                 ' first do the counter setup on the device
                 sw = New Stopwatch
                 returnString = ChrW(0) & "X" & CType(_ClockDivider(1), Int32).ToString("X2")
-                _Connection.Write(Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+                CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
                 sw.Start()
-                Do While (_Connection.Available < 3) And (sw.ElapsedMilliseconds < 10000)
+                Do While (CType(_Connection, IConnectionIO).Available < 3) And (sw.ElapsedMilliseconds < 10000)
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()
-                numberOfBytes = _Connection.Available
+                numberOfBytes = CType(_Connection, IConnectionIO).Available
                 If numberOfBytes >= 0 Then
                     outBuffer = New Byte(numberOfBytes - 1) {}
-                    _Connection.Read(outBuffer, 0, numberOfBytes)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, numberOfBytes)
                 End If
                 returnString = ChrW(0) & "M" & CType(_ClockDivider(1), Int32).ToString("X4")
-                _Connection.Write(Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+                CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
                 ' The second wait shares the first wait's 10-second budget, because Start does not
                 ' reset elapsed time.
                 sw.Start()
-                Do While (_Connection.Available < 5) And (sw.ElapsedMilliseconds < 10000)
+                Do While (CType(_Connection, IConnectionIO).Available < 5) And (sw.ElapsedMilliseconds < 10000)
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()
-                numberOfBytes = _Connection.Available
+                numberOfBytes = CType(_Connection, IConnectionIO).Available
                 If numberOfBytes >= 0 Then
                     outBuffer = New Byte(numberOfBytes - 1) {}
-                    _Connection.Read(outBuffer, 0, numberOfBytes)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, numberOfBytes)
                 End If
                 Return 0
             Catch ex As Exception
@@ -1066,26 +1066,26 @@ Namespace Devices
                 Dim sw As Stopwatch
                 Dim numberOfBytes As Integer
                 Dim outBuffer() As Byte
-                numberOfBytes = _Connection.Available
+                numberOfBytes = CType(_Connection, IConnectionIO).Available
                 If numberOfBytes > 0 Then
                     outBuffer = New Byte(numberOfBytes - 1) {}
-                    _Connection.Read(outBuffer, 0, numberOfBytes)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, numberOfBytes)
 
                 End If
 
                 ' first do the counter setup on the device
                 sw = New Stopwatch
                 returnString = ChrW(0) & "X" & CType(_ClockDivider(1), Int32).ToString("X2")
-                _Connection.Write(Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+                CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
                 sw.Start()
-                Do While (_Connection.Available < 3) And (sw.ElapsedMilliseconds < 10000)
+                Do While (CType(_Connection, IConnectionIO).Available < 3) And (sw.ElapsedMilliseconds < 10000)
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()
-                numberOfBytes = _Connection.Available
+                numberOfBytes = CType(_Connection, IConnectionIO).Available
                 If numberOfBytes >= 0 Then
                     outBuffer = New Byte(numberOfBytes - 1) {}
-                    _Connection.Read(outBuffer, 0, numberOfBytes)
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, numberOfBytes)
                     returnString = Encoding.ASCII.GetString(outBuffer)
                 Else
                     returnString = ""

@@ -309,12 +309,12 @@ Public Class DI718
             End If
             ' Stale bytes are read and dropped, so the command replies below start from clean
             ' input.
-            If _Connection.Available > 0 Then
+            If CType(_Connection, IConnectionIO).Available > 0 Then
                 Dim bytesRead As Integer
                 Dim buffer As Byte()
-                Dim numberOfBytes As Integer = _Connection.Available()
+                Dim numberOfBytes As Integer = CType(_Connection, IConnectionIO).Available()
                 ReDim buffer(numberOfBytes - 1)
-                bytesRead = _Connection.Read(buffer, 0, numberOfBytes)
+                bytesRead = CType(_Connection, IConnectionIO).Read(buffer, 0, numberOfBytes)
                 Dim discardString As String
                 discardString = System.Text.Encoding.ASCII.GetString(buffer)
             End If
@@ -348,7 +348,7 @@ Public Class DI718
             Dim command As String
             ' Every command sent to the unit starts with a zero byte.
             command = Chr(0) & "S1"  'start acquisition with packet mode enabled
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
+            CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             command = "S1"  'look for the return of the S1 command
             Dim buffer1(0) As Byte
             Dim returnString As String = ""
@@ -360,8 +360,8 @@ Public Class DI718
             While responseFound = False
                 Threading.Thread.Sleep(5)
 
-                If _Connection.Available > 0 Then
-                    Dim abyte As Integer = _Connection.Read(buffer1, 0, 1)
+                If CType(_Connection, IConnectionIO).Available > 0 Then
+                    Dim abyte As Integer = CType(_Connection, IConnectionIO).Read(buffer1, 0, 1)
                     returnString = returnString & System.Text.Encoding.ASCII.GetString(buffer1)
 
                     If returnString = command Then
@@ -394,14 +394,14 @@ Public Class DI718
         commandString = Chr(0) & "T0"
         If GetType(IConnectionIO).IsAssignableFrom(_Connection.GetType) Then
 
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandString), 0, Len(commandString))
+            CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(commandString), 0, Len(commandString))
             Thread.Sleep(100)
-            If _Connection.Available > 0 Then
+            If CType(_Connection, IConnectionIO).Available > 0 Then
                 Dim bytesRead As Integer
                 Dim buffer As Byte()
-                Dim numberOfBytes As Integer = _Connection.Available()
+                Dim numberOfBytes As Integer = CType(_Connection, IConnectionIO).Available()
                 ReDim buffer(numberOfBytes)
-                bytesRead = _Connection.Read(buffer, 0, numberOfBytes)
+                bytesRead = CType(_Connection, IConnectionIO).Read(buffer, 0, numberOfBytes)
             End If
         Else
             Throw New NotImplementedException
@@ -497,24 +497,24 @@ Public Class DI718
 
         Dim count As Integer
         Try
-            count = _Connection.Available
+            count = CType(_Connection, IConnectionIO).Available
             If count > 0 Then
                 Dim flushBuffer(count - 1) As Byte
-                Dim bytesRead As Integer = _Connection.Read(flushBuffer, 0, count)
+                Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(flushBuffer, 0, count)
             End If
 
             Dim s As String = Chr(0) & "N0"
             Dim cbytes() As Byte = System.Text.Encoding.ASCII.GetBytes(s)
-            _Connection.Write(cbytes, 0, Len(s))
+            CType(_Connection, IConnectionIO).Write(cbytes, 0, Len(s))
             Dim watch As New Stopwatch
             watch.Start()
-            While _Connection.Available < 12
+            While CType(_Connection, IConnectionIO).Available < 12
                 Thread.Sleep(10)
             End While
             watch.Stop()
-            count = _Connection.Available
+            count = CType(_Connection, IConnectionIO).Available
             Dim discardBuffer(count - 1) As Byte
-            Dim actuallyRead As Integer = _Connection.Read(discardBuffer, 0, count)
+            Dim actuallyRead As Integer = CType(_Connection, IConnectionIO).Read(discardBuffer, 0, count)
 
             Dim buffer() As Byte = New Byte() {}
             buffer = GetBytesAfterSignature(discardBuffer, System.Text.Encoding.ASCII.GetBytes("N0"), 0, 8)
@@ -593,39 +593,39 @@ Public Class DI718
     ''' </summary>
     Private Function GetCalConstants() As Integer
 
-        Dim count As Integer = _Connection.Available
+        Dim count As Integer = CType(_Connection, IConnectionIO).Available
         If count > 0 Then
             Dim buffer(count - 1) As Byte
-            Dim bytesRead As Integer = _Connection.Read(buffer, 0, count)
+            Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
         End If
 
         Dim s As String = Chr(0) & "E0728"
-        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
+        CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
         Dim watch As New Stopwatch
         watch.Start()
-        While _Connection.Available < 5 And watch.ElapsedMilliseconds < 10000
+        While CType(_Connection, IConnectionIO).Available < 5 And watch.ElapsedMilliseconds < 10000
             Threading.Thread.Sleep(10)
         End While
         watch.Stop()
 
-        count = _Connection.Available
+        count = CType(_Connection, IConnectionIO).Available
         If count >= 0 Then
             Dim buffer(count - 1) As Byte
-            Dim roBytes As Integer = _Connection.Read(buffer, 0, count)
+            Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
 
         End If
 
         s = Chr(0) & "Y0010"
-        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
+        CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
         watch.Start()
-        While _Connection.Available < 53 And watch.ElapsedMilliseconds < 10000
+        While CType(_Connection, IConnectionIO).Available < 53 And watch.ElapsedMilliseconds < 10000
             Threading.Thread.Sleep(10)
         End While
         watch.Stop()
-        count = _Connection.Available
+        count = CType(_Connection, IConnectionIO).Available
         If count >= 0 Then
             Dim buffer(count - 1) As Byte
-            Dim roBytes As Integer = _Connection.Read(buffer, 0, count)
+            Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             s = System.Text.Encoding.ASCII.GetString(buffer)
         Else
             s = ""
@@ -696,50 +696,50 @@ Public Class DI718
             returnValue = returnValue & Chr(0)
 
             'read all unread data
-            available = _Connection.Available
+            available = CType(_Connection, IConnectionIO).Available
             If available > 0 Then
                 Dim buffer(available - 1) As Byte
-                Dim bytesDiscarded As Integer = _Connection.Read(buffer, 0, available)
+                Dim bytesDiscarded As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, available)
             End If
 
             'send the scanlist command to the device
             Dim s As String = Chr(0) & returnValue
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
+            CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
 
             'wait for the device to return the scanlist.
             Dim watch As New Stopwatch
             watch.Start()
             ' Waits up to 10 seconds for as many bytes as the command has characters, minus two.
             ' Example: two channels give 4 + 8 + 1 = 13 characters, so it waits for 11 bytes.
-            While _Connection.Available < returnValue.Count - 2 And watch.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < returnValue.Count - 2 And watch.ElapsedMilliseconds < 10000
                 Thread.Sleep(10)
             End While
             watch.Stop()
 
-            available = _Connection.Available
+            available = CType(_Connection, IConnectionIO).Available
             If available >= 0 Then
 
                 Dim buffer(available - 1) As Byte
-                Dim roBytes As Integer = _Connection.Read(buffer, 0, available)
+                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, available)
             End If
 
             ' The count is sent as at least two upper-case hex digits, so 9 goes as "09".
             s = Chr(0) & "C" & _channelsEnabled.ToString("X2")
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
+            CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
 
             Dim roBytes1 As Integer
             Dim buffer1() As Byte
             watch.Restart()
-            While _Connection.Available < 3 And watch.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 3 And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(10)
             End While
             watch.Stop()
 
 
-            available = _Connection.Available
+            available = CType(_Connection, IConnectionIO).Available
             If available >= 0 Then
                 ReDim buffer1(available - 1)
-                roBytes1 = _Connection.Read(buffer1, 0, available)
+                roBytes1 = CType(_Connection, IConnectionIO).Read(buffer1, 0, available)
 
             End If
 
@@ -756,39 +756,39 @@ Public Class DI718
     Private Function SetCounterOnDevice1(_SampleRate As Double) As Integer
         Try
 
-            Dim count As Integer = _Connection.Available
+            Dim count As Integer = CType(_Connection, IConnectionIO).Available
             If count > 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim bytesRead As Integer = _Connection.Read(buffer, 0, count)
+                Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             End If
 
             Dim watch As New Stopwatch
             ' X2 and X4 set only a minimum width, so 300 would go as "12C" and "012C". Example:
             ' IRateDiv 7 sends "X07" and then "M0007".
             Dim s As String = Chr(0) & "X" & CInt(_ClockDivider(1)).ToString("X2")
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
+            CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
             watch.Start()
-            While _Connection.Available < 3 And watch.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 3 And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(10)
             End While
             watch.Stop()
-            count = _Connection.Available
+            count = CType(_Connection, IConnectionIO).Available
             If count >= 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim roBytes As Integer = _Connection.Read(buffer, 0, count)
+                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             End If
 
             s = Chr(0) & "M" & CInt(_ClockDivider(1)).ToString("X4")
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
+            CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
             watch.Start()
-            While _Connection.Available < 5 And watch.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 5 And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(10)
             End While
             watch.Stop()
-            count = _Connection.Available
+            count = CType(_Connection, IConnectionIO).Available
             If count >= 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim roBytes As Integer = _Connection.Read(buffer, 0, count)
+                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             End If
             Return 0
         Catch ex As Exception
@@ -803,24 +803,24 @@ Public Class DI718
     Private Function SetCounterOnDevice(_SampleRate As Double) As Integer
 
         Try
-            Dim count As Integer = _Connection.Available
+            Dim count As Integer = CType(_Connection, IConnectionIO).Available
             If count > 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim bytesRead As Integer = _Connection.Read(buffer, 0, count)
+                Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             End If
 
             Dim watch As New Stopwatch
             Dim s As String = Chr(0) & "X" & CInt(_ClockDivider(1)).ToString("X2")
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
+            CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
             watch.Start()
-            While _Connection.Available < 3 And watch.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 3 And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(10)
             End While
             watch.Stop()
-            count = _Connection.Available
+            count = CType(_Connection, IConnectionIO).Available
             If count >= 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim roBytes As Integer = _Connection.Read(buffer, 0, count)
+                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
                 s = System.Text.Encoding.ASCII.GetString(buffer)
             Else
                 s = ""
@@ -855,7 +855,7 @@ Public Class DI718
             End If
 
             'retrieve the data from the device's input buffer. Everything available is taken.
-            Dim scans As Integer = _Connection.Available \ (1 * 2 * _channelsEnabled)
+            Dim scans As Integer = CType(_Connection, IConnectionIO).Available \ (1 * 2 * _channelsEnabled)
             Dim BytesRead As Integer = scans * _channelsEnabled
             Dim remainingbufferspace = _DataBuffer.Count - _headIndex
 
@@ -869,7 +869,7 @@ Public Class DI718
                     REM Empty the Usb buffer
                     REM 2 bytes per channel in the scan
                     Dim buffer(2 * BytesRead - 1) As Byte
-                    _Connection.Read(buffer, 0, 2 * BytesRead)
+                    CType(_Connection, IConnectionIO).Read(buffer, 0, 2 * BytesRead)
                     index = 2 * (BytesRead - 1)
 
                     ' Each sample is two bytes. For an analog channel, bits 1–7 of the first byte

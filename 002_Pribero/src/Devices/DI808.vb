@@ -136,7 +136,9 @@ Public Class DI808
         End Get
         Set(ByVal newConnection As IConnection)
             _Connection = newConnection
-            AddHandler CType(_Connection, IConnectionIO).NewData, AddressOf OnNewData
+            If _Connection IsNot Nothing Then
+                AddHandler CType(_Connection, IConnectionIO).NewData, AddressOf OnNewData
+            End If
         End Set
     End Property
 

@@ -43,21 +43,21 @@ namespace Pribero.Misc {
             // seen, so groups appear in ret in order of first discovery. Devices of other types
             // are never grouped and end up disposed.
             foreach( IDevice d in devs ) {
-                if( d is DI2108P.Device ) {
+                if( d is Devices.DI2108P.Device ) {
                     if( sync1 == null ) {
                         sync1 = new Synchronized1( );
                         ret.Add( sync1 );
                     }
 
                     sync1.Devices.Add( d );
-                } else if( d is DI2008.Device ) {
+                } else if( d is Devices.DI2008.Device ) {
                     if( sync2 == null ) {
                         sync2 = new Synchronized2( );
                         ret.Add( sync2 );
                     }
 
                     sync2.Devices.Add( d );
-                } else if( (d is DI1120.Device) || (d is DI4108.Device) || (d is DI4208.Device) ) {
+                } else if( (d is Devices.DI1120.Device) || (d is Devices.DI4108.Device) || (d is Devices.DI4208.Device) ) {
                     if( sync3 == null ) {
                         sync3 = new Synchronized3( );
                         ret.Add( sync3 );

@@ -16,7 +16,13 @@ Public Class ProgramStartTests
         Next
         Assert.NotNull(form)
 
-        Dim texts = CType(form.Invoke(Function() form.Controls.Cast(Of Control)().ToDictionary(Function(c) c.Name, Function(c) c.Text)), Dictionary(Of String, String))
+        ' Under Mono an Invoke may run while the Load handler is still setting the texts.
+        Dim texts As Dictionary(Of String, String) = Nothing
+        For i = 1 To 200
+            texts = CType(form.Invoke(Function() form.Controls.Cast(Of Control)().ToDictionary(Function(c) c.Name, Function(c) c.Text)), Dictionary(Of String, String))
+            If texts.Values.All(Function(t) t <> "") Then Exit For
+            Thread.Sleep(50)
+        Next
         Assert.Contains(".NET Framework", texts("lblMessage"))
         Assert.Contains("4.5", texts("lblDotNet45"))
         Assert.Contains("4.0.3", texts("lblDotNet403"))

@@ -296,6 +296,7 @@ Public class DI145AnalogVoltageIn
             ' enabled, _tailIndex 100 gives 300. The cast throws if the device is not a DI145,
             ' which returns -1 after the data has already been consumed.
             CType(_Device, Devices.DI145)._interleavedTailIndex = _tailIndex * CType(_Device, Devices.DI145)._channelsEnabled
+            CType(_Device, Devices.DI145)._previousWrapCount = _previousWrapCount
 
             Return size
         Catch ex As Exception
@@ -365,13 +366,13 @@ Public class DI145AnalogVoltageIn
     End Function
 
     ''' <summary>
-    ''' This counts enabled channels among Item(0) to Item(3) only.
+    ''' This counts enabled channels among Item(0) to Item(4), as the digital channel does.
     ''' </summary>
     Private Function GetScanListSize() As Integer
 
         Dim _count As Integer = 0
 
-        For i As Integer = 0 To 3
+        For i As Integer = 0 To 4
             If _Device.Channels.Item(i).Enabled Then
                 _count += 1
             End If
@@ -381,9 +382,9 @@ Public class DI145AnalogVoltageIn
     End Function
 
     ''' <summary>
-    ''' The enabled analog channels share 240 samples per second, so three enabled channels get 80
-    ''' each. With none enabled, the rate is 240 if Item(4) is enabled, otherwise 0. A stored rate
-    ''' of zero or less throws ArgumentException.
+    ''' The enabled channels, Item(4) included, share 240 samples per second, so three enabled
+    ''' channels get 80 each. With none enabled, the rate is 0. A stored rate of zero or less
+    ''' throws ArgumentException.
     ''' </summary>
     Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
 

@@ -271,6 +271,7 @@ Public Class DI145DigitalIn
             ' The device's interleaved index is _tailIndex times the enabled channel count; for
             ' example, 50 with 4 channels gives 200.
             CType(_Device, Devices.DI145)._interleavedTailIndex = _tailIndex * CType(_Device, Devices.DI145)._channelsEnabled
+            CType(_Device, Devices.DI145)._previousWrapCount = _previousWrapCount
 
             Return size
         Catch ex As Exception
@@ -335,7 +336,7 @@ Public Class DI145DigitalIn
     End Function
 
     ''' <summary>
-    ''' Unlike the analog count, this one includes Item(4).
+    ''' Like the analog count, this one includes Item(4).
     ''' </summary>
     Private Function GetScanListSize() As Integer
 

@@ -387,6 +387,7 @@ Namespace Channels
                 ' Otherwise the exception is caught and -1 is returned after the samples were
                 ' already taken.
                 CType(_Device, Pribero.Devices.DI149)._interleavedTailIndex = _tailIndex * CType(_Device, Pribero.Devices.DI149)._channelsEnabled
+                CType(_Device, Pribero.Devices.DI149)._previousWrapCount = _previousWrapCount
 
                 ' Returns the requested size, never a partial count.
                 Return size

@@ -364,6 +364,7 @@ Namespace Channels
                 ' Example: tail 1000 with 3 enabled channels gives 3000. A device that is not a
                 ' DI149 makes this throw after the samples were taken, and -1 is returned.
                 CType(_Device, Pribero.Devices.DI149)._interleavedTailIndex = _tailIndex * CType(_Device, Pribero.Devices.DI149)._channelsEnabled
+                CType(_Device, Pribero.Devices.DI149)._previousWrapCount = _previousWrapCount
 
                 Return size
             Catch ex As Exception

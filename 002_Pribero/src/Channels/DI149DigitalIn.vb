@@ -190,7 +190,7 @@ Public Class DI149DigitalIn
 
     ''' <summary>
     ''' Copies in chunks until size readings are taken and returns size only after the full count is
-    ''' copied. Returns 0 when no readings are available and -1 on any exception.
+    ''' copied, waiting while none are available. Returns 0 on an invalid count, -1 on any exception.
     ''' </summary>
     Public Function GetData(Of T)(buffer() As T, offset As Integer, size As Integer) As Integer Implements IIn.GetData
         Dim sizeAdcBlock As Integer = size
@@ -211,7 +211,7 @@ Public Class DI149DigitalIn
                 End If
 
                 If (availableCount = 0) Then
-                    Return 0
+                    Continue While
                 End If
 
                 SyncLock _Device
@@ -271,6 +271,7 @@ Public Class DI149DigitalIn
             ' Interleaved tail is the per-channel tail times the enabled channel count. For
             ' example, tail 100 with 3 channels gives 300.
             DirectCast(_Device, DI149)._interleavedTailIndex = _tailIndex * DirectCast(_Device, DI149)._channelsEnabled
+            DirectCast(_Device, DI149)._previousWrapCount = _previousWrapCount
 
             Return size
 

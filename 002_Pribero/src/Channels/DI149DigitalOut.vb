@@ -19,7 +19,7 @@ Public Class DI149DigitalOut
     Private _acquisitionMethod As OversamplingMethod
     Private _OverSamplingFactor As Double
     Private _dataRange As New Range(Of Double)
-    Private _IOdirection As IODirection
+    Private _IOdirection As IODirection = IODirection.Output
 
     Public Sub New(device As Pribero.Devices.IDevice)
         _Device = device

@@ -254,6 +254,7 @@ Public Class DI155AnalogVoltageIn
 
             'In case attempting a call while a read is in progress
             DirectCast(_Device, DI155)._interleavedTailIndex = _tailIndex * DirectCast(_Device, DI155)._channelsEnabled
+            DirectCast(_Device, DI155)._previousWrapCount = _previousWrapCount
             Return size
         Catch e As Exception
             Return -1

@@ -94,12 +94,11 @@ Public Class DI155CounterIn
     End Property
 
     ''' <summary>
-    ''' Unlike the analog channels, this counts channels 0 to 10, so Channels must hold at least
-    ''' eleven entries.
+    ''' Like the analog channels, this counts the input slots 0 to 6.
     ''' </summary>
     Private Function GetScanListSize() As Integer
         Dim enabledChannels As Integer = 0
-        For index As Integer = 0 To 10
+        For index As Integer = 0 To 6
             If _Device.Channels(index).Enabled Then
                 enabledChannels += 1
             End If
@@ -234,6 +233,7 @@ Public Class DI155CounterIn
 
             'In case attempting a call while a read is in progress
             DirectCast(_Device, DI155)._interleavedTailIndex = _tailIndex * DirectCast(_Device, DI155)._channelsEnabled
+            DirectCast(_Device, DI155)._previousWrapCount = _previousWrapCount
             Return size
         Catch e As Exception
             Return -1

@@ -230,6 +230,7 @@ Namespace Channels
                 ' The device's interleaved tail is this tail times the enabled channel count. For
                 ' example, 1,200 with 3 channels gives 3,600.
                 CType(Me._Device, Devices.DI155)._interleavedTailIndex = _tailIndex * CType(Me._Device, Devices.DI155)._channelsEnabled
+                CType(Me._Device, Devices.DI155)._previousWrapCount = _previousWrapCount
                 rc = size
             Catch ex As Exception
                 lastError = ex
@@ -280,11 +281,11 @@ Namespace Channels
 
 #Region "Private"
         ''' <summary>
-        ''' Counts enabled channels among indexes 0 to 10. The device must expose at least 11.
+        ''' Counts enabled channels among the input slots 0 to 6, as the analog channels do.
         ''' </summary>
         Private Function GetScanListSize() As Integer
             Dim size As Integer = 0
-            For i As Integer = 0 To 10
+            For i As Integer = 0 To 6
                 Dim ch As IChannel = Me._Device.Channels(i)
                 If (ch.Enabled) Then
                     size = size + 1
@@ -295,8 +296,8 @@ Namespace Channels
 
         ''' <summary>
         ''' The per-channel rate is 750,000 / (channels × decimation), with decimation rounded and
-        ''' clamped to 75..65535. For example, 11 channels at 1,000 round to 68, clamp to 75 and
-        ''' give 909.09.
+        ''' clamped to 75..65535. For example, 7 channels at 2,000 round to 54, clamp to 75 and
+        ''' give 1,428.57.
         ''' </summary>
         Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
             Dim rc As Double

@@ -17,8 +17,8 @@ Namespace Channels
         Friend _sampleRate As Double = 0.0#
 
         Public Sub New(ByVal device As IDevice)
-            ' Number 11 is outside the 0 to 10 range that GetScanListSize counts, so this channel
-            ' never adds to the sample-rate divisor.
+            ' This channel sits in slot 7, outside the input slots 0 to 6 that GetScanListSize
+            ' counts, so it never adds to the sample-rate divisor.
             _number = 11
             _Device = device
             _enabled = False
@@ -64,7 +64,9 @@ Namespace Channels
 
         Public Property SampleRate() As Double Implements IChannel.SampleRate
             Get
-                Return GetActualSampleRate(_sampleRate)
+                ' The setter stores the shared request on the input channels only, so it is read
+                ' back from channel 0.
+                Return GetActualSampleRate(CType(Me._Device.Channels(0), DI155AnalogVoltageIn)._sampleRate)
             End Get
             Set(ByVal value As Double)
                 ' The raw value is copied unchecked to channels 0 to 6, which must be exactly
@@ -117,7 +119,7 @@ Namespace Channels
 #Region "Privates"
         Private Function GetScanListSize() As Integer
             Dim size As Integer = 0
-            For i As Integer = 0 To 10
+            For i As Integer = 0 To 6
                 Dim ch As IChannel = Me._Device.Channels(i)
                 If (ch.Enabled) Then
                     size = size + 1

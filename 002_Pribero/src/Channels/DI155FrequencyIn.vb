@@ -332,6 +332,7 @@ Namespace Channels
                 ' times the enabled channel count. For example, tail 1,200 with 3 channels gives
                 ' 3,600.
                 CType(Me._Device, Devices.DI155)._interleavedTailIndex = _tailIndex * CType(Me._Device, Devices.DI155)._channelsEnabled
+                CType(Me._Device, Devices.DI155)._previousWrapCount = _previousWrapCount
                 rc = size
             Catch ex As Exception
                 lastError = ex
@@ -421,12 +422,11 @@ Namespace Channels
         End Function
 
         ''' <summary>
-        ''' Counts enabled channels among indexes 0 to 10, so the device must expose at least 11
-        ''' channels.
+        ''' Counts enabled channels among the input slots 0 to 6, as the analog channels do.
         ''' </summary>
         Private Function GetScanListSize() As Integer
             Dim size As Integer = 0
-            For i As Integer = 0 To 10
+            For i As Integer = 0 To 6
                 Dim ch As IChannel = Me._Device.Channels(i)
                 If (ch.Enabled) Then
                     size = size + 1
@@ -438,8 +438,8 @@ Namespace Channels
         ''' <summary>
         ''' The 750,000 figure is split across every enabled channel. The per-channel rate is
         ''' 750,000 / (channels × decimation), with decimation rounded and then clamped to
-        ''' 75..65535. For example, 3 channels at 100 give decimation 2,500 and exactly 100. 11
-        ''' channels at 1,000 round to 68, clamp to 75 and give 909.09.
+        ''' 75..65535. For example, 3 channels at 100 give decimation 2,500 and exactly 100. 7
+        ''' channels at 2,000 round to 54, clamp to 75 and give 1,428.57.
         ''' </summary>
         Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
             Dim rc As Double

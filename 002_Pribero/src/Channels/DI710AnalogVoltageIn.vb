@@ -7,7 +7,7 @@ Namespace Channels
 Public Class DI710AnalogVoltageIn
     Implements IAnalogVoltage
     Implements IIn
-    Private _Device As Devices.DI710
+    Private _Device As Devices.DI710Family
     Private _Enabled As Boolean
     Private _AcquisitionMethod As OversamplingMethod
     Private _OverSamplingFactor As Double
@@ -412,8 +412,6 @@ Public Class DI710AnalogVoltageIn
                                 Else
                                     _PreviousWrapCount = _CurrentWrapCount - 1
                                 End If
-
-                                Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                             End If
                         End If
 
@@ -424,9 +422,11 @@ Public Class DI710AnalogVoltageIn
                 End If
             End While
 
-            ' The per-channel tail is scaled to the interleaved stream. For example, tail 500 with
-            ' 4 channels enabled gives 2,000. This is written after the lock is released.
+            ' The per-channel tail is scaled to the interleaved stream, and its lap goes with it.
+            ' For example, tail 500 with 4 channels enabled gives 2,000. This is written after the
+            ' lock is released.
             _Device._interleavedTailIndex = _TailIndex * _Device._channelsEnabled
+            _Device._previousWrapCount = _PreviousWrapCount
             ' Success always reports the requested size, because the loop only ends once all of it
             ' has been copied.
             returnValue = size
@@ -571,7 +571,7 @@ Public Class DI710AnalogVoltageIn
             ' _SampleError is the first divider that would give the rate with the second one at 0.
             ' Example: base 1,000,000 Hz, 50,000 Hz, 4 channels and storage 1 give 20 / 5 - 1 = 3,
             ' so the search starts at 0. A value of 13 or more starts it at 13 instead.
-            If _PGHFlag Or _SampleError < 13.0 Then
+            If _Device._PGHFlag Or _SampleError < 13.0 Then
                 _ClockDevider1 = 0
                 Do
                     ' Assigning the Double to Integer rounds to nearest. In the example, first

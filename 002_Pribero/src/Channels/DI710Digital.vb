@@ -10,7 +10,7 @@ Namespace Channels
     Implements IOut
     Implements IIn
 
-    Private _Device As Devices.DI710
+    Private _Device As Devices.DI710Family
     Private _Enabled As Boolean
     Private _AcquisitionMethod As OversamplingMethod
     Private _OverSamplingFactor As Double
@@ -336,8 +336,6 @@ Namespace Channels
                                 Else
                                     _PreviousWrapCount = _CurrentWrapCount - 1
                                 End If
-
-                                Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                             End If
                         End If
 
@@ -348,8 +346,10 @@ Namespace Channels
                 End If
             End While
 
-            ' The tail is scaled to the interleaved stream, for example 500 × 4 channels = 2,000.
+            ' The tail is scaled to the interleaved stream, for example 500 × 4 channels = 2,000,
+            ' and its lap goes with it.
             _Device._interleavedTailIndex = _TailIndex * _Device._channelsEnabled
+            _Device._previousWrapCount = _PreviousWrapCount
             ' Success always reports the full requested size.
             returnValue = size
 

@@ -500,8 +500,6 @@ Namespace Channels
                                     _PreviousWrapCount = _CurrentWrapCount - 1
                                 End If
 
-                                Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-
                             End If
 
                         End If
@@ -644,7 +642,7 @@ Namespace Channels
                 ' Scalar must be >= 13 if ClockDivider != 0 for Base Clock of 150MHz (P/GH Series Only)
                 '-----------------------------------------------------------------------------------------------------------------
 
-                If (_PGHFlag = True Or delta < 13) Then
+                If (_Device._PGHFlag = True Or delta < 13) Then
 
                     '==============================================================================================================
                     ' diff is used as the measure of accuracy when determining the clock divider.

@@ -454,8 +454,6 @@ Namespace Channels
                                     _PreviousWrapCount = _CurrentWrapCount - 1
                                 End If
 
-                                Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-
                             End If
 
                         End If

@@ -103,6 +103,7 @@ Public MustInherit Class DI718Channel
                 End SyncLock
             End While
             _Device._interleavedTailIndex = _TailIndex * _Device._channelsEnabled
+            _Device._previousWrapCount = _PreviousWrapCount
             Return size
         Catch ex As Exception
             Return -1

@@ -267,8 +267,8 @@ Namespace Connections
             End Using
 
             ' The worker starts whether or not the connect succeeded. RunWorkerAsync throws
-            ' InvalidOperationException if the previous loop has not yet seen its cancellation,
-            ' for example in a Connect right after Disconnect.
+            ' InvalidOperationException if it is still running, as on a second Connect with no
+            ' Disconnect between.
             _backgroundWorker.RunWorkerAsync()
 
         End Sub
@@ -284,9 +284,12 @@ Namespace Connections
 
                 ' networkStream is Nothing if Connect never reached GetStream. That exception
                 ' lands in the Catch, and Finally still cancels the worker.
+                Dim sendTimeout As Integer = _TCPSocket.SendTimeout, receiveTimeout As Integer = _TCPSocket.ReceiveTimeout
                 networkStream.Close()
-                ' Close disposes the TcpClient. Only the constructor creates one.
+                ' Close disposes the TcpClient, so a new one with the same timeouts takes its
+                ' place for the next Connect.
                 _TCPSocket.Close()
+                _TCPSocket = New TcpClient With {.SendTimeout = sendTimeout, .ReceiveTimeout = receiveTimeout}
 
                 _IsConnected = _TCPSocket.Connected
             Catch ex As Exception
@@ -296,8 +299,10 @@ Namespace Connections
                     _IsConnected = _TCPSocket.Connected
                 End If
             Finally
-                ' CancelAsync only sets a flag. The worker loop exits on its next check.
+                ' CancelAsync only sets a flag. The worker loop exits on its next check, so a new
+                ' worker takes its place for a Connect that comes before then.
                 _backgroundWorker.CancelAsync()
+                _backgroundWorker = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
             End Try
         End Sub
         ''' <summary>
@@ -407,7 +412,7 @@ Namespace Connections
         Private Sub _BackgroundWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles _backgroundWorker.DoWork
             ' Runs on a thread-pool thread, so NewData handlers run there and must marshal to any
             ' UI thread themselves.
-            While Not _backgroundWorker.CancellationPending
+            While Not CType(sender, System.ComponentModel.BackgroundWorker).CancellationPending
                 ' Exceptions, such as from a closed socket, are swallowed, so the loop ends only
                 ' through cancellation.
                 Try

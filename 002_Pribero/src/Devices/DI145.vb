@@ -46,6 +46,7 @@ Public Class DI145
 
         'Initialize connections list
         _Connection = New UsbConnection(Me.GetType)
+        AddHandler _Connection.NewData, AddressOf OnNewData
         _scanList = New List(Of Channels.IChannel)
 
         'Initialize channels
@@ -128,9 +129,9 @@ Public Class DI145
         End Get
         Set(ByVal value As Connections.IConnection)
             _Connection = CType(value, UsbConnection)
-            ' OnNewData has no Handles clause, so samples are decoded only after a connection is
-            ' assigned here. Each assignment adds a handler without removing the previous one. A
-            ' connection that is not a UsbConnection makes CType throw.
+            ' OnNewData has no Handles clause, so the constructor hooks its own connection and an
+            ' assigned one is hooked here. Each assignment adds a handler without removing the
+            ' previous one. A connection that is not a UsbConnection makes CType throw.
             AddHandler _Connection.NewData, AddressOf OnNewData
         End Set
     End Property
@@ -603,7 +604,7 @@ Public Class DI145
                         ' the oldest sample. A full ring therefore never reads as empty.
                         If CType(_Channels(chanCode), DI145AnalogVoltageIn)._tailIndex = CType(_Channels(chanCode), DI145AnalogVoltageIn)._headIndex Then
                             CType(_Channels(chanCode), DI145AnalogVoltageIn)._tailIndex += 1
-                            If CType(_Channels(chanCode), DI145AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then CType(_Channels(chanCode), DI145AnalogVoltageIn)._tailIndex = 0
+                            If CType(_Channels(chanCode), DI145AnalogVoltageIn)._tailIndex >= 1000000 Then CType(_Channels(chanCode), DI145AnalogVoltageIn)._tailIndex = 0
                         End If
 
                         uChanIndex = Threading.Interlocked.Increment(uChanIndex)
@@ -628,10 +629,10 @@ Public Class DI145
                         _DataBuffer(uChanIndex) = CShort((bIn(uByteCounter + 1) And 2) Or ((bIn(uByteCounter) And 128) >> 7))
                         CType(_Channels(chanCode), DI145DigitalIn)._channelBuffer(uChanIndex \ _channelsEnabled) = _DataBuffer(uChanIndex)
 
-                        CType(_Channels(chanCode), DI145DigitalIn)._headIndex = (uChanIndex \ _channelsEnabled) + 1
+                        CType(_Channels(chanCode), DI145DigitalIn)._headIndex = ((uChanIndex \ _channelsEnabled) + 1) Mod 1000000
                         If CType(_Channels(chanCode), DI145DigitalIn)._tailIndex = CType(_Channels(chanCode), DI145DigitalIn)._headIndex Then
                             CType(_Channels(chanCode), DI145DigitalIn)._tailIndex += 1
-                            If CType(_Channels(chanCode), DI145DigitalIn)._tailIndex >= _DataBuffer.Length Then CType(_Channels(chanCode), DI145DigitalIn)._tailIndex = 0
+                            If CType(_Channels(chanCode), DI145DigitalIn)._tailIndex >= 1000000 Then CType(_Channels(chanCode), DI145DigitalIn)._tailIndex = 0
                         End If
 
                         uChanIndex += 1

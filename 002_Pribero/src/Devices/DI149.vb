@@ -54,6 +54,7 @@ Namespace Devices
         Private _serialNumber As String
         Public Sub New()
             _Connection = New Connections.UsbConnection(GetType(DI149))
+            AddHandler _Connection.NewData, AddressOf Me.OnNewData
 
             ' create 12 channels
             Array.Clear(_Channels, 0, _Channels.Count)
@@ -770,7 +771,7 @@ Namespace Devices
                             ' sample is overwritten rather than blocking.
                             If CType(_Channels(slistnumber), DI149AnalogVoltageIn)._tailIndex = CType(_Channels(slistnumber), DI149AnalogVoltageIn)._headIndex Then
                                 CType(_Channels(slistnumber), DI149AnalogVoltageIn)._tailIndex += 1
-                                If CType(_Channels(slistnumber), DI149AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                If CType(_Channels(slistnumber), DI149AnalogVoltageIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(slistnumber), DI149AnalogVoltageIn)._tailIndex = 0
                                 End If
                             End If
@@ -797,10 +798,10 @@ Namespace Devices
                             ' first byte moves to bit 0, giving a value from 0 to 15.
                             _DataBuffer(position) = CShort((daqStreamByte(dataindex + 1) And 14) Or ((daqStreamByte(dataindex) And 128) >> 7))
                             CType(_Channels(slistnumber), DI149DigitalIn)._channelBuffer(position \ _channelsEnabled) = _DataBuffer(position)
-                            CType(_Channels(slistnumber), DI149DigitalIn)._headIndex = (position \ _channelsEnabled) + 1
+                            CType(_Channels(slistnumber), DI149DigitalIn)._headIndex = ((position \ _channelsEnabled) + 1) Mod 1000000
                             If CType(_Channels(slistnumber), DI149DigitalIn)._tailIndex = CType(_Channels(slistnumber), DI149DigitalIn)._headIndex Then
                                 CType(_Channels(slistnumber), DI149DigitalIn)._tailIndex += 1
-                                If CType(_Channels(slistnumber), DI149DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                If CType(_Channels(slistnumber), DI149DigitalIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(slistnumber), DI149DigitalIn)._tailIndex = 0
                                 End If
                             End If
@@ -827,10 +828,10 @@ Namespace Devices
                             ' divisor in CalculateCalConstants.
                             _DataBuffer(position) = CShort(((daqStreamByte(dataindex + 1) And 254) << 6) Or (daqStreamByte(dataindex) >> 1) And 127)
                             CType(_Channels(slistnumber), DI149CounterIn)._channelBuffer(position \ _channelsEnabled) = _DataBuffer(position)
-                            CType(_Channels(slistnumber), DI149CounterIn)._headIndex = (position \ _channelsEnabled) + 1
+                            CType(_Channels(slistnumber), DI149CounterIn)._headIndex = ((position \ _channelsEnabled) + 1) Mod 1000000
                             If CType(_Channels(slistnumber), DI149CounterIn)._tailIndex = CType(_Channels(slistnumber), DI149CounterIn)._headIndex Then
                                 CType(_Channels(slistnumber), DI149CounterIn)._tailIndex += 1
-                                If CType(_Channels(slistnumber), DI149CounterIn)._tailIndex >= _DataBuffer.Length Then
+                                If CType(_Channels(slistnumber), DI149CounterIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(slistnumber), DI149CounterIn)._tailIndex = 0
                                 End If
                             End If
@@ -855,10 +856,10 @@ Namespace Devices
                             ' 0..16383 range matches the frequency slope of Maximum / 16384.
                             _DataBuffer(position) = CShort(((daqStreamByte(dataindex + 1) And 254) << 6) Or (daqStreamByte(dataindex) >> 1) And 127)
                             CType(_Channels(slistnumber), DI149FrequencyIn)._channelBuffer(position \ _channelsEnabled) = _DataBuffer(position)
-                            CType(_Channels(slistnumber), DI149FrequencyIn)._headIndex = (position \ _channelsEnabled) + 1
+                            CType(_Channels(slistnumber), DI149FrequencyIn)._headIndex = ((position \ _channelsEnabled) + 1) Mod 1000000
                             If CType(_Channels(slistnumber), DI149FrequencyIn)._tailIndex = CType(_Channels(slistnumber), DI149FrequencyIn)._headIndex Then
                                 CType(_Channels(slistnumber), DI149FrequencyIn)._tailIndex += 1
-                                If CType(_Channels(slistnumber), DI149FrequencyIn)._tailIndex >= _DataBuffer.Length Then
+                                If CType(_Channels(slistnumber), DI149FrequencyIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(slistnumber), DI149FrequencyIn)._tailIndex = 0
                                 End If
                             End If

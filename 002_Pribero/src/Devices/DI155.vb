@@ -19,6 +19,7 @@ Namespace Devices
             MyBase.New()
             'Comment following line once implemented
             _Connection = New UsbConnection(GetType(DI155))
+            AddHandler _Connection.NewData, AddressOf OnNewData
             _scanList = New List(Of IChannel)
             Array.Clear(_Channels, 0, _Channels.Count)
 
@@ -827,7 +828,7 @@ Namespace Devices
                                     ' ahead. The oldest unread value is overwritten instead of the
                                     ' write being refused.
                                     DirectCast(_Channels(channelIndex), DI155AnalogVoltageIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelIndex), DI155AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                    If DirectCast(_Channels(channelIndex), DI155AnalogVoltageIn)._tailIndex >= 1000000 Then
                                         DirectCast(_Channels(channelIndex), DI155AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
@@ -855,11 +856,11 @@ Namespace Devices
                                 ' The sample above is bits 1 to 4 of the second byte kept in place
                                 ' (mask 30), plus bit 7 of the first byte moved to bit 0, giving 0
                                 ' to 31. Example: bytes 0x80 then 0x06 give 6 Or 1 = 7.
-                                DirectCast(_Channels(channelIndex), DI155DigitalIn)._headIndex = (localHead \ _channelsEnabled) + 1
+                                DirectCast(_Channels(channelIndex), DI155DigitalIn)._headIndex = ((localHead \ _channelsEnabled) + 1) Mod 1000000
                                 'Kind of sloppy way to control available buffer space
                                 If DirectCast(_Channels(channelIndex), DI155DigitalIn)._tailIndex = DirectCast(_Channels(channelIndex), DI155DigitalIn)._headIndex Then
                                     DirectCast(_Channels(channelIndex), DI155DigitalIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelIndex), DI155DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                    If DirectCast(_Channels(channelIndex), DI155DigitalIn)._tailIndex >= 1000000 Then
                                         DirectCast(_Channels(channelIndex), DI155DigitalIn)._tailIndex = 0
                                     End If
                                 End If
@@ -886,11 +887,11 @@ Namespace Devices
                                 ' unsigned, from 0 to 16383. Because And binds tighter than Or,
                                 ' the low part is (first byte >> 1) And 127. Example: bytes 0xFE
                                 ' and 0xFE give 16256 Or 127 = 16383.
-                                DirectCast(_Channels(channelIndex), DI155CounterIn)._headIndex = (localHead \ _channelsEnabled) + 1
+                                DirectCast(_Channels(channelIndex), DI155CounterIn)._headIndex = ((localHead \ _channelsEnabled) + 1) Mod 1000000
                                 'Kind of sloppy way to control available buffer space
                                 If DirectCast(_Channels(channelIndex), DI155CounterIn)._tailIndex = DirectCast(_Channels(channelIndex), DI155CounterIn)._headIndex Then
                                     DirectCast(_Channels(channelIndex), DI155CounterIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelIndex), DI155CounterIn)._tailIndex >= _DataBuffer.Length Then
+                                    If DirectCast(_Channels(channelIndex), DI155CounterIn)._tailIndex >= 1000000 Then
                                         DirectCast(_Channels(channelIndex), DI155CounterIn)._tailIndex = 0
                                     End If
                                 End If
@@ -917,11 +918,11 @@ Namespace Devices
                                 ' This is decoded the same way as the counter branch.
                                 ' CalculateCalConstants scales the code by InputRange.Maximum /
                                 ' 16384.
-                                DirectCast(_Channels(channelIndex), DI155FrequencyIn)._headIndex = (localHead \ _channelsEnabled) + 1
+                                DirectCast(_Channels(channelIndex), DI155FrequencyIn)._headIndex = ((localHead \ _channelsEnabled) + 1) Mod 1000000
                                 'Kind of sloppy way to control available buffer space
                                 If DirectCast(_Channels(channelIndex), DI155FrequencyIn)._tailIndex = DirectCast(_Channels(channelIndex), DI155FrequencyIn)._headIndex Then
                                     DirectCast(_Channels(channelIndex), DI155FrequencyIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelIndex), DI155FrequencyIn)._tailIndex >= _DataBuffer.Length Then
+                                    If DirectCast(_Channels(channelIndex), DI155FrequencyIn)._tailIndex >= 1000000 Then
                                         DirectCast(_Channels(channelIndex), DI155FrequencyIn)._tailIndex = 0
                                     End If
                                 End If

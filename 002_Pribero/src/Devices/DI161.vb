@@ -20,6 +20,7 @@ Namespace Devices
 ''' _channelsEnabled * 1,000,000 words and one 1,000,000-entry ring per channel.
 ''' </summary>
 Public Class DI161
+    Inherits DI710Family
     Implements IDevice
 
 #Region "Constants"
@@ -32,12 +33,6 @@ Public Class DI161
 
     Private _Channels As List(Of IChannel)                      ' Collection of channel objects
 
-    ''' <summary>
-    ''' Holds the requested rate until Start, where DeriveSampleRate replaces it with the rate the
-    ''' dividers achieve.
-    ''' </summary>
-    Friend _SampleRate As Double                                ' Data sampling frequency
-
     Private _Description As String                              ' Device description
 
     Public WithEvents _Connection As IConnection = Nothing      ' Shared reference to device connection
@@ -47,14 +42,6 @@ Public Class DI161
     ''' word's position modulo _channelsEnabled to an entry here.
     ''' </summary>
     Private _scanList As List(Of IChannel)                      ' the internal scan list: holds a reference to channels in scan order
-
-    Friend _BaseClockFrequency As Double                        ' Base rate of A/D clock
-
-    ''' <summary>
-    ''' Entry 0 scales the scan period as (value + 1), and entry 1 is added to the slots per scan.
-    ''' The constructor leaves them at 144 and 0.
-    ''' </summary>
-    Friend _ClockDivider As List(Of Double)                     ' Rate divider values for hw collection (2 elements)
 
     Private _Running As Boolean                                 ' Running status: True = acquiring data FROM hardware REGARDLESS of whether it is stored or not
 
@@ -68,33 +55,13 @@ Public Class DI161
     ''' </summary>
     Friend _headIndex As Integer = 0                            ' index at which next scan will be stored
 
-    Friend _interleavedTailIndex As Integer = 0                 ' index at which next interleaved scan will be taken from
-
     Private _DataBuffer As Int16()                              ' buffer that holds incoming data from the device
 
-    ''' <summary>
-    ''' Divides the byte and word counts in ProcessBinaryData, so it must be current before Start;
-    ''' the ChannelsEnabled property recounts it.
-    ''' </summary>
-    Friend _channelsEnabled As Integer = 0                      ' the number of currently enabled channels
-
     Friend _currentWrapCount As Integer = 0                     ' the number of times the head index has wrapped around the data buffer
-
-    Friend _previousWrapCount As Integer = 0                    ' the wrap count at which the next group of scans will be taken from
 
     Private _asciData As String = ""                            ' Buffer to collect ascii data
 
     Private _avaialableScans As Integer = 0                     ' the total scans available across all enabled channels 
-
-    ''' <summary>
-    ''' Added to the slots per scan in both divider formulas.
-    ''' </summary>
-    Friend _StorageEnabled As Integer = 0                       ' the storage enabled flag. If true, the scan counter to be used will be different.
-
-    ''' <summary>
-    ''' Set only by GetSerialNumber1. When True, the divider search starts at 0 instead of 13.
-    ''' </summary>
-    Friend _PGHFlag As Boolean = False                          ' used to indicate that the clock counters are being used to generate pulses for something else
 
     ''' <summary>
     ''' Indexed by a channel's _GainIndex, so gain indexes must be 0 to 3. Scales each decoded
@@ -296,8 +263,11 @@ Public Class DI161
                     End If
                 Else
                     If found Then
+                        ' A mismatch restarts the match, and this byte may begin it.
                         found = False
                         compareByte = signature(0)
+                        sigCount = 0
+                        inCount -= 1
                     End If
                 End If
             Next
@@ -327,14 +297,14 @@ Public Class DI161
         ' Stores the rate the dividers actually produce in _SampleRate and returns it, or -1 when
         ' it is not positive or an exception occurs. The result of DeriveClockDividers is not
         ' checked, so on its failure the previous dividers are used. Example: 15 and 8 with one
-        ' channel and no storage give 14400 * 1 / (16 * 9) = 100.
+        ' channel and no storage give 14400 / (16 * 9) = 100, the rate the next Start asks for.
         Try
             Call DeriveClockDividers(_DesiredSampleRate)
 
             '======================================================================================
             ' Derive the _SampleRate
             '=======================================================================================
-            _SampleRate = _BaseClockFrequency * _channelsEnabled / ((_ClockDivider.Item(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider.Item(1)))
+            _SampleRate = _BaseClockFrequency / ((_ClockDivider.Item(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider.Item(1)))
 
             If _SampleRate > 0 Then
                 Return _SampleRate
@@ -967,7 +937,7 @@ Public Class DI161
                             channel._HeadIndex = temporaryBuffer
                             If channel._TailIndex = channel._HeadIndex Then
                                 channel._TailIndex += 1
-                                If channel._TailIndex >= _DataBuffer.Count Then
+                                If channel._TailIndex >= channel._ChannelBuffer.Length Then
                                     channel._TailIndex = 0
 
                                 End If
@@ -1018,7 +988,7 @@ Public Class DI161
                             channel._HeadIndex = temporaryBuffer
                             If channel._TailIndex = channel._HeadIndex Then
                                 channel._TailIndex += 1
-                                If channel._TailIndex >= _DataBuffer.Count Then
+                                If channel._TailIndex >= channel._ChannelBuffer.Length Then
                                     channel._TailIndex = 0
                                 End If
                             End If
@@ -1245,9 +1215,7 @@ Public Class DI161
                         highestResidueCFC1 = CFC0COUNTER
                     End If
 
-                    ' An exact match leaves the loop with CFC0COUNTER and CFC1COUNTER at the
-                    ' matching pair, which are the values stored below: 15 and 8 in the example
-                    ' above.
+                    ' An exact match ends the search: 15 and 8 in the example above.
                     If highestResidue = 0 Then
                         'We are done; no need to proceed thrugh the loop
                         Exit For
@@ -1283,8 +1251,8 @@ Public Class DI161
             End If
 
 
-            _ClockDivider(0) = CFC0COUNTER
-            _ClockDivider(1) = CFC1COUNTER
+            _ClockDivider(0) = highestResidueCFC1
+            _ClockDivider(1) = higestResidueCFC0
 
 
             Return 0
@@ -1486,7 +1454,7 @@ Public Class DI161
 
     Public Event NewData As NewDataEventHandler Implements IDevice.NewData
     Public Event Gap As GapEventHandler Implements IDevice.Gap
-    Public ReadOnly Property ChannelsEnabled As Integer
+    Public Overrides ReadOnly Property ChannelsEnabled As Integer
         Get
             Me._channelsEnabled = 0
             ' Recounts channels 0 through 16 and stores the result in _channelsEnabled. _Channels
@@ -1566,10 +1534,10 @@ Public Class DI161
 
             ResetChannels()
 
-            ' Uses _channelsEnabled as it stands before SetUpScanList stores the new count below,
-            ' and the "C" command sends that same value, so read ChannelsEnabled first to bring it
-            ' up to date. This call also replaces _SampleRate with the achievable rate that
-            ' SetCounterOnDevice1 receives.
+            ' The enabled channels are counted first: the dividers are derived for them and the
+            ' "C" command sends the count. This call also replaces _SampleRate with the achievable
+            ' rate that SetCounterOnDevice1 receives.
+            _channelsEnabled = ChannelsEnabled
             Dim actualSampleRate As Double = DeriveSampleRate(_SampleRate)
             '======================================================================================
             ' Make the connection if not connected.
@@ -1732,8 +1700,8 @@ Public Class DI161
 #Region "Public methods"
     ''' <summary>
     ''' Several fields are set twice, and the later values stand: base clock 14400, rate 100,
-    ''' dividers 144 and 0, calibration constants 32768. _Channels starts empty and ch0 to ch16 are
-    ''' not assigned here. Example: these dividers with one channel and no storage give 14400 / (145
+    ''' dividers 144 and 0, calibration constants 32768. ch0 to ch16 are DI-710 channels, as on a
+    ''' DI-710. Example: these dividers with one channel and no storage give 14400 / (145
     ''' * 1) ≈ 99.31.
     ''' </summary>
     Public Sub New()
@@ -1755,6 +1723,25 @@ Public Class DI161
 
 
             _Channels = New List(Of IChannel)
+            ' Channels 0-15 are analog and 16 is digital, each numbered by its index in _Channels.
+            ch0 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 0}
+            ch1 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 1}
+            ch2 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 2}
+            ch3 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 3}
+            ch4 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 4}
+            ch5 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 5}
+            ch6 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 6}
+            ch7 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 7}
+            ch8 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 8}
+            ch9 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 9}
+            ch10 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 10}
+            ch11 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 11}
+            ch12 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 12}
+            ch13 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 13}
+            ch14 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 14}
+            ch15 = New DI710AnalogVoltageIn(Me) With {._ChannelNumber = 15}
+            ch16 = New DI710Digital(Me) With {._ChannelNumber = 16}
+            _Channels.AddRange(New IChannel() {ch0, ch1, ch2, ch3, ch4, ch5, ch6, ch7, ch8, ch9, ch10, ch11, ch12, ch13, ch14, ch15, ch16})
 
             _CalConstant(0) = 32768
             _CalConstant(1) = 32768

@@ -4,22 +4,47 @@ Imports Pribero.Connections
 Imports Pribero.Channels
 
 Namespace Devices
-    Public Class DI710
-        Implements IDevice
-
-#Region "Class Member Declarations"
-        Friend Const ModelName As String = "DI-710"
-        Private _Channels As List(Of IChannel)
+    ''' <summary>
+    ''' The device state that the DI-710 channel classes read and set. The DI-710 and the DI-161,
+    ''' whose channels are DI-710 channels, both derive from it.
+    ''' </summary>
+    Public MustInherit Class DI710Family
+        ''' <summary>
+        ''' The scan rate the next Start derives the dividers from; Start replaces it with the rate
+        ''' they give.
+        ''' </summary>
         Friend _SampleRate As Double
-        Private _Description As String
-        Public WithEvents _Connection As Pribero.Connections.IConnection = Nothing
-        Private _scanList As List(Of IChannel)
         Friend _BaseClockFrequency As Double
         ''' <summary>
         ''' Index 0 holds the sample divider and index 1 the burst divider. Both are set by
         ''' DeriveClockDividers.
         ''' </summary>
         Friend _ClockDivider As List(Of Double)
+        ' _tailIndex provide the index to where data should come when it is requested
+        Friend _interleavedTailIndex As Integer = 0
+        ' _channelsEnabled count of all channels enabled and sampling
+        Friend _channelsEnabled As Integer = 0
+        ' The ring wrap count of the interleaved tail, set with it by a channel's GetData.
+        Friend _previousWrapCount As Integer = 0
+        Friend _StorageEnabled As Integer = 0
+        ''' <summary>
+        ''' When True, the divider search starts at 0 instead of 13.
+        ''' </summary>
+        Friend _PGHFlag As Boolean = False
+
+        Public MustOverride ReadOnly Property ChannelsEnabled As Integer
+    End Class
+
+    Public Class DI710
+        Inherits DI710Family
+        Implements IDevice
+
+#Region "Class Member Declarations"
+        Friend Const ModelName As String = "DI-710"
+        Private _Channels As List(Of IChannel)
+        Private _Description As String
+        Public WithEvents _Connection As Pribero.Connections.IConnection = Nothing
+        Private _scanList As List(Of IChannel)
         Private _Running As Boolean
         ' _acquiring indicates that acquisition has been requested. It only takes effect when base disovers it.
         Private _acquiring As Boolean
@@ -27,20 +52,13 @@ Namespace Devices
 
         ' _headIndex provides the index to new data entering the ring buffer
         Friend _headIndex As Integer = 0
-        ' _tailIndex provide the index to where data should come when it is requested
-        Friend _interleavedTailIndex As Integer = 0
         ' _dataBuffer is the common ring buffer for all the channels. 
         Private _DataBuffer As Short()
-        ' _channelsEnabled count of all channels enabled and sampling
-        Friend _channelsEnabled As Integer = 0
-        ' The next two variables are used to track ring buffer wrap for each channel.
+        ' The ring wrap count of the head; _previousWrapCount is the tail's.
         Friend _currentWrapCount As Integer = 0
-        Friend _previousWrapCount As Integer = 0
         Private _asciData As String = ""
         ' _avaialbleScans is a count of interleaved non-overridden scans in the ring buffer
         Private _avaialableScans As Integer = 0
-        Friend _StorageEnabled As Integer = 0
-        Friend _PGHFlag As Boolean = False
         ''' <summary>
         ''' Indexed by channel gain index.
         ''' </summary>
@@ -289,7 +307,7 @@ Namespace Devices
             End Set
         End Property
 
-        Public ReadOnly Property ChannelsEnabled As Integer
+        Public Overrides ReadOnly Property ChannelsEnabled As Integer
             Get
                 Dim ch As Integer
                 _channelsEnabled = 0
@@ -333,10 +351,10 @@ Namespace Devices
             End Try
         End Function
         ''' <summary>
-        ''' The steps must stay in this order. The rate is derived with the _channelsEnabled left by
-        ''' the previous Start or by the last ChannelsEnabled read. The scan list must be in place
-        ''' before the ring buffer is sized from _channelsEnabled. _acquiring is set last, so
-        ''' OnNewData ignores every byte that arrives during setup.
+        ''' The steps must stay in this order. The enabled channels are counted before the rate is
+        ''' derived and the "C" count is sent. The scan list must be in place before the ring
+        ''' buffer is sized from _channelsEnabled. _acquiring is set last, so OnNewData ignores
+        ''' every byte that arrives during setup.
         ''' </summary>
         Public Function Start() As StartResultCode Implements IDevice.Start
             Dim SetupResults As Integer
@@ -369,6 +387,7 @@ Namespace Devices
                 ResetChannels()
 
                 ' set the sample rate for the scan list
+                _channelsEnabled = ChannelsEnabled
                 derivedSampleRate = DeriveSampleRate(_SampleRate)  ' passes in _channelsEnabled and _StorageEnabled
 
                 ' open the device
@@ -640,8 +659,11 @@ Namespace Devices
                         j = signature(i)
                     Else
                         If buildString Then
+                            ' A mismatch restarts the match, and this byte may begin it.
                             buildString = False
                             j = signature(0)
+                            i = 0
+                            k -= 1
                         End If
                     End If
                 Next
@@ -661,10 +683,10 @@ Namespace Devices
         Private Function DeriveSampleRate(ByVal _DesiredSampleRate As Double) As Double
             Try
                 DeriveClockDividers(_DesiredSampleRate)
-                ' The result is the scan rate multiplied by _channelsEnabled, and it replaces
-                ' _SampleRate. Example: dividers 15 and 8 with 1 channel give 14400 * 1 / (16 * 9)
-                ' = 100.
-                _SampleRate = (_BaseClockFrequency * _channelsEnabled) / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
+                ' The result is the scan rate the dividers give, and it replaces _SampleRate, the
+                ' rate the next Start asks for. Example: dividers 15 and 8 with 1 channel give
+                ' 14400 / (16 * 9) = 100.
+                _SampleRate = _BaseClockFrequency / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
 
                 If _SampleRate > 0 Then
                     Return _SampleRate
@@ -868,8 +890,8 @@ Namespace Devices
                 ' next command sets the number of channels in the scan list to the number enabled
 
                 ret = ChrW(0) & "C" & _channelsEnabled.ToString("X2")
-                ' The count sent is the value _channelsEnabled holds before Start assigns this
-                ' method's result. Example: 3 gives "C03".
+                ' Start has counted the enabled channels into _channelsEnabled. Example: 3 gives
+                ' "C03".
                 CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(ret), 0, Len(ret))
                 sw.Restart()
                 Do While (CType(_Connection, IConnectionIO).Available < 3) And (sw.ElapsedMilliseconds < 10000)
@@ -1198,7 +1220,7 @@ Namespace Devices
                                     ' the head overrunning it.
                                     If ._TailIndex = ._HeadIndex Then
                                         ._TailIndex += 1
-                                        If ._TailIndex >= _DataBuffer.Length Then
+                                        If ._TailIndex >= ._ChannelBuffer.Length Then
                                             ._TailIndex = 0
                                         End If
                                     End If
@@ -1243,7 +1265,7 @@ Namespace Devices
                                     ._HeadIndex = channelByteCount
                                     If ._TailIndex = ._HeadIndex Then
                                         ._TailIndex += 1
-                                        If CType(_Channels(chan), DI710Digital)._TailIndex >= _DataBuffer.Length Then
+                                        If CType(_Channels(chan), DI710Digital)._TailIndex >= ._ChannelBuffer.Length Then
                                             CType(_Channels(chan), DI710Digital)._TailIndex = 0
                                         End If
                                     End If

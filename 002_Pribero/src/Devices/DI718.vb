@@ -303,6 +303,7 @@ Public Class DI718
             _asciData = ""
             Me.ResetChannels()
             Dim expectedSampleRate As Double
+            _channelsEnabled = ChannelsEnabled
             expectedSampleRate = DeriveSampleRate(_SampleRate)
             If _Connection.IsConnected = False Then
                 _Connection.Connect()
@@ -549,8 +550,11 @@ Public Class DI718
                     charFind = signature(index)
                 Else
                     If signatureFound Then
+                        ' A mismatch restarts the match, and this byte may begin it.
                         signatureFound = False
                         charFind = signature(0)
+                        index = 0
+                        ctr -= 1
                     End If
                 End If
             Next
@@ -575,7 +579,7 @@ Public Class DI718
         Dim _CalculatedSampleRate As Double
         Try
             Dim ret As Integer = DeriveClockDividers(_DesiredSampleRate)
-            _SampleRate = _BaseClockFrequency * _channelsEnabled / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
+            _SampleRate = _BaseClockFrequency / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
             If _SampleRate > 0 Then
                 Return _SampleRate
             Else
@@ -935,7 +939,7 @@ Public Class DI718
 
                             If channel._TailIndex = channel._HeadIndex Then
                                 channel._TailIndex += 1
-                                If channel._TailIndex >= _DataBuffer.Length Then
+                                If channel._TailIndex >= channel._ChannelBuffer.Length Then
                                     channel._TailIndex = 0
                                 End If
                             End If
@@ -979,7 +983,7 @@ Public Class DI718
 
                             If channel._TailIndex = channel._HeadIndex Then
                                 channel._TailIndex += 1
-                                If channel._TailIndex >= _DataBuffer.Length Then
+                                If channel._TailIndex >= channel._ChannelBuffer.Length Then
                                     channel._TailIndex = 0
                                 End If
                             End If

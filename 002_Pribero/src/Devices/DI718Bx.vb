@@ -335,7 +335,6 @@ Public Class DI718Bx
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                _previousWrapCount = _currentWrapCount
                             End If
                         End If
 
@@ -460,6 +459,7 @@ Public Class DI718Bx
             _previousWrapCount = 0
             _asciData = ""
             ResetChannels()
+            _channelsEnabled = ChannelsEnabled
             interScanDelay = DeriveSampleRate(_SampleRate)
 
             If (_Connection.IsConnected = False) Then
@@ -743,8 +743,11 @@ Public Class DI718Bx
                     End If
                     'establish the signature
                 ElseIf signatureFound = True Then
+                    ' A mismatch restarts the match, and this byte may begin it.
                     signatureFound = False
                     signatureElement = signature(0)
+                    signatureIndex = 0
+                    ix -= 1
                 End If
 
             Next
@@ -769,14 +772,15 @@ Public Class DI718Bx
     End Function
 
     ''' <summary>
-    ''' Turns the dividers back into the rate they produce. Example: base 14400, 1 channel, no
-    ''' storage and dividers 0 and 143 give 14400 * 1 / (1 * 144) = 100.
+    ''' Turns the dividers back into the rate they produce, which the next Start asks for.
+    ''' Example: base 14400, 1 channel, no storage and dividers 0 and 143 give 14400 / (1 * 144)
+    ''' = 100.
     ''' </summary>
     Private Function DeriveSampleRate(ByVal _DesiredSampleRate As Double) As Double
         Try
 
             DeriveClockDividers(_DesiredSampleRate)
-            _SampleRate = (_BaseClockFrequency * _channelsEnabled) / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
+            _SampleRate = _BaseClockFrequency / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
             If _SampleRate > 0 Then
                 Return _SampleRate
             Else
@@ -1342,7 +1346,7 @@ Public Class DI718Bx
                             ' the ring is not treated as empty.
                             If myChannelDataBuffer._TailIndex = myChannelDataBuffer._HeadIndex Then
                                 myChannelDataBuffer._TailIndex += 1
-                                If myChannelDataBuffer._TailIndex >= _DataBuffer.Length Then
+                                If myChannelDataBuffer._TailIndex >= myChannelDataBuffer._ChannelBuffer.Length Then
                                     myChannelDataBuffer._TailIndex = 0
                                 End If
 
@@ -1391,7 +1395,7 @@ Public Class DI718Bx
                             digChannelDataBuffer._HeadIndex = channelHeadIndex
                             If digChannelDataBuffer._TailIndex = digChannelDataBuffer._HeadIndex Then
                                 digChannelDataBuffer._TailIndex += 1
-                                If (digChannelDataBuffer._TailIndex >= _DataBuffer.Length) Then
+                                If (digChannelDataBuffer._TailIndex >= digChannelDataBuffer._ChannelBuffer.Length) Then
                                     digChannelDataBuffer._TailIndex = 0
                                 End If
 
@@ -1578,8 +1582,6 @@ Public Class DI718Bx
                         modeTwoDivider = modeSelection
                     End If
 
-                    ' Exit For leaves modeSelection at the matching k, and that value is written
-                    ' to _ClockDivider(0) below.
                     If minError = 0 Then
                         Exit For 'Ideal divisors found, exit
                     End If
@@ -1613,8 +1615,8 @@ Public Class DI718Bx
 
             End If
 
-            _ClockDivider(0) = modeSelection 'return the clockDivider and the burstDivider
-            _ClockDivider(1) = modeOneDivider
+            _ClockDivider(0) = modeTwoDivider 'return the clockDivider and the burstDivider
+            _ClockDivider(1) = modeZeroDivider
             Return 0
 
         Catch ex As Exception

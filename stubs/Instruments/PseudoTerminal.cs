@@ -13,7 +13,7 @@ namespace Pribero.StandIn
         [DllImport("libc.so.6", SetLastError = true)] private static extern int posix_openpt(int flags);
         [DllImport("libc.so.6", SetLastError = true)] private static extern int grantpt(int fd);
         [DllImport("libc.so.6", SetLastError = true)] private static extern int unlockpt(int fd);
-        [DllImport("libc.so.6")] private static extern IntPtr ptsname(int fd);
+        [DllImport("libc.so.6")] private static extern int ptsname_r(int fd, byte[] name, IntPtr length);
         [DllImport("libc.so.6", SetLastError = true)] private static extern int open(string path, int flags);
         [DllImport("libc.so.6")] private static extern int close(int fd);
         [DllImport("libc.so.6", SetLastError = true)] private static extern IntPtr read(int fd, byte[] buffer, IntPtr count);
@@ -27,7 +27,10 @@ namespace Pribero.StandIn
             master = posix_openpt(O_RDWR | O_NOCTTY);
             if (master < 0 || grantpt(master) != 0 || unlockpt(master) != 0)
                 throw new InvalidOperationException("no pseudo-terminal: errno " + Marshal.GetLastWin32Error());
-            Path = Marshal.PtrToStringAnsi(ptsname(master));
+            // ptsname_r, not ptsname, whose one static buffer two terminals opened at once would share.
+            var name = new byte[256];
+            ptsname_r(master, name, (IntPtr)name.Length);
+            Path = System.Text.Encoding.ASCII.GetString(name, 0, Array.IndexOf(name, (byte)0));
             // The instrument keeps the slave open itself, so that the master never reads EOF while
             // the library's port is closed, and sets it raw until the library's port sets its own mode.
             slave = open(Path, O_RDWR | O_NOCTTY);

@@ -682,15 +682,13 @@ Namespace Channels
             _Number = 0
             _AcquisitionMethod = OversamplingMethod.LastPoint
             _OverSamplingFactor = 1
-            ' These bounds stay in place after construction, because the InputRange setter ignores
-            ' its value.
             _InputRange.Minimum = -200
             _InputRange.Maximum = 1200
             _DataRange.Minimum = -32768
             _DataRange.Maximum = 32768
             _gainIndex = 0
             _TCType = TCType.K
-            ' The list order here does not follow the gain codes, and it has no entry for type B.
+            ' The list order here does not follow the gain codes, and R and S share one entry.
             ' Gain codes come only from the TCType switch in GetIputRange.
             Dim typeE, typeN, typeR, typeS As Range(Of Double)
             Dim typeK_V As New Range(Of Double)
@@ -721,9 +719,8 @@ Namespace Channels
             typeS.Maximum = 1300
             typeS.Minimum = -200
             _inputRangeList.Add(typeS)
-            ' The setter is empty, so Type is not run here. _gainIndex stays 0 and _slope stays 0
-            ' until Type is assigned.
-            InputRange = typeK_V
+            ' The default type goes through Type, which sets the range, gain code and slope.
+            Type = TCType.K
         End Sub
 
         Public ReadOnly Property Available() As Integer Implements Pribero.Channels.IIn.Available
@@ -879,7 +876,7 @@ Namespace Channels
                 _TCType = Value
                 _InputRange = GetIputRange(Value)
                 ' Degrees per count over the positive half of the data range, with no offset. For
-                ' type K this is 1200/32768, about 0.0366.
+                ' type K this is 1372/32768, about 0.0419.
                 _slope = _InputRange.Maximum / 32768
                 _offset = 0
             End Set
@@ -924,17 +921,17 @@ Namespace Channels
         End Function
 
         ''' <summary>
-        ''' Maps each TCType to its range and gain code. The codes are E 0, N 1, K 2, J 3, S 4, R 5,
-        ''' B 6 and T 7.
+        ''' Maps each TCType to its standard range and gain code. The codes are B 0, E 1, J 2, K 3,
+        ''' N 4, R 5, S 6 and T 7.
         ''' </summary>
         Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
             Dim range_V As New Range(Of Double)
             Select Case value
-                Case TCType.K
+                Case TCType.J
                     range_V.Maximum = 1200
                     range_V.Minimum = -210
                     _gainIndex = 2
-                Case TCType.J
+                Case TCType.K
                     range_V.Maximum = 1372
                     range_V.Minimum = -200
                     _gainIndex = 3
@@ -942,7 +939,7 @@ Namespace Channels
                     range_V.Maximum = 400
                     range_V.Minimum = -200
                     _gainIndex = 7
-                Case TCType.E
+                Case TCType.B
                     range_V.Maximum = 1820
                     range_V.Minimum = 250
                     _gainIndex = 0
@@ -950,15 +947,15 @@ Namespace Channels
                     range_V.Maximum = 1768
                     range_V.Minimum = -50
                     _gainIndex = 5
-                Case TCType.N
+                Case TCType.E
                     range_V.Maximum = 1000
                     range_V.Minimum = -200
                     _gainIndex = 1
-                Case TCType.S
+                Case TCType.N
                     range_V.Maximum = 1300
                     range_V.Minimum = -200
                     _gainIndex = 4
-                Case TCType.B
+                Case TCType.S
                     range_V.Maximum = 1768
                     range_V.Minimum = -50
                     _gainIndex = 6

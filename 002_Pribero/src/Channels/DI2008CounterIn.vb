@@ -79,10 +79,10 @@ Namespace Channels
         Public Sub Reset() Implements ICounter.Reset
             If _Device.Connection.IsConnected Then
                 Dim command As String = "R1" & vbCr
-                ' ASCII gives one byte per character, so Len(command) is also the byte count. The
-                ' cast requires _Device to be a DI155 at run time. When not connected,
-                ' NotImplementedException is thrown.
-                CType(_Device, DI155)._Connection.Write(Encoding.ASCII.GetBytes(command), 0, Len(command))
+                ' ASCII gives one byte per character, so Len(command) is also the byte count. It goes
+                ' through the device's own connection. When not connected, NotImplementedException
+                ' is thrown.
+                CType(_Device.Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(command), 0, Len(command))
             Else
                 Throw New NotImplementedException
             End If

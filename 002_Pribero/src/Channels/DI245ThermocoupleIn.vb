@@ -90,7 +90,7 @@ Namespace Channels
             Ebar3Range.Minimum = -200
             Me._inputRangeList.Add(Ebar3Range)
 
-            Me.InputRange = JRange
+            Me.Type = TCType.J
         End Sub
 
         ReadOnly Property Available() As Integer Implements Channels.IIn.Available

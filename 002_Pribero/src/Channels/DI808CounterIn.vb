@@ -132,7 +132,7 @@ Namespace Channels
             If _Device.Connection.IsConnected Then
                 Dim command1 As String = "R1" + vbCr
                 ' ASCII uses one byte per character, so Len gives the byte count.
-                CType(_Device, DI155)._Connection.Write(System.Text.Encoding.ASCII.GetBytes(command1), 0, Len(command1))
+                CType(_Device.Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command1), 0, Len(command1))
             Else
                 Throw New NotImplementedException
             End If

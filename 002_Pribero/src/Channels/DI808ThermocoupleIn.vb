@@ -50,12 +50,10 @@ Public Class DI808ThermocoupleIn
         _DataRange.Minimum = -32768
         _DataRange.Maximum = 32768
         _gainIndex = 0
-        ' This assigns the field rather than going through Type, so _gainIndex, _slope and _offset
-        ' stay 0 until Type is set.
         _TCType = TCType.K
 
-        ' These are the same ranges, in the same order, as GetIputRange's cases N, S, B, R, J, E,
-        ' K. T reuses J's range and so has no entry of its own.
+        ' These are the same ranges, in the same order, as GetIputRange's cases J, K, T, B, R, E,
+        ' N. S reuses R's range and so has no entry of its own.
         Dim inputrangenumberone As New Range(Of Double)
         inputrangenumberone.Maximum = 1200
         inputrangenumberone.Minimum = -210
@@ -94,8 +92,8 @@ Public Class DI808ThermocoupleIn
 
 
 
-        ' The InputRange setter discards its value, so _InputRange stays at -200..1200.
-        InputRange = inputrangenumberone
+        ' The default type goes through Type, which sets the range, gain index and slope.
+        Type = TCType.K
     End Sub
     Public ReadOnly Property Available() As Integer Implements IIn.Available
         Get
@@ -252,7 +250,7 @@ Public Class DI808ThermocoupleIn
             ' type in place while the range, slope and gain index keep their old values.
             _TCType = value
             _InputRange = GetIputRange(value)
-            ' A count of 32768 maps to the range Maximum; for K, 1300/32768 ≈ 0.0397 per count.
+            ' A count of 32768 maps to the range Maximum; for K, 1372/32768 ≈ 0.0419 per count.
             ' The offset is 0 whatever the range's Minimum.
             _slope = (CDbl(_InputRange.Maximum)) / 32768
             _offset = 0
@@ -296,28 +294,28 @@ Public Class DI808ThermocoupleIn
 
     ''' <summary>
     ''' A fixed table per type that also sets _gainIndex as a side effect. Any type not listed
-    ''' throws NotSupportedException. J and T share the 1768/-50 range but get gain indices 5 and 6.
+    ''' throws NotSupportedException. R and S share the 1768/-50 range but get gain indices 5 and 6.
     ''' </summary>
     Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
         Dim returnRange As New Range(Of Double)
         Select Case value
-            Case TCType.N
+            Case TCType.J
                 returnRange.Maximum = 1200
                 returnRange.Minimum = -210
                 _gainIndex = 2
-            Case TCType.S
+            Case TCType.K
                 returnRange.Maximum = 1372
                 returnRange.Minimum = -200
                 _gainIndex = 3
-            Case TCType.B
+            Case TCType.T
                 returnRange.Maximum = 400
                 returnRange.Minimum = -200
                 _gainIndex = 7
-            Case TCType.R
+            Case TCType.B
                 returnRange.Maximum = 1820
                 returnRange.Minimum = 250
                 _gainIndex = 0
-            Case TCType.J
+            Case TCType.R
                 returnRange.Maximum = 1768
                 returnRange.Minimum = -50
                 _gainIndex = 5
@@ -325,11 +323,11 @@ Public Class DI808ThermocoupleIn
                 returnRange.Maximum = 1000
                 returnRange.Minimum = -200
                 _gainIndex = 1
-            Case TCType.K
+            Case TCType.N
                 returnRange.Maximum = 1300
                 returnRange.Minimum = -200
                 _gainIndex = 4
-            Case TCType.T
+            Case TCType.S
                 returnRange.Maximum = 1768
                 returnRange.Minimum = -50
                 _gainIndex = 6

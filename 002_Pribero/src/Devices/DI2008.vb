@@ -286,6 +286,7 @@ Public Class DI2008
                 Case 7 : ch7 = New DI2008ThermocoupleIn(Me)
                     CType(ch7, DI2008ThermocoupleIn)._Number = 7
                     _Channels(7) = ch7
+                Case Else : Return False
             End Select
         ElseIf (newType Is GetType(DI2008DigitalIn)) Then
             Select Case number - 8
@@ -301,6 +302,7 @@ Public Class DI2008
                 Case 3 : ch11 = New DI2008DigitalIn(Me)
                     CType(ch11, DI2008DigitalIn)._Number = 11
                     _Channels(11) = ch11
+                Case Else : Return False
             End Select
         ElseIf newType Is GetType(DI2008CounterIn) Then
             Select Case number - 8
@@ -316,6 +318,7 @@ Public Class DI2008
                 Case 3 : ch11 = New DI2008CounterIn(Me)
                     CType(ch11, DI2008CounterIn)._Number = 11
                     _Channels(11) = ch11
+                Case Else : Return False
             End Select
         Else : Return False
         End If
@@ -492,6 +495,7 @@ Public Class DI2008
             Dim b As Integer = 0
             Dim queueList As New List(Of Queue(Of Int16))
             Dim channel As IIn
+            Dim tailBefore As Integer = _interleavedTailIndex
 
             Dim tempBuffer() As Int16
             'select all enabled channels and transfer the data
@@ -523,6 +527,11 @@ Public Class DI2008
                     index += 1
                 Next
             Next
+            ' The channels' GetData have moved _interleavedTailIndex. As for their own rings, the
+            ' reader is on the writer's lap again once it reaches or passes the ring end.
+            SyncLock Me
+                If tailBefore + scans * _channelsEnabled >= _DataBuffer.Length Or _previousWrapCount + 1 < _currentWrapCount Then _previousWrapCount = _currentWrapCount
+            End SyncLock
             ' After the loop, a equals scans. With scans 0 nothing is copied and 0 is returned.
             returnValue = a
             Return returnValue
@@ -613,7 +622,7 @@ Public Class DI2008
 
         Dim resultAF, resultSF As Integer
         Dim resSampleRate As Double = SampleRate
-        Dim diff As Double = resSampleRate
+        Dim diff As Double = Double.MaxValue
         Dim sfValue As Double
 
         'with more than one channel the rate is scaled by 10
@@ -642,16 +651,16 @@ Public Class DI2008
             For tempAF = 1 To 15
 
                 ' The slow path tries each AF from 1 to 15, with SF capped at 123. It keeps the
-                ' pair closest to the requested rate and stops at an exact match. A single channel
-                ' at 10 Hz with AF 7 gives SF = 8000 / 10 / 10 - 1 = 79, and 8000 / 80 / 10 = 10
-                ' exactly.
+                ' pair closest to the (scaled) rate and stops at an exact match; the first pair
+                ' always beats the starting error. A single channel at 10 Hz with AF 7 gives SF =
+                ' 8000 / 10 / 10 - 1 = 79, and 8000 / 80 / 10 = 10 exactly.
                 sfValue = 8000 / resSampleRate / (tempAF + 3) - 1
                 sfValue = Math.Round(sfValue, MidpointRounding.AwayFromZero)
                 If (sfValue > 123) Then
                     sfValue = 123
                 End If
 
-                Dim rate As Double = SampleRate - 8000 / (sfValue + 1) / (tempAF + 3)
+                Dim rate As Double = resSampleRate - 8000 / (sfValue + 1) / (tempAF + 3)
 
                 If rate = 0 Then
                     resultAF = tempAF
@@ -672,12 +681,14 @@ Public Class DI2008
         'Return the approximation
         If (AF = 0) Then
             ' With AF 0, SF never drops below 3, so the fastest rate is 8000 / 4 = 2000. An SF
-            ' below 16 also turns Sinc4 on.
+            ' below 16 also turns Sinc4 on, otherwise off.
             If SF < 3 Then
                 SF = 3
             End If
             If SF < 16 Then
                 Sinc4 = 1
+            Else
+                Sinc4 = 0
             End If
             ' Start does not use this return value; it recomputes the rate from the SF and AF it
             ' gets back.
@@ -717,7 +728,7 @@ Public Class DI2008
         Dim I, J As Integer
         For I = 0 To 1 Step 1
             For J = 0 To 3 Step 1
-                If (Me.Channels(counter).Enabled) Then
+                If (Me.Channels(I * 4 + J).Enabled) Then
                     counter += 1
                 End If
 
@@ -876,6 +887,12 @@ Public Class DI2008
                     CType(chan, DI2008ThermocoupleIn)._currentWrapCount = 0
                     CType(chan, DI2008ThermocoupleIn)._previousWrapCount = 0
                     CType(chan, DI2008ThermocoupleIn)._Available = 0
+                ElseIf TypeOf chan Is DI2008CounterIn Then
+                    CType(chan, DI2008CounterIn)._headIndex = 0
+                    CType(chan, DI2008CounterIn)._tailIndex = 0
+                    CType(chan, DI2008CounterIn)._currentWrapCount = 0
+                    CType(chan, DI2008CounterIn)._previousWrapCount = 0
+                    CType(chan, DI2008CounterIn)._Available = 0
                 End If
             Next
 
@@ -884,6 +901,20 @@ Public Class DI2008
             Return -1
         End Try
     End Function
+
+
+    ''' <summary>
+    ''' Gives every channel ring the device's wrap count, whatever the channel's type; called when
+    ''' the interleaved ring wraps, which is when the 1,000,000-entry channel rings wrap too.
+    ''' </summary>
+    Private Sub SetChannelWrapCounts()
+        For Each chan As IChannel In _Channels
+            If TypeOf chan Is DI2008AnalogVoltageIn Then CType(chan, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
+            If TypeOf chan Is DI2008ThermocoupleIn Then CType(chan, DI2008ThermocoupleIn)._currentWrapCount = _currentWrapCount
+            If TypeOf chan Is DI2008DigitalIn Then CType(chan, DI2008DigitalIn)._currentWrapCount = _currentWrapCount
+            If TypeOf chan Is DI2008CounterIn Then CType(chan, DI2008CounterIn)._currentWrapCount = _currentWrapCount
+        Next
+    End Sub
 
 
     Private Function CalculateCalConstants(ByVal scanList As List(Of IChannel)) As Integer
@@ -993,7 +1024,7 @@ Public Class DI2008
                             If CType(_Channels(channelNumber), DI2008AnalogVoltageIn)._tailIndex = CType(_Channels(channelNumber), DI2008AnalogVoltageIn)._headIndex Then
                                 CType(_Channels(channelNumber), DI2008AnalogVoltageIn)._tailIndex += 1
 
-                                If CType(_Channels(channelNumber), DI2008AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                If CType(_Channels(channelNumber), DI2008AnalogVoltageIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(channelNumber), DI2008AnalogVoltageIn)._tailIndex = 0
                                 End If
                             End If
@@ -1007,16 +1038,7 @@ Public Class DI2008
                             If threadSafeHead >= _DataBuffer.Length Then
                                 threadSafeHead = 0       ' wrap the buffer
                                 _currentWrapCount = Threading.Interlocked.Increment(_currentWrapCount)    ' next loop around we will have one more
-                                'Thread Safe Exchange
-                                Threading.Interlocked.Exchange(CType(ch0, DI2008AnalogVoltageIn)._currentWrapCount, _currentWrapCount)
-                                CType(ch1, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch2, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch3, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch4, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch5, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch6, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch7, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch8, DI2008DigitalIn)._currentWrapCount = _currentWrapCount
+                                SetChannelWrapCounts()
                             End If
 
                         ElseIf TypeOf _Channels(channelNumber) Is DI2008ThermocoupleIn Then
@@ -1030,7 +1052,7 @@ Public Class DI2008
                             If CType(_Channels(channelNumber), DI2008ThermocoupleIn)._tailIndex = CType(_Channels(channelNumber), DI2008ThermocoupleIn)._headIndex Then
                                 CType(_Channels(channelNumber), DI2008ThermocoupleIn)._tailIndex += 1
 
-                                If CType(_Channels(channelNumber), DI2008ThermocoupleIn)._tailIndex >= _DataBuffer.Length Then
+                                If CType(_Channels(channelNumber), DI2008ThermocoupleIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(channelNumber), DI2008ThermocoupleIn)._tailIndex = 0
                                 End If
                             End If
@@ -1041,12 +1063,7 @@ Public Class DI2008
                             If threadSafeHead >= _DataBuffer.Length Then
                                 threadSafeHead = 0       ' wrap the buffer
                                 _currentWrapCount = Threading.Interlocked.Increment(_currentWrapCount)    ' next loop around we will have one more
-                                'Thread Safe Exchange
-                                Threading.Interlocked.Exchange(CType(ch0, DI2008ThermocoupleIn)._currentWrapCount, _currentWrapCount)
-                                CType(ch1, DI2008ThermocoupleIn)._currentWrapCount = _currentWrapCount
-                                CType(ch2, DI2008ThermocoupleIn)._currentWrapCount = _currentWrapCount
-                                CType(ch3, DI2008ThermocoupleIn)._currentWrapCount = _currentWrapCount
-                                CType(ch4, DI2008DigitalIn)._currentWrapCount = _currentWrapCount
+                                SetChannelWrapCounts()
                             End If
                         ElseIf TypeOf _Channels(channelNumber) Is DI2008DigitalIn Then
                             ' Digital samples keep two bits only. Bit 1 of the high byte stays bit
@@ -1054,11 +1071,11 @@ Public Class DI2008
                             ' gives 3, so the result is always 0 to 3.
                             _DataBuffer(threadSafeHead) = CType(bytes(V + 1) And &H2, Int16) Or CType(((bytes(V) And &H80) >> 7), Int16)
                             CType(_Channels(channelNumber), DI2008DigitalIn)._channelBuffer(threadSafeHead \ tempChannelsEnabled) = _DataBuffer(threadSafeHead)
-                            CType(_Channels(channelNumber), DI2008DigitalIn)._headIndex = (threadSafeHead \ tempChannelsEnabled) + 1
+                            CType(_Channels(channelNumber), DI2008DigitalIn)._headIndex = ((threadSafeHead \ tempChannelsEnabled) + 1) Mod 1000000
                             If CType(_Channels(channelNumber), DI2008DigitalIn)._tailIndex = CType(_Channels(channelNumber), DI2008DigitalIn)._headIndex Then
                                 CType(_Channels(channelNumber), DI2008DigitalIn)._tailIndex += 1
 
-                                If CType(_Channels(channelNumber), DI2008DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                If CType(_Channels(channelNumber), DI2008DigitalIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(channelNumber), DI2008DigitalIn)._tailIndex = 0
                                 End If
                             End If
@@ -1068,11 +1085,21 @@ Public Class DI2008
                             If threadSafeHead >= _DataBuffer.Length Then
                                 threadSafeHead = 0       ' wrap the buffer
                                 _currentWrapCount += 1   ' next loop around we will have one more
-                                CType(ch0, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch1, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch2, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch3, DI2008AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                CType(ch4, DI2008DigitalIn)._currentWrapCount = _currentWrapCount
+                                SetChannelWrapCounts()
+                            End If
+                        ElseIf TypeOf _Channels(channelNumber) Is DI2008CounterIn Then
+                            ' A counter slot is a 16-bit word, low byte first, like the analog samples.
+                            _DataBuffer(threadSafeHead) = CType(bytes(V + 1), Int16) << 8 Or bytes(V)
+                            With CType(_Channels(channelNumber), DI2008CounterIn)
+                                ._channelBuffer(threadSafeHead \ tempChannelsEnabled) = _DataBuffer(threadSafeHead)
+                                ._headIndex = ((threadSafeHead \ tempChannelsEnabled) + 1) Mod 1000000
+                                If ._tailIndex = ._headIndex Then ._tailIndex = (._tailIndex + 1) Mod 1000000
+                            End With
+                            threadSafeHead += 1
+                            If threadSafeHead >= _DataBuffer.Length Then
+                                threadSafeHead = 0
+                                _currentWrapCount += 1
+                                SetChannelWrapCounts()
                             End If
                         Else
                             Throw New NotImplementedException()
@@ -1221,7 +1248,7 @@ Public Class DI2008
         ' block 1024, position 0, and 1030 would give 1024 and 6.
         tempstr = "ewrite -1 " & addr.ToString & vbCr
 
-        Dim bytes() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(Data)
+        Dim bytes() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(tempstr)
         CType(_Connection, IConnectionIO).Write(bytes, 0, bytes.GetUpperBound(0) + 1)
 
         System.Threading.Thread.Sleep(100)

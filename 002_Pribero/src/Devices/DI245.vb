@@ -64,7 +64,7 @@ Namespace Devices
         'The 245 constructor. Instantiates the underlying connection object as type UsbConnection.
         Public Sub New()
             ' Slot 4 is always a DI245DigitalIn; slots 0..3 start as voltage inputs.
-            _Connection = New UsbConnection(GetType(DI245))
+            Connection = New UsbConnection(GetType(DI245))
             _scanList = New List(Of IChannel)
 
             Array.Clear(_Channels, 0, _Channels.Count)
@@ -253,6 +253,8 @@ Namespace Devices
                         ch3 = New DI245ThermocoupleIn(Me)
                         CType(ch3, DI245ThermocoupleIn)._number = 3
                         _Channels(3) = ch3
+                    Case Else
+                        Return False
                 End Select
             Else
                 Return False
@@ -454,6 +456,7 @@ Namespace Devices
             Dim iscans As Integer     ' Used to index nth scan
 
             Dim chanQueueList As List(Of Queue(Of Short))
+            Dim tailBefore As Integer = _interleavedTailIndex
 
 
             Try
@@ -491,6 +494,11 @@ Namespace Devices
                     Next
 
                 Next
+                ' The channels' GetData have moved _interleavedTailIndex. As for their own rings, the
+                ' reader is on the writer's lap again once it reaches or passes the ring end.
+                SyncLock Me
+                    If tailBefore + scans * _channelsEnabled >= _DataBuffer.Length Or _previousWrapCount + 1 < _currentWrapCount Then _previousWrapCount = _currentWrapCount
+                End SyncLock
                 ' After the For loop, iscans equals scans, so this returns the number of scans
                 ' written.
                 temp = iscans
@@ -630,7 +638,7 @@ Namespace Devices
             If AF = 0 Then
                 ' With AF = 0, SF is raised to at least 3, so the fastest rate is 8000 / 4 = 2000.
                 If SF < 3 Then SF = 3
-                If SF < 16 Then Sinc4 = 1
+                If SF < 16 Then Sinc4 = 1 Else Sinc4 = 0
                 Return 8000.0 / (SF + 1)
             Else
                 Sinc4 = 0
@@ -961,7 +969,7 @@ Namespace Devices
                                     ' overwritten.
                                     If CType(_Channels(channel), DI245AnalogVoltageIn)._tailIndex = CType(_Channels(channel), DI245AnalogVoltageIn)._headIndex Then
                                         CType(_Channels(channel), DI245AnalogVoltageIn)._tailIndex += 1
-                                        If CType(_Channels(channel), DI245AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                        If CType(_Channels(channel), DI245AnalogVoltageIn)._tailIndex >= 1000000 Then
                                             CType(_Channels(channel), DI245AnalogVoltageIn)._tailIndex = 0
                                         End If
                                     End If
@@ -1012,7 +1020,7 @@ Namespace Devices
 
                                         If CType(_Channels(channel), DI245ThermocoupleIn)._tailIndex = CType(_Channels(channel), DI245ThermocoupleIn)._headIndex Then
                                             CType(_Channels(channel), DI245ThermocoupleIn)._tailIndex += 1
-                                            If CType(_Channels(channel), DI245ThermocoupleIn)._tailIndex >= _DataBuffer.Length Then
+                                            If CType(_Channels(channel), DI245ThermocoupleIn)._tailIndex >= 1000000 Then
                                                 CType(_Channels(channel), DI245ThermocoupleIn)._tailIndex = 0
                                             End If
                                         End If
@@ -1055,10 +1063,10 @@ Namespace Devices
                                             ' 3. Example: bytes &H80, &H02 give 2 Or 1 = 3.
                                             _DataBuffer(headIndex) = CType((CType(data(i + 1) And &H2, Short) Or (CType(data(i) And &H80, Short) >> 7)), Short)
                                             CType(_Channels(channel), DI245DigitalIn)._channelBuffer(headIndex \ channelCount) = _DataBuffer(headIndex)
-                                            CType(_Channels(channel), DI245DigitalIn)._headIndex = (headIndex \ channelCount) + 1
+                                            CType(_Channels(channel), DI245DigitalIn)._headIndex = ((headIndex \ channelCount) + 1) Mod 1000000
                                             If CType(_Channels(channel), DI245DigitalIn)._tailIndex = CType(_Channels(channel), DI245DigitalIn)._headIndex Then
                                                 CType(_Channels(channel), DI245DigitalIn)._tailIndex += 1
-                                                If CType(_Channels(channel), DI245DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                                If CType(_Channels(channel), DI245DigitalIn)._tailIndex >= 1000000 Then
                                                     CType(_Channels(channel), DI245DigitalIn)._tailIndex = 0
                                                 End If
                                             End If

@@ -39,7 +39,7 @@ Public Class DI808
 
     ''' <summary>
     ''' The device starts with channels 0 to 7 as analog voltage inputs, 8 to 11 as digital inputs,
-    ''' 12 as a counter input, a UsbConnection, and a single rate divider of 80.
+    ''' 12 as a counter input, no connection (set Connection) and a single rate divider of 80.
     ''' </summary>
     Public Sub New()
         Array.Clear(_Channels, 0, _Channels.Count)

@@ -17,6 +17,7 @@ Instrument instrument = arguments[0].ToUpperInvariant() switch
     "DI-145" or "DI-149" or "DI-155" => new DI14x(arguments[0].ToUpperInvariant()),
     "DI1100" or "DI1110" or "DI1120" or "DI2008" or "DI2108" or "DI2108P" or "DI245" or "DI4108" or "DI4208" => new QueryInstrument(arguments[0]),
     "DI-710" or "DI-718" or "DI-718BX" or "DI-161" => new ScanListInstrument(arguments[0]),
+    "DI-245" or "DI-2008" or "DI-808" => new DI2008Family(arguments[0]),
     _ => null,
 };
 if (instrument == null)

@@ -46,31 +46,8 @@ namespace Pribero.Misc
         {
             cancellationToken.ThrowIfCancellationRequested();
 
-            if (buffer == null)
-            {
-                throw new ArgumentNullException("buffer");
-            }
-            else if (offset < 0)
-            {
-                throw new ArgumentOutOfRangeException("offset");
-            }
-            else if (count < 0)
-            {
-                throw new ArgumentOutOfRangeException("count");
-            }
-            else if (buffer.Length < checked(offset + count))
-            {
-                throw new ArgumentException("Buffer overflow.");
-            }
-
-            if (!IsConnected)
-            {
-                throw new IOException();
-            }
-            else if (_disposed)
-            {
-                throw new ObjectDisposedException(GetType().FullName);
-            }
+            CheckBuffer(buffer, offset, count);
+            CheckOpen();
 
             // One bulk transfer; returns the number of bytes it carried, which may be fewer than count.
             return await Task.Run(() =>
@@ -90,14 +67,7 @@ namespace Pribero.Misc
         {
             cancellationToken.ThrowIfCancellationRequested();
 
-            if (!IsConnected)
-            {
-                throw new IOException();
-            }
-            else if (_disposed)
-            {
-                throw new ObjectDisposedException(GetType().FullName);
-            }
+            CheckOpen();
 
             await Task.Yield();
         }
@@ -110,31 +80,8 @@ namespace Pribero.Misc
         {
             cancellationToken.ThrowIfCancellationRequested();
 
-            if (buffer == null)
-            {
-                throw new ArgumentNullException("buffer");
-            }
-            else if (offset < 0)
-            {
-                throw new ArgumentOutOfRangeException("offset");
-            }
-            else if (count < 0)
-            {
-                throw new ArgumentOutOfRangeException("count");
-            }
-            else if (buffer.Length < checked(offset + count))
-            {
-                throw new ArgumentException("Buffer overflow.");
-            }
-
-            if (!IsConnected)
-            {
-                throw new IOException();
-            }
-            else if (_disposed)
-            {
-                throw new ObjectDisposedException(GetType().FullName);
-            }
+            CheckBuffer(buffer, offset, count);
+            CheckOpen();
 
             return await Task.Run(() =>
             {
@@ -153,14 +100,7 @@ namespace Pribero.Misc
         {
             cancellationToken.ThrowIfCancellationRequested();
 
-            if (!IsConnected)
-            {
-                throw new IOException();
-            }
-            else if (_disposed)
-            {
-                throw new ObjectDisposedException(GetType().FullName);
-            }
+            CheckOpen();
 
             await Task.Yield();
         }
@@ -171,14 +111,7 @@ namespace Pribero.Misc
         {
             cancellationToken.ThrowIfCancellationRequested();
 
-            if (!IsConnected)
-            {
-                throw new IOException();
-            }
-            else if (_disposed)
-            {
-                throw new ObjectDisposedException(GetType().FullName);
-            }
+            CheckOpen();
 
             // A bulk write has left when Write returns, so nothing is held back to flush.
             await Task.Yield();
@@ -235,6 +168,38 @@ namespace Pribero.Misc
                 _usbDevice = null;
                 _reader = null;
                 _writer = null;
+            }
+        }
+
+        private static void CheckBuffer(byte[] buffer, int offset, int count)
+        {
+            if (buffer == null)
+            {
+                throw new ArgumentNullException("buffer");
+            }
+            else if (offset < 0)
+            {
+                throw new ArgumentOutOfRangeException("offset");
+            }
+            else if (count < 0)
+            {
+                throw new ArgumentOutOfRangeException("count");
+            }
+            else if (buffer.Length < checked(offset + count))
+            {
+                throw new ArgumentException("Buffer overflow.");
+            }
+        }
+
+        private void CheckOpen()
+        {
+            if (!IsConnected)
+            {
+                throw new IOException();
+            }
+            else if (_disposed)
+            {
+                throw new ObjectDisposedException(GetType().FullName);
             }
         }
 

@@ -49,10 +49,12 @@ Public MustInherit Class AsciiFamilyTest
         Dim input = CType(dev.Channels(digital), IIn)
         input.Enabled = True
         s.Values(digital) = 3
+        s.ScanLimit = 1000000
+        ' Fast only once started: before, the device decodes nothing, and a full pseudo-terminal
+        ' would hold the stream back.
+        Assert.Equal(StartResultCode.Success, dev.Start())
         s.ScansPerTick = 10000
         s.TickMilliseconds = 1
-        s.ScanLimit = 1000000
-        Assert.Equal(StartResultCode.Success, dev.Start())
         For chunk = 1 To 9
             Assert.Equal(Repeated(100000, 3), ReadScans(dev, 100000))
         Next

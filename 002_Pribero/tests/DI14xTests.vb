@@ -173,9 +173,15 @@ Public Class DI14xTests
         For Each number In channels
             standIn.Steps(number) = 1
         Next
+        standIn.ScanLimit = scanLimit
+    End Sub
+
+    ' The ramps stream fast only once Start has returned: the device decodes nothing before, and a
+    ' pseudo-terminal filled up by then would hold the stream back with no new data to report.
+    Private Sub StartRamps()
+        dev.Start()
         standIn.ScansPerTick = 20000
         standIn.TickMilliseconds = 1
-        standIn.ScanLimit = scanLimit
     End Sub
 
     ' Checks that each channel's values went up by one from sample to sample.
@@ -211,7 +217,7 @@ Public Class DI14xTests
                                     scans = CType(e, NewDataEventArgs).Scans
                                     If standIn.ScanLimit > 1000000 Then mostAfterWrap = Math.Max(mostAfterWrap, scans)
                                 End Sub
-        dev.Start()
+        StartRamps()
         ReadInterleaved(400000)
         ' Exactly one lap streamed: 600,000 scans are left, on every count.
         WaitFor(Function() standIn.ScansSent = 1000000 AndAlso scans = 600000)
@@ -230,7 +236,7 @@ Public Class DI14xTests
     <InlineData("DI-155", New Integer() {0, 9}, New Integer() {16383, 16383})>
     Public Sub AnOverrunRingKeepsTheNewestScansInOrder(model As String, channels As Integer(), channelMasks As Integer())
         StreamRamps(model, channels, channelMasks, 2100000)
-        dev.Start()
+        StartRamps()
         ' Left unread, the ring is overrun twice; once all is sent and the port stays drained, each
         ' channel holds a full ring.
         Dim port = CType(dev.Connection, UsbConnection), drained = Stopwatch.StartNew()

@@ -187,8 +187,8 @@ Public Class ScanListModelTests
         Using s As New Session(model)
             Assert.Equal(StartResultCode.Success, s.Connect())
             s.Device.Channels(0).Enabled = True
-            s.Instrument.ScansPerTick = 20000
             Assert.Equal(StartResultCode.Success, s.Start())
+            s.Instrument.ScansPerTick = 20000
             Dim buffer(999999) As Short
             For chunk = 1 To 5
                 Assert.NotEqual(-1, Within(Function() s.Device.GetInterleavedData(buffer, 0, 250000)))

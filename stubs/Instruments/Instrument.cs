@@ -80,8 +80,8 @@ namespace Pribero.StandIn
                 {
                     TcpClient accepted;
                     try { accepted = listener.AcceptTcpClient(); }
-                    catch (SocketException) { return; }
-                    catch (ObjectDisposedException) { return; }
+                    // Dispose stops the listener: whichever of these it throws then ends the thread.
+                    catch (Exception e) when (e is SocketException || e is ObjectDisposedException || e is InvalidOperationException) { return; }
                     client = accepted.GetStream();
                     try
                     {
@@ -141,7 +141,9 @@ namespace Pribero.StandIn
                     lock (sendLock)
                         if (streaming)
                         {
-                            Send(bytes.ToArray());
+                            // Dispose, or the library closing its connection, closes the stream under the write.
+                            try { Send(bytes.ToArray()); }
+                            catch (Exception e) when (e is System.IO.IOException || e is ObjectDisposedException) { return; }
                             Interlocked.Add(ref scansSent, scans);
                         }
                     Thread.Sleep(TickMilliseconds);

@@ -39,7 +39,7 @@ public unsafe class UsbHidAppTests
     }
 
     [Fact]
-    public void VerifyRespondPacketFindsBadStartCommandAndCrc()
+    public void VerifyRespondPacketFindsBadStartCommandCrcAndLength()
     {
         // report id, start 2, command 0x21, length 3, CRC-16/ARC 0xD071, data 1 2 3
         byte[] good = { 0, 2, 0x21, 3, 0, 0x71, 0xd0, 1, 2, 3 };
@@ -49,7 +49,32 @@ public unsafe class UsbHidAppTests
             Assert.Equal(0x10, Verify(app, 0x21, good, 1));
             Assert.Equal(0x11, Verify(app, 0x22, good, -1));
             Assert.Equal(0x12, Verify(app, 0x21, good, 8));
+            // A length of 59, one more than the report holds after its 7 header bytes, is refused
+            // even where the bytes beyond the report would match its CRC.
+            byte[] tooLong = new byte[7 + 59];
+            tooLong[1] = 2;
+            tooLong[2] = 0x21;
+            tooLong[3] = 59;
+            ushort crc = Crc16(tooLong, 1, 4);
+            crc = Crc16(tooLong, 7, 59, crc);
+            tooLong[5] = (byte)crc;
+            tooLong[6] = (byte)(crc >> 8);
+            Assert.Equal(0x12, Verify(app, 0x21, tooLong, -1));
         }
+    }
+
+    // CRC-16/ARC, as the board computes it.
+    private static ushort Crc16(byte[] data, int from, int count, ushort crc = 0)
+    {
+        for (int i = from; i < from + count; i++)
+        {
+            crc ^= data[i];
+            for (int bit = 0; bit < 8; bit++)
+            {
+                crc = (ushort)((crc & 1) != 0 ? (crc >> 1) ^ 0xa001 : crc >> 1);
+            }
+        }
+        return crc;
     }
 
     private static byte Verify(UsbHidApp app, byte command, byte[] packet, int spoil)

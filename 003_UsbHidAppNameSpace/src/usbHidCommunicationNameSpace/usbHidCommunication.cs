@@ -248,7 +248,12 @@ namespace usbHidCommunicationNameSpace
                 dataLength = *((ushort*)(((byte*)header) + 2));
                 receivedCrc = *((ushort*)(((byte*)header) + 4));
                 calculatedCrc = usbHidCommunicationNameSpace.Module1.crc16((ushort)0, (byte*)header, 4u);
-                if (0 < dataLength)
+                if (0x41 - 7 < dataLength)
+                {
+                    // The data would run past the 65-byte report: no such packet is whole.
+                    result = 0x12;
+                }
+                else if (0 < dataLength)
                 {
                     calculatedCrc = usbHidCommunicationNameSpace.Module1.crc16(calculatedCrc, pData + 7, dataLength);
                 }

@@ -121,16 +121,16 @@ End Class
 Friend NotInheritable Class NativeMethods
 
     ''' <summary>
-    ''' The U1 markings map Boolean to a one-byte native flag instead of the default four-byte
-    ''' BOOL. A True result means the signature is valid; wasVerified reports whether a check
-    ''' actually ran.
+    ''' The U1 markings map each Boolean, the result too, to a one-byte native flag instead of the
+    ''' default four-byte BOOL. A True result means the signature is valid; wasVerified reports
+    ''' whether a check actually ran.
     ''' </summary>
     <DllImport("mscoree.dll", EntryPoint:="StrongNameSignatureVerificationEx", CharSet:=CharSet.Unicode)>
     Friend Shared Function StrongNameSignatureVerificationEx(
         <MarshalAs(UnmanagedType.LPWStr)> ByVal dllpath As String,
         <MarshalAs(UnmanagedType.U1)> ByVal forceVerification As Boolean,
         <MarshalAs(UnmanagedType.U1)> ByRef wasVerified As Boolean
-    ) As Boolean
+    ) As <MarshalAs(UnmanagedType.U1)> Boolean
     End Function
 
     Private NotInheritable Class ClrHost

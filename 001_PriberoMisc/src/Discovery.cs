@@ -311,16 +311,29 @@ namespace Pribero.Misc
                     // connected if needed and queried before its serial can be compared.
                     if (device.Serial == "")
                     {
-                        // Only a device that also implements IConnection is connected here; others
-                        // are queried as they are.
-                        if (device is IConnection conn)
+                        try
                         {
-                            if (!conn.IsConnected)
+                            // Only a device that also implements IConnection is connected here;
+                            // others are queried as they are.
+                            if (device is IConnection conn)
                             {
-                                await conn.ConnectAsync(cancellationToken).ConfigureAwait(false);
+                                if (!conn.IsConnected)
+                                {
+                                    await conn.ConnectAsync(cancellationToken).ConfigureAwait(false);
+                                }
                             }
+                            await device.QueryDeviceAsync(cancellationToken).ConfigureAwait(false);
                         }
-                        await device.QueryDeviceAsync(cancellationToken).ConfigureAwait(false);
+                        catch
+                        {
+                            // A device that can't be connected or queried ends the search: it and
+                            // every device not yet reached are disposed before the error goes on.
+                            foreach (var rest in devices.SkipWhile(d => d != device))
+                            {
+                                (rest as IDisposable).Dispose();
+                            }
+                            throw;
+                        }
                     }
                     // Serials are compared ordinally, so case and culture matter.
                     if (device.Serial.Equals(serial, StringComparison.Ordinal))

@@ -67,6 +67,16 @@ namespace Pribero.Misc.Tests
         }
 
         [Fact]
+        public async Task BySerialReleasesEveryDeviceWhenOneCannotBeConnected()
+        {
+            attached = new Attached(new[] { "DI1100", "DI2008", "DI4108" });
+            // Unplugged after it was listed: opening it fails.
+            attached.Usb[1].Dispose();
+            await Assert.ThrowsAsync<System.IO.IOException>(() => Discovery.BySerialAsync(attached.Usb[2].Serial));
+            Assert.Equal(0uL, UsbInUse);
+        }
+
+        [Fact]
         public async Task AllSynchronizableGroupsFamiliesInOrderOfDiscovery()
         {
             attached = new Attached(new[] { "DI2108P", "DI1120", "DI2008", "DI2108P", "DI4108", "DI1100" }, "DI4208");

@@ -197,12 +197,14 @@ Namespace Connections
                         Dim IAsync As IAsyncResult = _TCPSocket.BeginConnect(_IPAddress, _Port, Nothing, Nothing)
                         Dim IAsyncWaitHandle As WaitHandle = IAsync.AsyncWaitHandle
                         Try
-                            ' _ReadTimeout stays 0 until the ReadTimeout property is set, and
-                            ' WaitOne(0) checks the handle without waiting.
-                            If Not IAsyncWaitHandle.WaitOne(_ReadTimeout, False) Then
-                                ' EndConnect blocks until the connect finishes or fails. A failure
-                                ' is thrown into the Catch below.
-                                _TCPSocket.EndConnect(IAsync)
+                            ' The wait is the socket's read timeout, 10000 ms unless ReadTimeout
+                            ' was set.
+                            If Not IAsyncWaitHandle.WaitOne(ReadTimeout, False) Then
+                                ' Closing the socket abandons the pending connect; a new socket
+                                ' with the same timeouts takes the next attempt.
+                                Dim sendTimeout As Integer = _TCPSocket.SendTimeout, receiveTimeout As Integer = _TCPSocket.ReceiveTimeout
+                                _TCPSocket.Close()
+                                _TCPSocket = New TcpClient With {.SendTimeout = sendTimeout, .ReceiveTimeout = receiveTimeout}
                                 TimeHHmm = ConnectStopWatch.ElapsedMilliseconds
                                 Using SW As New IO.StreamWriter("Connect.txt", True)
                                     SW.WriteLine(Now.ToString & "  connect timeout: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
@@ -266,10 +268,9 @@ Namespace Connections
                 SW.WriteLine(Now.ToString & "  connect time: " & TimeHHmm2 & "   counter: " & ConnectLoopCounter.ToString)
             End Using
 
-            ' The worker starts whether or not the connect succeeded. RunWorkerAsync throws
-            ' InvalidOperationException if it is still running, as on a second Connect with no
-            ' Disconnect between.
-            _backgroundWorker.RunWorkerAsync()
+            ' The worker starts only for a connection, and only once: a second Connect with no
+            ' Disconnect between finds it running.
+            If _IsConnected AndAlso Not _backgroundWorker.IsBusy Then _backgroundWorker.RunWorkerAsync()
 
         End Sub
         ''' <summary>

@@ -31,9 +31,9 @@ Namespace Connections
         Public Sub New(ByVal model As System.Type)
             _ModelType = model
             _Manufacturer = "Pribero Instruments, Inc"
-            ' SerialPort defaults apply to any setting not made below, including the DI-145,
-            ' DI-149 and DI-155 cases.
-            _SerialPort = New SerialPort
+            ' 115200 baud unless the model sets its own rate below; SerialPort defaults apply to
+            ' any other setting not made below, including the DI-145, DI-149 and DI-155 cases.
+            _SerialPort = New SerialPort With {.BaudRate = 115200}
 
             ' Any model type not listed throws NotSupportedException before the port settings are
             ' finished.
@@ -50,8 +50,6 @@ Namespace Connections
                 Case GetType(Devices.DI710)
                     _Model = "DI-710"
                     _Series = "DI-710"
-                    ' Connect sets BaudRate to 115200 before opening, so the baud rates chosen
-                    ' here are replaced for every model.
                     _SerialPort.BaudRate = 38400
                     _SerialPort.Handshake = Handshake.RequestToSend 'USB-STG
                 Case GetType(Devices.DI718)
@@ -146,7 +144,6 @@ Namespace Connections
         ''' </summary>
         ''' <remarks></remarks>
         Public Sub Connect() Implements IConnection.Connect
-            _SerialPort.BaudRate = 115200
             ' Open throws if the port is already open or PortName is invalid. That happens before
             ' AddHandler, so a repeated Connect never attaches a second handler.
             _SerialPort.Open()
@@ -227,9 +224,8 @@ Namespace Connections
         'USB Serial Port Reading and Writing
         Public Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IConnectionIO.Read
             ' Blocks until at least one byte arrives or ReadTimeout throws TimeoutException, which
-            ' is not caught here. The return value is always size.
-            _SerialPort.Read(buffer, offset, size)
-            Return size
+            ' is not caught here. The return value is the count of bytes read, at most size.
+            Return _SerialPort.Read(buffer, offset, size)
         End Function
         ''' <summary>
         ''' Transmits the contents of a byte array to the device.

@@ -282,4 +282,80 @@ Public Class ScanListModelTests
             Assert.Equal(s.Instrument.Serial, s.Device.SerialNumber)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Reading the enabled count while streaming, after a channel was turned off, leaves the
+    ''' decoder on the scan list it started with: the stream of two channels decodes without a gap.
+    ''' </summary>
+    <Theory>
+    <InlineData("DI-718")>
+    <InlineData("DI-718Bx")>
+    Public Sub ReadingTheCountWhileStreamingKeepsTheScanList(model As String)
+        Using s As New Session(model), data As New ManualResetEventSlim(), gap As New ManualResetEventSlim()
+            Assert.Equal(StartResultCode.Success, s.Connect())
+            s.Device.Channels(0).Enabled = True
+            s.Device.Channels(1).Enabled = True
+            AddHandler s.Device.NewData, Sub() data.Set()
+            AddHandler s.Device.Gap, Sub() gap.Set()
+            Assert.Equal(StartResultCode.Success, s.Start())
+            s.Device.Channels(1).Enabled = False
+            Dim count As Integer = CObj(s.Device).ChannelsEnabled
+            ' The second batch after the read is decoded wholly after it.
+            For batch = 1 To 2
+                data.Reset()
+                Assert.True(data.Wait(10000))
+            Next
+            s.Device.Stop()
+            Assert.False(gap.IsSet)
+        End Using
+    End Sub
+
+    ''' <summary>A device that does not answer the serial number query fails Connect.</summary>
+    <Theory>
+    <InlineData("DI-718")>
+    <InlineData("DI-718Bx")>
+    Public Sub ConnectFailsOnASilentDevice(model As String)
+        Using instrument As New SilentInstrument()
+            Dim device = NewDevice(model)
+            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = instrument.OnTcp()}
+            Assert.Equal(StartResultCode.GeneralFailure, Within(Of StartResultCode)(Function() CObj(device).Connect()))
+            CObj(device).DisConnect()
+        End Using
+    End Sub
+
+    ''' <summary>A device that answers every command but does not echo "S1" fails Start, and does not run.</summary>
+    <Theory>
+    <InlineData("DI-718")>
+    <InlineData("DI-718Bx")>
+    Public Sub StartFailsWithoutTheStartEcho(model As String)
+        Using instrument As New NoStartEcho()
+            Dim device = NewDevice(model)
+            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = instrument.OnTcp()}
+            device.Channels(0).Enabled = True
+            Assert.Equal(StartResultCode.GeneralFailure, Within(Function() device.Start()))
+            Assert.Contains("S1", instrument.Commands)
+            Assert.False(device.IsRunning)
+            CObj(device).DisConnect()
+        End Using
+    End Sub
+
+    ''' <summary>Echoes each command and answers "Y" with calibration words of 1.0, but leaves "S1" unanswered.</summary>
+    Private NotInheritable Class NoStartEcho
+        Inherits Instrument
+
+        Protected Overrides Sub Received(buffer As Byte(), count As Integer)
+            For Each received As String In System.Text.Encoding.ASCII.GetString(buffer, 0, count).Split(ChrW(0), StringSplitOptions.RemoveEmptyEntries)
+                Record(received)
+                If received.StartsWith("Y") Then
+                    Send(received & String.Concat(Enumerable.Repeat(" 00 80", Convert.ToInt32(received.Substring(1), 16) \ 2)))
+                ElseIf received <> "S1" Then
+                    Send(received)
+                End If
+            Next
+        End Sub
+
+        Protected Overrides Function EncodeSample(channel As Integer, value As Integer, first As Boolean) As Byte()
+            Return New Byte() {}
+        End Function
+    End Class
 End Class

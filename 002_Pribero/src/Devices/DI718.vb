@@ -243,15 +243,17 @@ Public Class DI718
     Public ReadOnly Property ChannelsEnabled() As Integer
         Get
 
-            ' Reading this property overwrites _channelsEnabled, which the decoder divides by.
-            _channelsEnabled = 0
+            ' Read while idle, this also stores the count in _channelsEnabled; during acquisition
+            ' the decoder keeps the scan list's count.
+            Dim count As Integer = 0
 
             For index As Integer = 0 To Channels.Count - 1
                 If Channels(index).Enabled = True Then
-                    _channelsEnabled = _channelsEnabled + 1
+                    count = count + 1
                 End If
             Next
-            Return _channelsEnabled
+            If Not _acquiring Then _channelsEnabled = count
+            Return count
         End Get
     End Property
     ''' <summary>
@@ -356,9 +358,9 @@ Public Class DI718
             Dim watch As New Stopwatch
             watch.Start()
             ' Bytes are read one at a time. Whenever the text so far stops being a prefix of "S1",
-            ' it is dropped, so stray bytes before the echo are skipped. The loop ends only when
-            ' the echo arrives.
-            While responseFound = False
+            ' it is dropped, so stray bytes before the echo are skipped. Without the echo within 10
+            ' seconds, Start fails.
+            While responseFound = False And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(5)
 
                 If CType(_Connection, IConnectionIO).Available > 0 Then
@@ -375,6 +377,7 @@ Public Class DI718
                     Next
                 End If
             End While
+            If Not responseFound Then Return StartResultCode.GeneralFailure
 
 
             ' Until this is set, OnNewData decodes nothing.
@@ -490,7 +493,7 @@ Public Class DI718
         Return returnString
     End Function
     ''' <summary>
-    ''' Flushes pending bytes, sends N0, waits with no time limit for 12 bytes, and returns the 8
+    ''' Flushes pending bytes, sends N0, waits up to 10 seconds for 12 bytes, and returns the 8
     ''' characters after "N0". When those are missing, GetBytesAfterSignature returns Nothing,
     ''' GetString throws ArgumentNullException, and the exception is rethrown to the caller.
     ''' </summary>
@@ -509,7 +512,7 @@ Public Class DI718
             CType(_Connection, IConnectionIO).Write(cbytes, 0, Len(s))
             Dim watch As New Stopwatch
             watch.Start()
-            While CType(_Connection, IConnectionIO).Available < 12
+            While CType(_Connection, IConnectionIO).Available < 12 And watch.ElapsedMilliseconds < 10000
                 Thread.Sleep(10)
             End While
             watch.Stop()
@@ -1011,7 +1014,7 @@ Public Class DI718
                     _headIndex = localHead  'now that the convert is completed, _head is updated with the completed localhead value (The _headIndex is also used by the application)
                     'increment the tail if it = head.
                     If _headIndex = _interleavedTailIndex Then
-                        _interleavedTailIndex += 1
+                        _interleavedTailIndex += _channelsEnabled
                         If _interleavedTailIndex >= _DataBuffer.Length Then
                             _interleavedTailIndex = 0
                         End If

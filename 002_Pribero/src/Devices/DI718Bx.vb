@@ -383,19 +383,21 @@ Public Class DI718Bx
     End Property
 
     ''' <summary>
-    ''' Reading this also stores the count in _channelsEnabled, which the ring arithmetic uses. The
-    ''' loop assumes exactly 17 channels at indices 0 to 16.
+    ''' Read while idle, this also stores the count in _channelsEnabled; during acquisition the ring
+    ''' arithmetic keeps the scan list's count. The loop assumes exactly 17 channels at indices 0
+    ''' to 16.
     ''' </summary>
     Public ReadOnly Property ChannelsEnabled As Integer
         Get
-            _channelsEnabled = 0
+            Dim count As Integer = 0
             For ix = 0 To 16
                 If (Channels(ix).Enabled = True) Then
-                    _channelsEnabled = _channelsEnabled + 1
+                    count = count + 1
                 End If
 
             Next
-            Return _channelsEnabled
+            If Not _acquiring Then _channelsEnabled = count
+            Return count
         End Get
     End Property
 
@@ -516,8 +518,8 @@ Public Class DI718Bx
             elapsedTimer.Start()
             ' Reads one byte at a time so that sample bytes arriving right after the echo stay in
             ' the connection for ProcessBinaryData. The collected text is kept only while it is a
-            ' prefix of "S1", and the loop ends only when the full echo has arrived.
-            While (serverReplyCollected = False)
+            ' prefix of "S1". Without the full echo within 10 seconds, Start fails.
+            While (serverReplyCollected = False) And (elapsedTimer.ElapsedMilliseconds < 10000)
 
                 Thread.Sleep(5)
                 Dim readLength As Integer
@@ -538,6 +540,9 @@ Public Class DI718Bx
                 End If
 
             End While
+            If (serverReplyCollected = False) Then
+                Return StartResultCode.GeneralFailure
+            End If
 
             ' _acquiring is set only after the echo is consumed. Until then OnNewData leaves
             ' incoming bytes alone, so the handshake reads them instead.
@@ -673,9 +678,9 @@ Public Class DI718Bx
     End Function
 
     ''' <summary>
-    ''' Flushes input, sends "N0", waits for at least 12 bytes, and returns the 8 bytes after the
-    ''' echoed "N0" as ASCII. If the reply is too short, GetBytesAfterSignature returns Nothing and
-    ''' GetString throws.
+    ''' Flushes input, sends "N0", waits up to 10 seconds for 12 bytes, and returns the 8 bytes
+    ''' after the echoed "N0" as ASCII. If the reply is too short, GetBytesAfterSignature returns
+    ''' Nothing and GetString throws.
     ''' </summary>
     Private Function GetSerialNumber() As String
 
@@ -695,7 +700,7 @@ Public Class DI718Bx
             CType(_Connection, IConnectionIO).Write(writeBuffer, 0, Len(command))
             Dim elapsedTimer As Stopwatch = New Stopwatch()
             elapsedTimer.Start()
-            While CType(_Connection, IConnectionIO).Available < 12
+            While CType(_Connection, IConnectionIO).Available < 12 And (elapsedTimer.ElapsedMilliseconds < 10000) '10 second timeout
                 System.Threading.Thread.Sleep(10) 'give it time to receive the bytes.
 
             End While
@@ -1431,10 +1436,10 @@ Public Class DI718Bx
 
                     ' In the same wrap, head equal to tail reads as no data in
                     ' CalculateAvailableScans. So when writing catches the reader, the tail is
-                    ' moved on.
+                    ' moved on one scan.
                     _headIndex = tailIndex
                     If _headIndex = _interleavedTailIndex Then
-                        _interleavedTailIndex += 1
+                        _interleavedTailIndex += _channelsEnabled
                         If _interleavedTailIndex >= _DataBuffer.Length Then
                             _interleavedTailIndex = 0
                         End If

@@ -240,7 +240,6 @@ Namespace Channels
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-                                    Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
                             End If
                             pointsRequested = pointsRequested - pointsToCopy
@@ -568,7 +567,6 @@ Namespace Channels
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-                                    Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
                             End If
                             pointsRequested = pointsRequested - pointsToCopy
@@ -785,7 +783,6 @@ Namespace Channels
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-                                    Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
                             End If
                             pointsRequested = pointsRequested - pointsToCopy

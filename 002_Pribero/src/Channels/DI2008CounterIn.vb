@@ -286,7 +286,6 @@ Namespace Channels
                                         'it's not a good one).
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-                                    _previousWrapCount = _currentWrapCount
                                 End If
                             End If
                             '------------------------------------------

@@ -301,8 +301,8 @@ Namespace Channels
                                 bufferOffset += retrieveNumPointer
                                 _tailIndex = _tailIndex + retrieveNumPointer
 
-                                ' When the head is two or more wraps ahead, the net effect of this
-                                ' block is that the previous count equals the current one.
+                                ' Two or more wraps behind: the reader takes the writer's lap if the
+                                ' head is past the tail, else the lap before it.
                                 If _previousWrapCount + 1 < _currentWrapCount Then
 
                                     If _headIndex > _tailIndex Then
@@ -310,8 +310,6 @@ Namespace Channels
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-
-                                    System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
 
                             End If

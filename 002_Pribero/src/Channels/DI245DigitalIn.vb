@@ -251,8 +251,8 @@ Namespace Channels
                                 bufferOffset += retrieveNumPointer
                                 _tailIndex = _tailIndex + retrieveNumPointer
 
-                                ' The net effect of this block is that the previous wrap count
-                                ' equals the current one.
+                                ' Two or more wraps behind: the reader takes the writer's lap if the
+                                ' head is past the tail, else the lap before it.
                                 If _previousWrapCount + 1 < _currentWrapCount Then
 
                                     If _headIndex > _tailIndex Then
@@ -260,8 +260,6 @@ Namespace Channels
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-
-                                    System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
 
                             End If

@@ -193,7 +193,6 @@ Namespace Channels
                                         Else
                                             Me._previousWrapCount = Me._currentWrapCount - 1
                                         End If
-                                        Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                                     End If
                                 End If
                             End If

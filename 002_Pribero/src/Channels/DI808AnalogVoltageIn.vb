@@ -244,7 +244,6 @@ Public Class DI808AnalogVoltageIn
                             Else
                                 _previousWrapCount = _currentWrapCount - 1
                             End If
-                            Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                         End If
                     End If
                     remaining -= toCopy

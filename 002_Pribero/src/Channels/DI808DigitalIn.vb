@@ -181,7 +181,6 @@ Public Class DI808DigitalIn
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                             End If
                         End If
                         remaining -= toCopy

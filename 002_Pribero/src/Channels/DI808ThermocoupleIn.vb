@@ -154,7 +154,6 @@ Public Class DI808ThermocoupleIn
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                             End If
                         End If
                         remaining -= toCopy

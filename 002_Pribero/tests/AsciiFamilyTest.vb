@@ -70,4 +70,24 @@ Public MustInherit Class AsciiFamilyTest
         dev.Stop()
     End Sub
 
+    ''' <summary>
+    ''' A read of more scans than will ever come: after Stop, one more scan than the device holds
+    ''' is asked for. Once no new scan has come for 10 s, the read gives -1, and the scans held
+    ''' are still there to read.
+    ''' </summary>
+    Protected Shared Sub GiveUpOnScansThatNeverCome(s As DI2008Family, dev As IDevice)
+        Dim input = CType(dev.Channels(0), IIn)
+        input.Enabled = True
+        s.Values(0) = 100
+        Assert.Equal(StartResultCode.Success, dev.Start())
+        Assert.True(WaitUntil(Function() input.Available >= 10), "the scans never arrived")
+        dev.Stop()
+        Dim held = input.Available
+        Dim data(held) As Short
+        Dim read = Task.Run(Function() dev.GetInterleavedData(data, 0, held + 1))
+        Assert.True(read.Wait(40000), "the read never gave up")
+        Assert.Equal(-1, read.Result)
+        Assert.Equal(Repeated(held, 100), ReadScans(dev, held))
+    End Sub
+
 End Class

@@ -140,6 +140,11 @@ Public MustInherit Class DI2008FamilyTests
     End Sub
 
     <Fact>
+    Public Sub GivesUpOnScansThatNeverCome()
+        GiveUpOnScansThatNeverCome(s, dev)
+    End Sub
+
+    <Fact>
     Public Sub ChangeChannelTypeRefusesWhatItDoesNotPlace()
         Dim before = dev.Channels
         Dim digital = before(8).GetType()

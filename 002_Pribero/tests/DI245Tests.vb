@@ -94,6 +94,11 @@ Public Class DI245Tests
     End Sub
 
     <Fact>
+    Public Sub GivesUpOnScansThatNeverCome()
+        GiveUpOnScansThatNeverCome(s, dev)
+    End Sub
+
+    <Fact>
     Public Sub ChangeChannelTypeRefusesWhatItDoesNotPlace()
         Dim before = dev.Channels
         Assert.False(dev.ChangeChannelType(4, GetType(DI245ThermocoupleIn)))

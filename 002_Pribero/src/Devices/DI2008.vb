@@ -496,6 +496,7 @@ Public Class DI2008
             Dim queueList As New List(Of Queue(Of Int16))
             Dim channel As IIn
             Dim tailBefore As Integer = _interleavedTailIndex
+            Dim swatch As Stopwatch = Stopwatch.StartNew()
 
             Dim tempBuffer() As Int16
             'select all enabled channels and transfer the data
@@ -503,10 +504,14 @@ Public Class DI2008
             'Collect data into the queueList array from each enabled channel
             For Each channel In Channels()
                 If channel.Enabled Then
-                    'wait until enough scans are available
-                    Do While numberOfAvailableScans < scans
-                        numberOfAvailableScans = channel.Available
+                    'wait until enough scans are available; 10 s with no new scan gives -1
+                    Do While numberOfAvailableScans < scans And swatch.ElapsedMilliseconds < 10000
+                        Dim waiting As Integer = channel.Available
+                        If waiting > numberOfAvailableScans Then swatch.Restart()
+                        numberOfAvailableScans = waiting
+                        If numberOfAvailableScans < scans Then Threading.Thread.Sleep(5)
                     Loop
+                    If numberOfAvailableScans < scans Then Return -1
                     ' ReDim(scans) holds scans + 1 elements; only the first scans of them are
                     ' dequeued below.
                     ReDim tempBuffer(scans)

@@ -457,6 +457,7 @@ Namespace Devices
 
             Dim chanQueueList As List(Of Queue(Of Short))
             Dim tailBefore As Integer = _interleavedTailIndex
+            Dim stopWatch As Stopwatch = Stopwatch.StartNew()
 
 
             Try
@@ -470,9 +471,15 @@ Namespace Devices
                 For Each chan As IChannel In Channels
                     If GetType(IIn).IsAssignableFrom(chan.GetType) Then
                         If chan.Enabled Then
-                            While maxSamples < scans
-                                maxSamples = CType(chan, IIn).Available
+                            ' A wait in which no new scan comes for 10 s gives -1, as Start gives up
+                            ' on its echo after 10 s.
+                            While maxSamples < scans And stopWatch.ElapsedMilliseconds < 10000
+                                Dim waiting As Integer = CType(chan, IIn).Available
+                                If waiting > maxSamples Then stopWatch.Restart()
+                                maxSamples = waiting
+                                If maxSamples < scans Then Thread.Sleep(5)
                             End While
+                            If maxSamples < scans Then Return -1
 
                             Dim data(scans) As Short
                             CType(chan, IIn).GetData(data, 0, scans)

@@ -244,9 +244,11 @@ Public Class DI14xTests
                     If standIn.ScansSent < 2100000 OrElse port.Available > 0 Then drained.Restart()
                     Return drained.ElapsedMilliseconds > 200
                 End Function)
+        ' A first short read ends before the ring's end; the rest is still there after it.
         For j = 0 To channels.Length - 1
             Assert.Equal(1000000, CType(Channel(channels(j)), IIn).Available)
-            AssertRamp(Read(channels(j), 900000), 1, j)
+            AssertRamp(Read(channels(j), 1000), 1, j)
+            AssertRamp(Read(channels(j), 899000), 1, j)
         Next
     End Sub
 End Class

@@ -278,8 +278,6 @@ Public class DI145AnalogVoltageIn
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
 
-                                    Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-
                                 End If
 
                             End If

@@ -254,8 +254,6 @@ Public Class DI145DigitalIn
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
 
-                                    Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-
                                 End If
 
                             End If

@@ -358,8 +358,8 @@ Namespace Channels
                                     _tailIndex = (_tailIndex + count)
 
                                     ' If the reader was more than one lap behind before this read,
-                                    ' the counters are brought level, so later reads see only head
-                                    ' - tail samples.
+                                    ' the tail is now on the head's lap when the head is past it,
+                                    ' else one lap behind.
                                     If ((_previousWrapCount + 1) < _currentWrapCount) Then
 
                                         If (_headIndex > _tailIndex) Then
@@ -371,7 +371,6 @@ Namespace Channels
                                             _previousWrapCount = (_currentWrapCount - 1)
 
                                         End If
-                                        Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                     End If
                                 End If
                             End If

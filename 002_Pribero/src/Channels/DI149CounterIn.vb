@@ -337,8 +337,8 @@ Namespace Channels
                                     tagetIndex = tagetIndex + count
                                     _tailIndex = (_tailIndex + count)
 
-                                    ' If the reader was more than one lap behind, the counters are
-                                    ' brought level so later reads see head - tail.
+                                    ' If the reader was more than one lap behind, the tail is now on
+                                    ' the head's lap when the head is past it, else one lap behind.
                                     If ((_previousWrapCount + 1) < _currentWrapCount) Then
 
                                         If (_headIndex > _tailIndex) Then
@@ -350,7 +350,6 @@ Namespace Channels
                                             _previousWrapCount = (_currentWrapCount - 1)
 
                                         End If
-                                        Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                     End If
                                 End If
                             End If

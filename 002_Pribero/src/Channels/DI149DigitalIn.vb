@@ -249,8 +249,8 @@ Public Class DI149DigitalIn
                         currentBufferIndex = currentBufferIndex + aChunkSize
                         _tailIndex = _tailIndex + aChunkSize
 
-                        ' A writer more than one wrap ahead has overrun unread data, so the wrap
-                        ' counts are brought back in step with the writer.
+                        ' A writer more than one wrap ahead has overrun unread data: the tail is
+                        ' now on the writer's wrap when the head is past it, else one wrap behind.
                         If (_previousWrapCount + 1 < _currentWrapCount) Then
                             Dim wroteEarly As Boolean = _headIndex > _tailIndex
                             If (wroteEarly) Then
@@ -258,7 +258,6 @@ Public Class DI149DigitalIn
                             Else
                                 _previousWrapCount = _currentWrapCount - 1
                             End If
-                            Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                         End If
                     End If
 

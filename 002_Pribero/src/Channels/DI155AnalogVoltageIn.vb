@@ -233,17 +233,15 @@ Public Class DI155AnalogVoltageIn
                             bufferIndex += pointsReadyToCalibrate
 
                             _tailIndex += pointsReadyToCalibrate
-                            ' Entered when the reader had fallen more than one wrap behind.
-                            ' Whichever branch runs, the exchange that follows leaves the wrap
-                            ' counts equal. Later availability then comes from head minus tail
-                            ' alone.
+                            ' Entered when the reader had fallen more than one wrap behind. The
+                            ' tail is now on the head's wrap when the head is past it, else one
+                            ' wrap behind.
                             If _previousWrapCount + 1 < _currentWrapCount Then
                                 If _headIndex > _tailIndex Then
                                     _previousWrapCount = _currentWrapCount
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                             End If
                         End If
                         pointsNeeded -= pointsReadyToCalibrate

@@ -221,8 +221,6 @@ Public Class DI155CounterIn
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-
-                                _previousWrapCount = _currentWrapCount
                             End If
                         End If
                         pointsNeeded -= pointsReadyToCalibrate

@@ -212,14 +212,14 @@ Namespace Channels
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, count)
                                 currentOffset += count
                                 _tailIndex = _tailIndex + count
-                                ' A gap of two or more laps ends with the lap counts set equal.
+                                ' After a gap of two or more laps the tail is on the head's lap when
+                                ' the head is past it, else one lap behind.
                                 If (_previousWrapCount + 1) < Me._currentWrapCount Then
                                     If (Me._headIndex > _tailIndex) Then
                                         _previousWrapCount = Me._currentWrapCount
                                     Else
                                         _previousWrapCount = Me._currentWrapCount - 1
                                     End If
-                                    Threading.Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                                 End If
                             End If
                             totalSize -= count

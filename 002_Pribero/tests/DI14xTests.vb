@@ -128,6 +128,29 @@ Public Class DI14xTests
         WaitFor(Function() gaps > 0)
     End Sub
 
+    ' On an instrument that answers nothing, Connect and the serial number query give up (no
+    ' serial number) rather than wait for ever.
+    <Theory, InlineData("DI-145"), InlineData("DI-149"), InlineData("DI-155")>
+    Public Sub ASilentDeviceGivesNoSerialNumber(model As String)
+        Using silent As New SilentInstrument()
+            Open(model)
+            CType(dev.Connection, UsbConnection).Port = silent.OnPseudoTerminal()
+            Assert.Equal(StartResultCode.Success, Within(Of StartResultCode)(Function() CObj(dev).Connect()))
+            Assert.True(String.IsNullOrEmpty(Within(Function() dev.SerialNumber)))
+        End Using
+    End Sub
+
+    ' With no echo of "start", Start fails and the device is not running.
+    <Theory, InlineData("DI-145"), InlineData("DI-149"), InlineData("DI-155")>
+    Public Sub StartFailsWhenTheDeviceDoesNotEcho(model As String)
+        Using silent As New SilentInstrument()
+            Open(model, 0)
+            CType(dev.Connection, UsbConnection).Port = silent.OnPseudoTerminal()
+            Assert.Equal(StartResultCode.GeneralFailure, Within(Function() dev.Start()))
+            Assert.False(dev.IsRunning)
+        End Using
+    End Sub
+
     <Theory, InlineData("DI-149"), InlineData("DI-155")>
     Public Sub DigitalOutputSendsTheDCommand(model As String)
         Open(model)
@@ -228,6 +251,21 @@ Public Class DI14xTests
         Next
         Assert.All(Counts(), Sub(count) Assert.Equal(0, count))
         Assert.InRange(mostAfterWrap, 1, 700000)
+    End Sub
+
+    ' A serial number asked for while the device streams is not queried then: the query would
+    ' drop stream bytes and put its reply among them. The ramps go on unbroken across it.
+    <Theory>
+    <InlineData("DI-145", New Integer() {0, 8}, New Integer() {4095, 3})>
+    <InlineData("DI-149", New Integer() {0, 10}, New Integer() {4095, 16383})>
+    <InlineData("DI-155", New Integer() {0, 9}, New Integer() {16383, 16383})>
+    Public Sub ReadingTheSerialNumberWhileStreamingKeepsTheStream(model As String, channels As Integer(), channelMasks As Integer())
+        StreamRamps(model, channels, channelMasks, 0)
+        dev.Start()
+        ReadInterleaved(20)
+        Within(Function() dev.SerialNumber)
+        ReadInterleaved(100)
+        Assert.DoesNotContain("info 6", standIn.Commands)
     End Sub
 
     ' Not on the DI-145: its decoding waits 10 ms on each port event, so two laps take it half a minute.

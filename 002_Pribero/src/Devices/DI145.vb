@@ -115,8 +115,8 @@ Public Class DI145
     Public ReadOnly Property SerialNumber As String Implements IDevice.SerialNumber
         Get
             ' An empty result is not cached, so the device is queried again on every access until
-            ' it returns a serial number.
-            If _serialNumber = "" Then
+            ' it returns a serial number. It is not queried while it streams.
+            If _serialNumber = "" And Not _acquiring Then
                 _serialNumber = GetSerialNumber()
             End If
             Return _serialNumber
@@ -295,10 +295,10 @@ Public Class DI145
         confirmation = ""
         startSW = New Stopwatch
         startSW.Start()
-        ' Bytes are read one at a time so the partial match can be reset as soon as it stops being
-        ' a prefix of the command. The loop ends only when the whole echo has arrived, and startSW
-        ' is never checked.
-        Do Until gotConfirmation
+        ' Bytes are read one at a time; when the text so far stops being a prefix of the command,
+        ' its first bytes are dropped until it is one again. The loop ends when the whole echo has
+        ' arrived or after 10 s, when Start fails.
+        Do Until gotConfirmation Or startSW.ElapsedMilliseconds >= 10000
             Thread.Sleep(5)
 
             If _Connection.Available > 0 Then
@@ -307,11 +307,12 @@ Public Class DI145
                 If confirmation = startCommand Then gotConfirmation = True
                 For i As Integer = 0 To Len(confirmation) - 1
                     If Not CStr(confirmation.Substring(0)) = CStr(startCommand.Substring(0, Len(confirmation))) Then
-                        confirmation = ""
+                        confirmation = confirmation.Substring(1)
                     End If
                 Next i
             End If
         Loop
+        If Not gotConfirmation Then Return StartResultCode.GeneralFailure
 
 
         ' _acquiring is set only after the echo has matched. Until then OnNewData ignores incoming
@@ -355,10 +356,11 @@ Public Class DI145
             For Each ch As Channels.IChannel In Channels
                 If GetType(IIn).IsAssignableFrom(ch.GetType) Then
                     If ch.Enabled Then
-                        ' Busy-waits with no timeout while available is below scans. available is
-                        ' not reset between channels.
+                        ' Waits with no timeout while available is below scans. available is not
+                        ' reset between channels.
                         Do While available < scans
                             available = CType(ch, IIn).Available
+                            If available < scans Then Thread.Sleep(1)
                         Loop
 
                         Dim arr(scans) As Int16
@@ -771,7 +773,7 @@ Public Class DI145
         'info 6 "serial number"
         Do Until _Connection._SerialPort.BytesToRead >= 12
             Thread.Sleep(10) ' do nothing...
-
+            If timer.ElapsedMilliseconds > 3000 Then Return ""
         Loop
         timer.Stop()
 

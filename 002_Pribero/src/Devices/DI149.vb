@@ -151,8 +151,8 @@ Namespace Devices
         ReadOnly Property SerialNumber As String Implements IDevice.SerialNumber
             Get
                 ' The serial number is queried once and cached. An empty result is queried again
-                ' on the next read.
-                If _serialNumber = "" Then
+                ' on the next read, but not while the device streams.
+                If _serialNumber = "" And Not _acquiring Then
                     _serialNumber = GetSerialNumber()
                 Else
                 End If
@@ -325,10 +325,11 @@ Namespace Devices
             responseTimer = New Stopwatch
             responseTimer.Start()
             ' Bytes are read one at a time until the device echoes exactly "start" plus CR.
-            ' Whenever the text so far stops being a prefix of the command, it is cleared. For
-            ' example, a stray "x" is dropped before "s" starts a fresh match. The method returns
-            ' only after the echo arrives.
-            While checkmark = False
+            ' Whenever the text so far stops being a prefix of the command, its first bytes are
+            ' dropped until it is one again. For example, a stray "x" is dropped before "s" starts
+            ' a fresh match, and a stray "s" before the echo leaves the echo's "s". With no echo
+            ' within 10 s, Start fails.
+            While checkmark = False And responseTimer.ElapsedMilliseconds < 10000
                 System.Threading.Thread.Sleep(5)
                 If _Connection.Available > 0 Then
                     Dim totalbytes As Integer = _Connection.Read(charByte, 0, 1)
@@ -336,12 +337,13 @@ Namespace Devices
                     If daqReturn = cmdString Then checkmark = True
                     For index As Integer = 0 To Len(daqReturn) - 1
 
-                        If daqReturn.Substring(0) <> cmdString.Substring(0, Len(daqReturn)) Then daqReturn = ""
+                        If daqReturn.Substring(0) <> cmdString.Substring(0, Len(daqReturn)) Then daqReturn = daqReturn.Substring(1)
                     Next
                 Else
 
                 End If
             End While
+            If checkmark = False Then Return StartResultCode.GeneralFailure
 
             ' OnNewData ignores connection events until this flag is set. Setup replies therefore
             ' reach only the reads in this method.
@@ -391,6 +393,7 @@ Namespace Devices
                             'Pull in data from channels
                             Do While bytesavailable < scans
                                 bytesavailable = CType(channel, IIn).Available
+                                If bytesavailable < scans Then System.Threading.Thread.Sleep(1)
                             Loop
                             Dim bytebuffer(scans) As Short
                             CType(channel, IIn).GetData(Of Short)(bytebuffer, 0, scans)
@@ -1023,9 +1026,10 @@ Namespace Devices
             Dim responseTimer As Stopwatch
             responseTimer = New Stopwatch
             responseTimer.Start()
-            ' This waits with no time limit until at least 12 bytes are buffered.
+            ' This waits until at least 12 bytes are buffered; after 3 s the serial number is empty.
             While (_Connection._SerialPort.BytesToRead < 12)
                 System.Threading.Thread.Sleep(10)
+                If responseTimer.ElapsedMilliseconds > 3000 Then Return ""
             End While
             responseTimer.Stop()
             Dim response As String = _Connection._SerialPort.ReadExisting()

@@ -98,10 +98,10 @@ Namespace Devices
             Get
                 'call method to get serial number, use read only property in case we
                 'want to change ever change how serial number is compiled
-                If _serialNumber = "" Then
+                If _serialNumber = "" And Not _acquiring Then
                     ' In VB a Nothing string compares equal to "". A failed read, which returns
                     ' Nothing or "", is therefore retried on the next access instead of being
-                    ' cached.
+                    ' cached. The device is not queried while it streams.
                     _serialNumber = GetSerialNumber()
                 End If
                 Return _serialNumber
@@ -325,10 +325,10 @@ Namespace Devices
             Dim bufferString As String = ""
             Dim test As New Stopwatch
             test.Start()
-            ' This loop blocks until the bytes gathered equal "start" & CR. There is no timeout,
-            ' so a device that never echoes keeps Start here. Any byte that breaks the prefix
-            ' discards what was gathered, so the echo must arrive as one unbroken run.
-            While Success = False
+            ' This loop waits until the bytes gathered equal "start" & CR, for at most 10 s. When
+            ' a byte breaks the prefix, the first bytes gathered are dropped until what is left is
+            ' a prefix again, so stray bytes before the echo do not hide it.
+            While Success = False And test.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(5)
                 If _Connection.Available > 0 Then
                     'read back what we got
@@ -341,18 +341,18 @@ Namespace Devices
                     'try to find partial match
                     For index = 0 To Len(bufferString) - 1
                         If bufferString.Substring(0) <> responseString.Substring(0, Len(bufferString)) Then
-                            bufferString = ""
+                            bufferString = bufferString.Substring(1)
                         End If
                     Next
                 End If
             End While
+            If Success = False Then Return StartResultCode.GeneralFailure
 
             'set running flag
             _acquiring = True
-            ' Success is the only code Start returns; failures show up as exceptions or as the
-            ' wait above never ending. Until _acquiring was set above, OnNewData ignored events,
-            ' so stream bytes that arrived after the echo wait in the connection for the next
-            ' decoding pass.
+            ' With no echo, Start has returned GeneralFailure above. Until _acquiring was set
+            ' above, OnNewData ignored events, so stream bytes that arrived after the echo wait in
+            ' the connection for the next decoding pass.
             _Running = True
 
             'indicate success
@@ -428,6 +428,7 @@ Namespace Devices
                         'ensure that the min number of interleaved scans are available in the channel buffers
                         While channelScansAvailable < scans
                             channelScansAvailable = DirectCast(channel, IIn).Available
+                            If channelScansAvailable < scans Then Threading.Thread.Sleep(1)
                         End While
 
                         'get the scan counts from the current channel
@@ -1079,7 +1080,7 @@ Namespace Devices
                     _Connection.Connect()
                 End If
                 ' Discarding the input buffer drops any stream bytes waiting in the port, so
-                ' reading SerialNumber during acquisition loses those samples.
+                ' SerialNumber does not call this during acquisition.
                 _Connection._SerialPort.DiscardInBuffer()
                 'send command
                 _Connection._SerialPort.Write("info 6" & Chr(13))

@@ -118,10 +118,10 @@ Public Class ScanListModelTests
     ''' the count of three and the dividers of 75 scans a second for three channels.
     ''' </summary>
     <Theory>
-    <InlineData("DI-710", "X09", "M0009")>
+    <InlineData("DI-710", "X0F", "M0009")>
     <InlineData("DI-718", "X09", "M0009")>
     <InlineData("DI-718Bx", "XBD", "M00BD")>
-    <InlineData("DI-161", "X09", "M0009")>
+    <InlineData("DI-161", "X0F", "M0009")>
     Public Sub RateSetsTheDividersAtEveryStart(model As String, x As String, m As String)
         Using s As New Session(model)
             Assert.Equal(StartResultCode.Success, s.Connect())

@@ -728,8 +728,8 @@ Public Class DI161
             Dim resp As String
             Dim _timer As New Stopwatch()
 
-            ' next set CFC1 (the sample rate) divider through the interim counter (the DAC under the hood)
-            resp = ControlChars.NullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            ' first set CFC0 (the clock prescaler) to the sample divider
+            resp = ControlChars.NullChar & "X" & CInt(_ClockDivider(0)).ToString("X2")
 
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(resp), 0, Len(resp))
             _timer.Start()
@@ -749,7 +749,7 @@ Public Class DI161
             End If
 
 
-            ' first set CFC0 (the sample rate) divider through the interim counter (the DAC under the hood)
+            ' next set CFC1 (the sample rate) to the burst divider
             resp = ControlChars.NullChar & "M" & CInt(_ClockDivider(1)).ToString("X4")
 
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(resp), 0, Len(resp))

@@ -1032,9 +1032,9 @@ Namespace Devices
             End Try
         End Function
         ''' <summary>
-        ''' Drains stale input, then sends the burst divider twice, once as two hex digits and once
-        ''' as four, discarding each reply. Example: a divider of 8 gives "X08" and then "M0008".
-        ''' Returns 0 even if a wait times out.
+        ''' Drains stale input, then sends the sample divider as two hex digits and the burst
+        ''' divider as four, discarding each reply. Example: dividers 15 and 8 give "X0F" and then
+        ''' "M0008". Returns 0 even if a wait times out.
         ''' </summary>
         Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
             Try
@@ -1051,7 +1051,7 @@ Namespace Devices
 
                 ' first do the counter setup on the device
                 sw = New Stopwatch
-                returnString = ChrW(0) & "X" & CType(_ClockDivider(1), Int32).ToString("X2")
+                returnString = ChrW(0) & "X" & CType(_ClockDivider(0), Int32).ToString("X2")
                 CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
                 sw.Start()
                 Do While (CType(_Connection, IConnectionIO).Available < 3) And (sw.ElapsedMilliseconds < 10000)

@@ -269,6 +269,34 @@ Public Class ScanListModelTests
         Assert.Equal(nearest, miss(device.BurstRateDivider(0), device.BurstRateDivider(1)), 9)
     End Sub
 
+    ''' <summary>
+    ''' Rule: no search picks a negative second divider. Where the nearest d of some k falls below 0
+    ''' (500 scans a second on two channels, or 5,000 on four, more than the device gives), the
+    ''' pair is the nearest of those whose d is 0 or more; so for the search of an analog channel,
+    ''' of the device and of the digital channel.
+    ''' </summary>
+    <Theory>
+    <InlineData("DI-710", 2, 500.0)>
+    <InlineData("DI-710", 4, 5000.0)>
+    <InlineData("DI-161", 2, 500.0)>
+    <InlineData("DI-161", 4, 5000.0)>
+    Public Sub DividersAreNeverNegative(model As String, channels As Integer, rate As Double)
+        Dim device = NewDevice(model)
+        For channel = 0 To channels - 1
+            device.Channels(channel).Enabled = True
+        Next
+        Assert.Equal(channels, CObj(device).ChannelsEnabled)
+        Dim miss = Function(k As Double, d As Double) Math.Abs(14400 / ((k + 1) * (channels + d)) - rate)
+        Dim first = If(14400 / rate / channels - 1 < 13, 0, 13)
+        Dim nearest = Enumerable.Range(first, 256 - first).Min(Function(k) miss(k, Math.Max(0, Math.Round(14400 / rate / (k + 1) - channels))))
+        Dim derive = device.GetType().GetMethod("DeriveClockDividers", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        For Each search As Action In {Sub() device.Channels(0).SampleRate = rate, Sub() derive.Invoke(device, {rate}), Sub() device.Channels(16).SampleRate = rate}
+            search()
+            Assert.InRange(device.BurstRateDivider(1), 0, 32767)
+            Assert.Equal(nearest, miss(device.BurstRateDivider(0), device.BurstRateDivider(1)), 9)
+        Next
+    End Sub
+
     ''' <summary>Rule: the serial number is what follows the first whole "N0", whatever comes before it.</summary>
     <Theory>
     <InlineData("DI-710")>

@@ -609,6 +609,8 @@ Public Class DI710AnalogVoltageIn
                     _ClockDevider2 = (_Device._BaseClockFrequency / requestedRate) / ((_ClockDevider1 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
                     If _ClockDevider2 > 32767 Then
                         _ClockDevider2 = 32767
+                    ElseIf _ClockDevider2 < 0 Then
+                        _ClockDevider2 = 0
                     End If
 
                     actualSampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2) * (_ClockDevider1 + 1))

@@ -423,6 +423,8 @@ Namespace Channels
                     _ClockDevider2 = (_Device._BaseClockFrequency / requestedRate) / ((_ClockDevider1 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
                     If _ClockDevider2 > 32767 Then
                         _ClockDevider2 = 32767
+                    ElseIf _ClockDevider2 < 0 Then
+                        _ClockDevider2 = 0
                     End If
 
                     _Cfreq = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2) * (_ClockDevider1 + 1))
@@ -449,6 +451,8 @@ Namespace Channels
                     _ClockDevider2 = (_Device._BaseClockFrequency / requestedRate) / ((_ClockDevider1 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
                     If _ClockDevider2 > 32767 Then
                         _ClockDevider2 = 32767
+                    ElseIf _ClockDevider2 < 0 Then
+                        _ClockDevider2 = 0
                     End If
 
                     _Cfreq = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2) * (_ClockDevider1 + 1))

@@ -1199,10 +1199,12 @@ Public Class DI161
                     ' 1 = 8 and exactly 100.
                     CFC1COUNTER = _BaseClockFrequency / _SampleRate / (CFC0COUNTER + 1) - (_channelsEnabled + _StorageEnabled)
 
-                    'If the CFC1COUNTER exceeds 32767, reset it to the max value
+                    'If the CFC1COUNTER exceeds 32767, reset it to the max value; below 0, to 0
 
                     If CFC1COUNTER > 32767 Then
                         CFC1COUNTER = 32767
+                    ElseIf CFC1COUNTER < 0 Then
+                        CFC1COUNTER = 0
                     End If
 
                     calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + CFC1COUNTER) * (CFC0COUNTER + 1))
@@ -1226,10 +1228,12 @@ Public Class DI161
                 For CFC0COUNTER = 13 To 255
                     CFC1COUNTER = _BaseClockFrequency / _SampleRate / (CFC0COUNTER + 1) - (_channelsEnabled + _StorageEnabled)
 
-                    'If the CFC1COUNTER exceeds 32767, reset it to the max value
+                    'If the CFC1COUNTER exceeds 32767, reset it to the max value; below 0, to 0
 
                     If CFC1COUNTER > 32767 Then
                         CFC1COUNTER = 32767
+                    ElseIf CFC1COUNTER < 0 Then
+                        CFC1COUNTER = 0
                     End If
 
                     calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + CFC1COUNTER) * (CFC0COUNTER + 1))

@@ -1453,9 +1453,10 @@ Namespace Devices
                         ' and 102.857 Hz; 14 gives burst 9 and 96 Hz; 15 gives burst 8 and exactly
                         ' 100 Hz, which ends the loop.
                         rawBurstIndex = Math.Round((_BaseClockFrequency / _SampleRate / (sampleRateIndex + 1)) - (_channelsEnabled + _StorageEnabled))
-                        ' The burst divider is capped at 32767. With very low rates the cap can
-                        ' leave a large error for small sample dividers.
+                        ' The burst divider is held within 0..32767. With very low rates the cap
+                        ' can leave a large error for small sample dividers.
                         If rawBurstIndex > 32767 Then rawBurstIndex = 32767
+                        If rawBurstIndex < 0 Then rawBurstIndex = 0
                         rawBurstClockRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
                         potentialDelta = Math.Abs(rawBurstClockRate - _SampleRate)
                         If potentialDelta < bestIntervalIndexRate Then
@@ -1472,6 +1473,7 @@ Namespace Devices
                     For sampleRateIndex = 13 To 255
                         rawBurstIndex = Math.Round((_BaseClockFrequency / _SampleRate / (sampleRateIndex + 1)) - (_channelsEnabled + _StorageEnabled))
                         If rawBurstIndex > 32767 Then rawBurstIndex = 32767
+                        If rawBurstIndex < 0 Then rawBurstIndex = 0
                         rawBurstClockRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
                         potentialDelta = Math.Abs(rawBurstClockRate - _SampleRate)
                         If potentialDelta < bestIntervalIndexRate Then

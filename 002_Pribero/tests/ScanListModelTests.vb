@@ -22,7 +22,7 @@ Public Class ScanListModelTests
         End Sub
 
         ' Connect and DisConnect are on each device class, not on IDevice. Connect and Start
-        ' wait for replies without bound.
+        ' may wait for replies without bound.
         Public Function Connect() As StartResultCode
             Return Within(Of StartResultCode)(Function() CObj(Device).Connect())
         End Function
@@ -50,7 +50,7 @@ Public Class ScanListModelTests
         End Select
     End Function
 
-    ''' <summary>Runs work on a thread of its own and fails unless it ends within 30 seconds (the library's waits have no bound).</summary>
+    ''' <summary>Runs work on a thread of its own and fails unless it ends within 30 seconds (some of the library's waits have no bound).</summary>
     Private Shared Function Within(Of T)(work As Func(Of T)) As T
         Dim task = Tasks.Task.Run(work)
         Assert.True(task.Wait(30000), "no result within 30 s")
@@ -295,6 +295,48 @@ Public Class ScanListModelTests
             Assert.InRange(device.BurstRateDivider(1), 0, 32767)
             Assert.Equal(nearest, miss(device.BurstRateDivider(0), device.BurstRateDivider(1)), 9)
         Next
+    End Sub
+
+    ''' <summary>An instrument that echoes each command, and "Y0008" with its calibration bytes, but answers neither "N0" nor "S1".</summary>
+    Private NotInheritable Class NoStartInstrument
+        Inherits Instrument
+
+        Protected Overrides Sub Received(buffer As Byte(), count As Integer)
+            Dim command = System.Text.Encoding.ASCII.GetString(buffer, 0, count).Trim(ControlChars.NullChar)
+            Record(command)
+            If command.StartsWith("Y") Then
+                Send(command & " 00 80 00 80 00 80 00 80")
+            ElseIf Not command.StartsWith("N") AndAlso Not command.StartsWith("S") Then
+                Send(command)
+            End If
+        End Sub
+
+        Protected Overrides Function EncodeSample(channel As Integer, value As Integer, first As Boolean) As Byte()
+            Return New Byte() {}
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A device that leaves the serial number query unanswered fails Connect, and one that leaves
+    ''' the start unanswered fails Start and does not run; each gives up after 10 seconds.
+    ''' </summary>
+    <Theory>
+    <InlineData("DI-710")>
+    <InlineData("DI-161")>
+    Public Sub UnansweredConnectAndStartFail(model As String)
+        Using silent As New SilentInstrument(), noStart As New NoStartInstrument()
+            Dim device = NewDevice(model)
+            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = silent.OnTcp()}
+            Assert.Equal(StartResultCode.GeneralFailure, Within(Of StartResultCode)(Function() CObj(device).Connect()))
+            CObj(device).DisConnect()
+            device = NewDevice(model)
+            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = noStart.OnTcp()}
+            device.Channels(0).Enabled = True
+            Assert.Equal(StartResultCode.GeneralFailure, Within(Function() device.Start()))
+            Assert.False(device.IsRunning)
+            Assert.Contains("S1", noStart.Commands)
+            CObj(device).DisConnect()
+        End Using
     End Sub
 
     ''' <summary>Rule: the serial number is what follows the first whole "N0", whatever comes before it.</summary>

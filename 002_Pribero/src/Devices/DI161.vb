@@ -194,10 +194,10 @@ Public Class DI161
     End Function
 
     ''' <summary>
-    ''' Drains pending input, sends NUL "N0" and blocks with no time limit until 12 bytes are
+    ''' Drains pending input, sends NUL "N0" and waits up to 10 seconds until 12 bytes are
     ''' waiting, then returns the 8 ASCII characters after the first "N0". A reply too short to hold
-    ''' 8 bytes after the match makes GetBytesAfterSignature return Nothing and GetString throw; the
-    ''' exception is rethrown. Unlike GetSerialNumber1, this does not touch _PGHFlag.
+    ''' 8 bytes after the match, or none, makes GetBytesAfterSignature return Nothing and GetString
+    ''' throw; the exception is rethrown. Unlike GetSerialNumber1, this does not touch _PGHFlag.
     ''' </summary>
     Private Function GetSerialNumber() As String
         Try
@@ -216,7 +216,7 @@ Public Class DI161
             Dim timer As New Stopwatch()
             timer.Start()
 
-            While CType(_Connection, IConnectionIO).Available < 12
+            While CType(_Connection, IConnectionIO).Available < 12 And timer.ElapsedMilliseconds < 10000
                 System.Threading.Thread.Sleep(10)
             End While
             timer.Stop()
@@ -1614,10 +1614,10 @@ Public Class DI161
             _timer.Start()
 
             ' The echo is read one byte at a time, and a byte that breaks the "S1" prefix discards
-            ' what was collected. The loop ends only when "S1" is seen; the stopwatch is not
-            ' consulted. _acquiring is still False here, so OnNewData leaves these bytes for this
+            ' what was collected. The loop ends when "S1" is seen, or after 10 seconds, which fails
+            ' the start. _acquiring is still False here, so OnNewData leaves these bytes for this
             ' loop instead of decoding them as samples.
-            While bInterleaved = False
+            While bInterleaved = False And _timer.ElapsedMilliseconds < 10000
                 Thread.Sleep(5)
                 If CType(_Connection, IConnectionIO).Available > 0 Then
                     Dim check As Integer = CType(_Connection, IConnectionIO).Read(startReply, 0, 1)
@@ -1637,6 +1637,9 @@ Public Class DI161
             End While
 
             _timer.Stop()
+            If Not bInterleaved Then
+                Return StartResultCode.GeneralFailure
+            End If
 
             ' Set only after the echo, so the next bytes OnNewData decodes are sample data.
             _acquiring = True

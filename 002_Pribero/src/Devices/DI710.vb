@@ -324,8 +324,8 @@ Namespace Devices
 
 #Region "Public Methods"
         ''' <summary>
-        ''' Success requires IsConnected after Connect. Reading the serial number then blocks until
-        ''' the device replies.
+        ''' Success requires IsConnected after Connect and a reply to the serial number query, which
+        ''' the device is given 10 seconds to send.
         ''' </summary>
         Public Function Connect() As StartResultCode
             Try
@@ -448,9 +448,8 @@ Namespace Devices
                 responseString = ""
                 sw = New Stopwatch
                 sw.Start()
-                ' There is no timeout here. The Stopwatch is never read, so Start blocks until the
-                ' echo arrives.
-                Do While Not foundStatusMessage
+                ' Without the echo within 10 seconds, Start fails.
+                Do While Not foundStatusMessage And sw.ElapsedMilliseconds < 10000
 
                     Thread.Sleep(5)
                     If CType(_Connection, IConnectionIO).Available > 0 Then
@@ -468,6 +467,9 @@ Namespace Devices
                     End If
 
                 Loop
+                If Not foundStatusMessage Then
+                    Return StartResultCode.GeneralFailure
+                End If
                 ' Only after the echo does OnNewData begin decoding incoming bytes.
                 _acquiring = True
                 _Running = True
@@ -589,8 +591,8 @@ Namespace Devices
 
         ''' <summary>
         ''' Drains stale input, sends the serial-number query and returns the 8 bytes that follow
-        ''' "N0" in the reply. The wait has no timeout, so this blocks until at least 12 bytes
-        ''' arrive. If the reply is too short after the signature, GetString receives Nothing and
+        ''' "N0" in the reply. The wait for at least 12 bytes gives up after 10 seconds. If the
+        ''' reply is too short after the signature, or none came, GetString receives Nothing and
         ''' throws, and the exception propagates to the caller.
         ''' </summary>
         Private Function GetSerialNumber() As String
@@ -616,7 +618,7 @@ Namespace Devices
                 CType(_Connection, IConnectionIO).Write(outBuffer, 0, Len(outbufferstring))
                 sw = New Stopwatch
                 sw.Start()
-                Do While CType(_Connection, IConnectionIO).Available < 12
+                Do While CType(_Connection, IConnectionIO).Available < 12 And sw.ElapsedMilliseconds < 10000
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()

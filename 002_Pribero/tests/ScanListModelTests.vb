@@ -297,6 +297,25 @@ Public Class ScanListModelTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' A rate set on the digital channel holds at Start, as one set on an analog channel does: 75
+    ''' scans a second on two channels are the dividers 15 and 10, sent as "X0F" and "M000A".
+    ''' </summary>
+    <Theory>
+    <InlineData("DI-710")>
+    <InlineData("DI-161")>
+    Public Sub DigitalChannelSetsTheRate(model As String)
+        Using s As New Session(model)
+            Assert.Equal(StartResultCode.Success, s.Connect())
+            s.Device.Channels(0).Enabled = True
+            s.Device.Channels(16).Enabled = True
+            s.Device.Channels(16).SampleRate = 75
+            Assert.Equal(StartResultCode.Success, s.Start())
+            s.Device.Stop()
+            Assert.Equal({"X0F", "M000A"}, s.Instrument.Commands.Where(Function(c) "XM".Contains(c(0))))
+        End Using
+    End Sub
+
     ''' <summary>An instrument that echoes each command, and "Y0008" with its calibration bytes, but answers neither "N0" nor "S1".</summary>
     Private NotInheritable Class NoStartInstrument
         Inherits Instrument

@@ -387,12 +387,13 @@ Namespace Channels
     Private Function DeriveClockDividers(ByVal requestedRate As Double) As Integer
 
         ' For each first divider from its start value to 255, the search derives the second
-        ' divider and keeps the pair closest to the request. Only the divider pair is written to
-        ' the device; its stored rate is left unchanged.
+        ' divider and keeps the pair closest to the request. The device keeps the pair and the
+        ' rate it gives, which the next Start derives its dividers from.
         Try
             ' A rate of 0 gets past this check. The Infinity it produces fails the Integer
-            ' conversion and returns -1 from the Catch.
-            If ((requestedRate < 0.0) Or (_Device._channelsEnabled < 1)) Then
+            ' conversion and returns -1 from the Catch. Reading ChannelsEnabled recounts the
+            ' enabled channels.
+            If ((requestedRate < 0.0) Or (_Device.ChannelsEnabled < 1)) Then
                 Return -1
             End If
 
@@ -477,6 +478,7 @@ Namespace Channels
             ' These dividers are shared by every channel of the device.
             _Device._ClockDivider(0) = _BestClockDevider1
             _Device._ClockDivider(1) = _BestClockDevider2
+            _Device._SampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _BestClockDevider2) * (_BestClockDevider1 + 1))
 
             Return 0
         Catch ex As Exception

@@ -22,7 +22,7 @@ Public Class ScanListModelTests
         End Sub
 
         ' Connect and DisConnect are on each device class, not on IDevice. Connect and Start
-        ' may wait for replies without bound.
+        ' wait up to 10 seconds for a reply.
         Public Function Connect() As StartResultCode
             Return Within(Of StartResultCode)(Function() CObj(Device).Connect())
         End Function
@@ -119,8 +119,8 @@ Public Class ScanListModelTests
     ''' </summary>
     <Theory>
     <InlineData("DI-710", "X0F", "M0009")>
-    <InlineData("DI-718", "X09", "M0009")>
-    <InlineData("DI-718Bx", "XBD", "M00BD")>
+    <InlineData("DI-718", "X0F", "M0009")>
+    <InlineData("DI-718Bx", "X00", "M00BD")>
     <InlineData("DI-161", "X0F", "M0009")>
     Public Sub RateSetsTheDividersAtEveryStart(model As String, x As String, m As String)
         Using s As New Session(model)
@@ -316,48 +316,6 @@ Public Class ScanListModelTests
         End Using
     End Sub
 
-    ''' <summary>An instrument that echoes each command, and "Y0008" with its calibration bytes, but answers neither "N0" nor "S1".</summary>
-    Private NotInheritable Class NoStartInstrument
-        Inherits Instrument
-
-        Protected Overrides Sub Received(buffer As Byte(), count As Integer)
-            Dim command = System.Text.Encoding.ASCII.GetString(buffer, 0, count).Trim(ControlChars.NullChar)
-            Record(command)
-            If command.StartsWith("Y") Then
-                Send(command & " 00 80 00 80 00 80 00 80")
-            ElseIf Not command.StartsWith("N") AndAlso Not command.StartsWith("S") Then
-                Send(command)
-            End If
-        End Sub
-
-        Protected Overrides Function EncodeSample(channel As Integer, value As Integer, first As Boolean) As Byte()
-            Return New Byte() {}
-        End Function
-    End Class
-
-    ''' <summary>
-    ''' A device that leaves the serial number query unanswered fails Connect, and one that leaves
-    ''' the start unanswered fails Start and does not run; each gives up after 10 seconds.
-    ''' </summary>
-    <Theory>
-    <InlineData("DI-710")>
-    <InlineData("DI-161")>
-    Public Sub UnansweredConnectAndStartFail(model As String)
-        Using silent As New SilentInstrument(), noStart As New NoStartInstrument()
-            Dim device = NewDevice(model)
-            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = silent.OnTcp()}
-            Assert.Equal(StartResultCode.GeneralFailure, Within(Of StartResultCode)(Function() CObj(device).Connect()))
-            CObj(device).DisConnect()
-            device = NewDevice(model)
-            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = noStart.OnTcp()}
-            device.Channels(0).Enabled = True
-            Assert.Equal(StartResultCode.GeneralFailure, Within(Function() device.Start()))
-            Assert.False(device.IsRunning)
-            Assert.Contains("S1", noStart.Commands)
-            CObj(device).DisConnect()
-        End Using
-    End Sub
-
     ''' <summary>Rule: the serial number is what follows the first whole "N0", whatever comes before it.</summary>
     <Theory>
     <InlineData("DI-710")>
@@ -399,52 +357,61 @@ Public Class ScanListModelTests
         End Using
     End Sub
 
-    ''' <summary>A device that does not answer the serial number query fails Connect.</summary>
-    <Theory>
-    <InlineData("DI-718")>
-    <InlineData("DI-718Bx")>
-    Public Sub ConnectFailsOnASilentDevice(model As String)
-        Using instrument As New SilentInstrument()
-            Dim device = NewDevice(model)
-            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = instrument.OnTcp()}
-            Assert.Equal(StartResultCode.GeneralFailure, Within(Of StartResultCode)(Function() CObj(device).Connect()))
-            CObj(device).DisConnect()
-        End Using
-    End Sub
+    ''' <summary>The waits on a device that does not answer: a class of its own, which runs beside the others.</summary>
+    Public Class Unanswered
 
-    ''' <summary>A device that answers every command but does not echo "S1" fails Start, and does not run.</summary>
-    <Theory>
-    <InlineData("DI-718")>
-    <InlineData("DI-718Bx")>
-    Public Sub StartFailsWithoutTheStartEcho(model As String)
-        Using instrument As New NoStartEcho()
-            Dim device = NewDevice(model)
-            device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = instrument.OnTcp()}
-            device.Channels(0).Enabled = True
-            Assert.Equal(StartResultCode.GeneralFailure, Within(Function() device.Start()))
-            Assert.Contains("S1", instrument.Commands)
-            Assert.False(device.IsRunning)
-            CObj(device).DisConnect()
-        End Using
-    End Sub
-
-    ''' <summary>Echoes each command and answers "Y" with calibration words of 1.0, but leaves "S1" unanswered.</summary>
-    Private NotInheritable Class NoStartEcho
-        Inherits Instrument
-
-        Protected Overrides Sub Received(buffer As Byte(), count As Integer)
-            For Each received As String In System.Text.Encoding.ASCII.GetString(buffer, 0, count).Split(ChrW(0), StringSplitOptions.RemoveEmptyEntries)
-                Record(received)
-                If received.StartsWith("Y") Then
-                    Send(received & String.Concat(Enumerable.Repeat(" 00 80", Convert.ToInt32(received.Substring(1), 16) \ 2)))
-                ElseIf received <> "S1" Then
-                    Send(received)
-                End If
-            Next
+        ''' <summary>
+        ''' A device that leaves the serial number query unanswered fails Connect, and one that
+        ''' leaves the start unanswered fails Start and does not run, each after 10 seconds; a stray
+        ''' "S" just before the start's echo does not hide it.
+        ''' </summary>
+        <Theory>
+        <InlineData("DI-710")>
+        <InlineData("DI-718")>
+        <InlineData("DI-718Bx")>
+        <InlineData("DI-161")>
+        Public Sub UnansweredConnectAndStartFail(model As String)
+            Using silent As New SilentInstrument(), instrument As New StartReply()
+                Dim device = NewDevice(model)
+                device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = silent.OnTcp()}
+                Assert.Equal(StartResultCode.GeneralFailure, Within(Of StartResultCode)(Function() CObj(device).Connect()))
+                CObj(device).DisConnect()
+                device = NewDevice(model)
+                device.Connection = New TCPConnection(device.GetType()) With {.IPAddress = "127.0.0.1", .Port = instrument.OnTcp()}
+                device.Channels(0).Enabled = True
+                Assert.Equal(StartResultCode.GeneralFailure, Within(Function() device.Start()))
+                Assert.False(device.IsRunning)
+                instrument.StartEcho = "SS1"
+                Assert.Equal(StartResultCode.Success, Within(Function() device.Start()))
+                device.Stop()
+                CObj(device).DisConnect()
+            End Using
         End Sub
 
-        Protected Overrides Function EncodeSample(channel As Integer, value As Integer, first As Boolean) As Byte()
-            Return New Byte() {}
-        End Function
+        ''' <summary>
+        ''' Echoes each command and answers "Y" with calibration words of 1.0, as the stand-in does,
+        ''' but answers "S1" with StartEcho, nothing at first.
+        ''' </summary>
+        Private NotInheritable Class StartReply
+            Inherits Instrument
+            Public StartEcho As String = ""
+
+            Protected Overrides Sub Received(buffer As Byte(), count As Integer)
+                For Each received As String In System.Text.Encoding.ASCII.GetString(buffer, 0, count).Split(ChrW(0), StringSplitOptions.RemoveEmptyEntries)
+                    Record(received)
+                    If received.StartsWith("Y") Then
+                        Send(received & String.Concat(Enumerable.Repeat(" 00 80", Convert.ToInt32(received.Substring(1), 16) \ 2)))
+                    ElseIf received <> "S1" Then
+                        Send(received)
+                    ElseIf StartEcho <> "" Then
+                        Send(StartEcho)
+                    End If
+                Next
+            End Sub
+
+            Protected Overrides Function EncodeSample(channel As Integer, value As Integer, first As Boolean) As Byte()
+                Return New Byte() {}
+            End Function
+        End Class
     End Class
 End Class

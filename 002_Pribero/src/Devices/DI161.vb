@@ -1613,8 +1613,8 @@ Public Class DI161
             Dim _timer As New Stopwatch()
             _timer.Start()
 
-            ' The echo is read one byte at a time, and a byte that breaks the "S1" prefix discards
-            ' what was collected. The loop ends when "S1" is seen, or after 10 seconds, which fails
+            ' The echo is read one byte at a time, and a byte that breaks the "S1" prefix drops the
+            ' first bytes collected until the rest is a prefix again. The loop ends when "S1" is seen, or after 10 seconds, which fails
             ' the start. _acquiring is still False here, so OnNewData leaves these bytes for this
             ' loop instead of decoding them as samples.
             While bInterleaved = False And _timer.ElapsedMilliseconds < 10000
@@ -1628,7 +1628,7 @@ Public Class DI161
                     End If
                     For index As Integer = 0 To Len(Sb) - 1
                         If Sb.Substring(0) <> chk_start.Substring(0, Len(Sb)) Then
-                            Sb = ""
+                            Sb = Sb.Substring(1)
                         End If
 
                     Next

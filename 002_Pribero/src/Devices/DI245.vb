@@ -386,7 +386,8 @@ Namespace Devices
             stopWatch.Start()
 
             ' The echo is read one byte at a time and built up. A partial reply that stops being a
-            ' prefix of "S1" is discarded, so stray bytes before the echo do not block the match.
+            ' prefix of "S1" loses its first bytes until it is one again, so stray bytes before the
+            ' echo do not block the match.
             ' The leading Chr(0) is sent but is not expected back.
             While Not success And stopWatch.ElapsedMilliseconds < 10000
                 Thread.Sleep(5)
@@ -396,7 +397,7 @@ Namespace Devices
                     If response = command Then success = True
                     For i As Integer = 0 To Len(response) - 1
                         If Not response.Substring(0) = command.Substring(0, Len(response)) Then
-                            response = ""
+                            response = response.Substring(1)
                         End If
                     Next
 

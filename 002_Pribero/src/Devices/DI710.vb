@@ -460,9 +460,10 @@ Namespace Devices
 
                         End If
                         For i = 0 To Len(responseString) - 1
-                            ' responseString is cleared whenever it stops being a prefix of "S1".
-                            ' Example: "x" is dropped, then "S" and "S1" are kept.
-                            If (responseString.Substring(0) <> messageString.Substring(0, Len(responseString))) Then responseString = ""
+                            ' responseString loses its first byte whenever it stops being a prefix
+                            ' of "S1". Example: "x" is dropped, then "S" and "S1" are kept; of "SS",
+                            ' the second "S" is kept.
+                            If (responseString.Substring(0) <> messageString.Substring(0, Len(responseString))) Then responseString = responseString.Substring(1)
                         Next
                     End If
 

@@ -358,7 +358,7 @@ Public Class DI718
             Dim watch As New Stopwatch
             watch.Start()
             ' Bytes are read one at a time. Whenever the text so far stops being a prefix of "S1",
-            ' it is dropped, so stray bytes before the echo are skipped. Without the echo within 10
+            ' its first bytes are dropped, so stray bytes before the echo are skipped. Without the echo within 10
             ' seconds, Start fails.
             While responseFound = False And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(5)
@@ -372,7 +372,7 @@ Public Class DI718
                     End If
                     For index As Integer = 0 To Len(returnString) - 1
                         If returnString.Substring(0) <> command.Substring(0, Len(returnString)) Then
-                            returnString = ""
+                            returnString = returnString.Substring(1)
                         End If
                     Next
                 End If
@@ -756,8 +756,9 @@ Public Class DI718
         End Try
     End Function
     ''' <summary>
-    ''' Sends the instruction-rate divider twice, as an X and an M command. It waits up to 10
-    ''' seconds for a 3-byte and then a 5-byte reply and drains each. Start uses this variant.
+    ''' Sends the sample divider in an X command and the burst divider in an M command. It waits
+    ''' up to 10 seconds for a 3-byte and then a 5-byte reply and drains each. Start uses this
+    ''' variant.
     ''' Returns -1 on error.
     ''' </summary>
     Private Function SetCounterOnDevice1(_SampleRate As Double) As Integer
@@ -771,8 +772,8 @@ Public Class DI718
 
             Dim watch As New Stopwatch
             ' X2 and X4 set only a minimum width, so 300 would go as "12C" and "012C". Example:
-            ' IRateDiv 7 sends "X07" and then "M0007".
-            Dim s As String = Chr(0) & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            ' dividers 15 and 7 send "X0F" and then "M0007".
+            Dim s As String = Chr(0) & "X" & CInt(_ClockDivider(0)).ToString("X2")
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
             watch.Start()
             While CType(_Connection, IConnectionIO).Available < 3 And watch.ElapsedMilliseconds < 10000

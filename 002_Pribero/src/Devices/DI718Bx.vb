@@ -517,8 +517,8 @@ Public Class DI718Bx
             Dim elapsedTimer As Stopwatch = New Stopwatch()
             elapsedTimer.Start()
             ' Reads one byte at a time so that sample bytes arriving right after the echo stay in
-            ' the connection for ProcessBinaryData. The collected text is kept only while it is a
-            ' prefix of "S1". Without the full echo within 10 seconds, Start fails.
+            ' the connection for ProcessBinaryData. The collected text loses its first bytes while it
+            ' is not a prefix of "S1". Without the full echo within 10 seconds, Start fails.
             While (serverReplyCollected = False) And (elapsedTimer.ElapsedMilliseconds < 10000)
 
                 Thread.Sleep(5)
@@ -532,7 +532,7 @@ Public Class DI718Bx
 
                     For ix As Integer = 0 To Len(serverReply) - 1
                         If (serverReply.Substring(0) <> endofCommand.Substring(0, Len(serverReply))) Then
-                            serverReply = ""
+                            serverReply = serverReply.Substring(1)
                         End If
 
                     Next
@@ -1149,8 +1149,9 @@ Public Class DI718Bx
     '' <returns></returns>
     '' <remarks></remarks>
     Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
-        ' Sends the burst divider twice, as "X" with two hex digits and then "M" with four,
-        ' waiting for 3 and then 5 reply bytes. Example: 143 gives "X8F" and "M008F".
+        ' Sends the sample divider as "X" with two hex digits and then the burst divider as "M"
+        ' with four, waiting for 3 and then 5 reply bytes. Example: 0 and 143 give "X00" and
+        ' "M008F".
         Try
 
             ''Flush the input buffer
@@ -1162,7 +1163,7 @@ Public Class DI718Bx
 
             Dim elapsedTimer As Stopwatch = New Stopwatch()
 
-            Dim command = ControlChars.NullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            Dim command = ControlChars.NullChar & "X" & CInt(_ClockDivider(0)).ToString("X2")
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             elapsedTimer.Start()
             While (CType(_Connection, IConnectionIO).Available < 3) And (elapsedTimer.ElapsedMilliseconds < 10000) '10 second timeout

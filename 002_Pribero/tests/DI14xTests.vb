@@ -128,6 +128,22 @@ Public Class DI14xTests
         WaitFor(Function() gaps > 0)
     End Sub
 
+    ' A read of more scans than will ever come, after Stop: once no new scan has come for 10 s it
+    ' gives -1, and the scans held are still there to read.
+    <Theory, InlineData("DI-145"), InlineData("DI-149"), InlineData("DI-155")>
+    Public Sub GivesUpOnScansThatNeverCome(model As String)
+        Open(model, 0)
+        standIn.Values(0) = 100
+        dev.Start()
+        WaitFor(Function() CType(Channel(0), IIn).Available >= 10)
+        dev.Stop()
+        Dim held = CType(Channel(0), IIn).Available
+        Dim buffer(held) As Short
+        Assert.Equal(-1, Within(Function() dev.GetInterleavedData(buffer, 0, held + 1)))
+        Assert.Equal(held, Within(Function() dev.GetInterleavedData(buffer, 0, held)))
+        Assert.All(buffer.Take(held), Sub(v) Assert.Equal(100S, v))
+    End Sub
+
     ' On an instrument that answers nothing, Connect and the serial number query give up (no
     ' serial number) rather than wait for ever.
     <Theory, InlineData("DI-145"), InlineData("DI-149"), InlineData("DI-155")>

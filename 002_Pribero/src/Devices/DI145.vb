@@ -353,15 +353,19 @@ Public Class DI145
             Dim counter As Integer = 0
             Dim j As Integer = 0
             Dim interleaveList As New List(Of Queue(Of Int16))
+            Dim watch As Stopwatch = Stopwatch.StartNew()
             For Each ch As Channels.IChannel In Channels
                 If GetType(IIn).IsAssignableFrom(ch.GetType) Then
                     If ch.Enabled Then
-                        ' Waits with no timeout while available is below scans. available is not
-                        ' reset between channels.
-                        Do While available < scans
-                            available = CType(ch, IIn).Available
-                            If available < scans Then Thread.Sleep(1)
+                        ' Waits while available is below scans; 10 s with no new scan gives -1.
+                        ' available is not reset between channels.
+                        Do While available < scans And watch.ElapsedMilliseconds < 10000
+                            Dim waiting As Integer = CType(ch, IIn).Available
+                            If waiting > available Then watch.Restart()
+                            available = waiting
+                            If available < scans Then Thread.Sleep(5)
                         Loop
+                        If available < scans Then Return -1
 
                         Dim arr(scans) As Int16
                         CType(ch, IIn).GetData(arr, 0, scans)

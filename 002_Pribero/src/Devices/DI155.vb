@@ -420,16 +420,21 @@ Namespace Devices
                 Dim channelData() As Short 'array to hold changel data. Each channel will use channelData array to populate channelDataQueues
                 Dim channelDataQueue As Queue(Of Short) 'the individual channel queques that will be held in channelDataQueues
                 Dim channelIndex As Integer = 0 'divice relative channel number for current channel being loaded
+                Dim watch As Stopwatch = Stopwatch.StartNew()
 
                 'loop through channels to find the lowest common demoninater in terms of available data per channel
                 For Each channel In Me.Channels
                     'only interested in enabled input channels, skip anything disabled and or Analog output channels
                     If GetType(IIn).IsAssignableFrom(channel.GetType) AndAlso channel.Enabled Then
-                        'ensure that the min number of interleaved scans are available in the channel buffers
-                        While channelScansAvailable < scans
-                            channelScansAvailable = DirectCast(channel, IIn).Available
-                            If channelScansAvailable < scans Then Threading.Thread.Sleep(1)
+                        'ensure that the min number of interleaved scans are available in the channel buffers;
+                        '10 s with no new scan gives -1
+                        While channelScansAvailable < scans And watch.ElapsedMilliseconds < 10000
+                            Dim waiting As Integer = DirectCast(channel, IIn).Available
+                            If waiting > channelScansAvailable Then watch.Restart()
+                            channelScansAvailable = waiting
+                            If channelScansAvailable < scans Then Threading.Thread.Sleep(5)
                         End While
+                        If channelScansAvailable < scans Then Return -1
 
                         'get the scan counts from the current channel
                         ' populate local channel buffer from channel objects data

@@ -353,18 +353,12 @@ Public Class DI145
             Dim counter As Integer = 0
             Dim j As Integer = 0
             Dim interleaveList As New List(Of Queue(Of Int16))
-            Dim watch As Stopwatch = Stopwatch.StartNew()
             For Each ch As Channels.IChannel In Channels
                 If GetType(IIn).IsAssignableFrom(ch.GetType) Then
                     If ch.Enabled Then
                         ' Waits while available is below scans; 10 s with no new scan gives -1.
                         ' available is not reset between channels.
-                        Do While available < scans And watch.ElapsedMilliseconds < 10000
-                            Dim waiting As Integer = CType(ch, IIn).Available
-                            If waiting > available Then watch.Restart()
-                            available = waiting
-                            If available < scans Then Thread.Sleep(5)
-                        Loop
+                        available = WaitForScans(CType(ch, IIn), scans, available)
                         If available < scans Then Return -1
 
                         Dim arr(scans) As Int16

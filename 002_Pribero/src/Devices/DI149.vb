@@ -386,18 +386,12 @@ Namespace Devices
                 Dim bytesConverted As Integer = 0
                 Dim channelcounter As Integer = 0
                 Dim Dataqueues As New List(Of Queue(Of Short))
-                Dim watch As Stopwatch = Stopwatch.StartNew()
                 For Each channel In Channels
                     ' loop thru all enabled channels
                     If GetType(IIn).IsAssignableFrom(channel.GetType) Then 'Kludgy
                         If channel.Enabled = True Then
                             'Pull in data from channels; 10 s with no new scan gives -1
-                            Do While bytesavailable < scans And watch.ElapsedMilliseconds < 10000
-                                Dim waiting As Integer = CType(channel, IIn).Available
-                                If waiting > bytesavailable Then watch.Restart()
-                                bytesavailable = waiting
-                                If bytesavailable < scans Then System.Threading.Thread.Sleep(5)
-                            Loop
+                            bytesavailable = WaitForScans(CType(channel, IIn), scans, bytesavailable)
                             If bytesavailable < scans Then Return -1
                             Dim bytebuffer(scans) As Short
                             CType(channel, IIn).GetData(Of Short)(bytebuffer, 0, scans)

@@ -420,7 +420,6 @@ Namespace Devices
                 Dim channelData() As Short 'array to hold changel data. Each channel will use channelData array to populate channelDataQueues
                 Dim channelDataQueue As Queue(Of Short) 'the individual channel queques that will be held in channelDataQueues
                 Dim channelIndex As Integer = 0 'divice relative channel number for current channel being loaded
-                Dim watch As Stopwatch = Stopwatch.StartNew()
 
                 'loop through channels to find the lowest common demoninater in terms of available data per channel
                 For Each channel In Me.Channels
@@ -428,12 +427,7 @@ Namespace Devices
                     If GetType(IIn).IsAssignableFrom(channel.GetType) AndAlso channel.Enabled Then
                         'ensure that the min number of interleaved scans are available in the channel buffers;
                         '10 s with no new scan gives -1
-                        While channelScansAvailable < scans And watch.ElapsedMilliseconds < 10000
-                            Dim waiting As Integer = DirectCast(channel, IIn).Available
-                            If waiting > channelScansAvailable Then watch.Restart()
-                            channelScansAvailable = waiting
-                            If channelScansAvailable < scans Then Threading.Thread.Sleep(5)
-                        End While
+                        channelScansAvailable = WaitForScans(DirectCast(channel, IIn), scans, channelScansAvailable)
                         If channelScansAvailable < scans Then Return -1
 
                         'get the scan counts from the current channel

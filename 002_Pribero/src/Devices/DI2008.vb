@@ -496,7 +496,6 @@ Public Class DI2008
             Dim queueList As New List(Of Queue(Of Int16))
             Dim channel As IIn
             Dim tailBefore As Integer = _interleavedTailIndex
-            Dim swatch As Stopwatch = Stopwatch.StartNew()
 
             Dim tempBuffer() As Int16
             'select all enabled channels and transfer the data
@@ -505,12 +504,7 @@ Public Class DI2008
             For Each channel In Channels()
                 If channel.Enabled Then
                     'wait until enough scans are available; 10 s with no new scan gives -1
-                    Do While numberOfAvailableScans < scans And swatch.ElapsedMilliseconds < 10000
-                        Dim waiting As Integer = channel.Available
-                        If waiting > numberOfAvailableScans Then swatch.Restart()
-                        numberOfAvailableScans = waiting
-                        If numberOfAvailableScans < scans Then Threading.Thread.Sleep(5)
-                    Loop
+                    numberOfAvailableScans = WaitForScans(channel, scans, numberOfAvailableScans)
                     If numberOfAvailableScans < scans Then Return -1
                     ' ReDim(scans) holds scans + 1 elements; only the first scans of them are
                     ' dequeued below.

@@ -458,7 +458,6 @@ Namespace Devices
 
             Dim chanQueueList As List(Of Queue(Of Short))
             Dim tailBefore As Integer = _interleavedTailIndex
-            Dim stopWatch As Stopwatch = Stopwatch.StartNew()
 
 
             Try
@@ -474,12 +473,7 @@ Namespace Devices
                         If chan.Enabled Then
                             ' A wait in which no new scan comes for 10 s gives -1, as Start gives up
                             ' on its echo after 10 s.
-                            While maxSamples < scans And stopWatch.ElapsedMilliseconds < 10000
-                                Dim waiting As Integer = CType(chan, IIn).Available
-                                If waiting > maxSamples Then stopWatch.Restart()
-                                maxSamples = waiting
-                                If maxSamples < scans Then Thread.Sleep(5)
-                            End While
+                            maxSamples = WaitForScans(CType(chan, IIn), scans, maxSamples)
                             If maxSamples < scans Then Return -1
 
                             Dim data(scans) As Short

@@ -329,19 +329,13 @@ Public Class DI808
             Dim channel As IIn
             ' Where the interleaved reader stood before this read.
             Dim tailBefore As Integer = _interleavedTailIndex
-            Dim swatch As Stopwatch = Stopwatch.StartNew()
 
             Dim tempBuffer() As Int16
             'Collect data into the queueList array from each enabled channel
             For Each channel In Channels()
                 If channel.Enabled Then
                     'wait until enough scans are available; 10 s with no new scan gives -1
-                    Do While numberOfAvailableScans < scans And swatch.ElapsedMilliseconds < 10000
-                        Dim waiting As Integer = channel.Available
-                        If waiting > numberOfAvailableScans Then swatch.Restart()
-                        numberOfAvailableScans = waiting
-                        If numberOfAvailableScans < scans Then Threading.Thread.Sleep(5)
-                    Loop
+                    numberOfAvailableScans = WaitForScans(channel, scans, numberOfAvailableScans)
                     If numberOfAvailableScans < scans Then Return -1
                     ReDim tempBuffer(scans)
                     channel.GetData(tempBuffer, 0, scans)

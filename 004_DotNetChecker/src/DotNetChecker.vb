@@ -166,42 +166,42 @@ Friend NotInheritable Class NativeMethods
         <ComImportAttribute()>
         <GuidAttribute("BD39D1D2-BA2F-486a-89B0-B4B0CB466891")>
         <InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIUnknown)>
-        Friend Interface INativeRuntimeFactory
+        Friend Interface ICLRRuntimeInfo
             ''' <summary>
             ''' PreserveSig returns the HRESULT as an Integer instead of throwing, so callers
             ''' must test it themselves.
             ''' </summary>
             <PreserveSig()>
-            Function GetRuntimeCount() As Integer
-            <PreserveSig()>
-            Function GetRuntimeNames() As Integer
+            Function GetVersionString() As Integer
             <PreserveSig()>
             Function GetRuntimeDirectory() As Integer
             <PreserveSig()>
-            Function GetRuntimeVersion() As Integer
+            Function IsLoaded() As Integer
             <PreserveSig()>
-            Function GetLoadedRuntimes() As Integer
+            Function LoadErrorString() As Integer
             <PreserveSig()>
-            Function IsRuntimeLoaded() As Integer
+            Function LoadLibrary() As Integer
+            <PreserveSig()>
+            Function GetProcAddress() As Integer
             ''' <summary>
             ''' Six members precede this one, so its zero-based vtable index is 3 + 6 = 9.
             ''' </summary>
             <PreserveSig()>
-            Function CreateRuntimeInstance(
+            Function GetInterface(
                 ByRef rclsid As Guid,
                 ByRef riid As Guid,
                 ByRef ppUnk As IntPtr
             ) As Integer
             <PreserveSig()>
-            Function IsRuntimeLoadable() As Integer
+            Function IsLoadable() As Integer
             <PreserveSig()>
-            Function StartRuntime() As Integer
+            Function SetDefaultStartupFlags() As Integer
             <PreserveSig()>
-            Function StopRuntime() As Integer
+            Function GetDefaultStartupFlags() As Integer
             <PreserveSig()>
-            Function BindRuntime() As Integer
+            Function BindAsLegacyV2Runtime() As Integer
             <PreserveSig()>
-            Function ReleaseRuntimeHandle() As Integer
+            Function IsStarted() As Integer
         End Interface
 
         ''' <summary>
@@ -211,13 +211,13 @@ Friend NotInheritable Class NativeMethods
         <ComImportAttribute()>
         <InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIUnknown)>
         <GuidAttribute("D332DB9E-B9B3-4125-8207-A14884F53216")>
-        Friend Interface INativeRuntimeInfo
+        Friend Interface ICLRMetaHost
             ''' <summary>
             ''' This is the first declared member, so it sits at vtable index 3, just after
             ''' IUnknown.
             ''' </summary>
             <PreserveSig()>
-            Function LookupRuntimeByName(
+            Function GetRuntime(
                 ByVal pwzVersion As String,
                 ByRef iid As Guid,
                 <Out()> ByRef pRuntime As IntPtr
@@ -228,21 +228,21 @@ Friend NotInheritable Class NativeMethods
             ''' into.
             ''' </summary>
             <PreserveSig()>
-            Function LookupRuntimeNameLength(
+            Function GetVersionFromFile(
                 ByVal filePath As String,
                 ByVal buffer As StringBuilder,
                 ByRef bufferLength As UInteger
             ) As Integer
             <PreserveSig()>
-            Function LookupRuntimeHostStatus() As Integer
+            Function EnumerateInstalledRuntimes() As Integer
             <PreserveSig()>
-            Function LookupRuntimeVersionString() As Integer
+            Function EnumerateLoadedRuntimes() As Integer
             <PreserveSig()>
-            Function LookupRuntimeLoadState() As Integer
+            Function RequestRuntimeLoadedNotification() As Integer
             <PreserveSig()>
-            Function LookupRuntimeCompatibility() As Integer
+            Function QueryLegacyV2RuntimeBinding() As Integer
             <PreserveSig()>
-            Function LookupRuntimeBuildNumber() As Integer
+            Function ExitProcess() As Integer
         End Interface
 
         ''' <summary>
@@ -252,66 +252,66 @@ Friend NotInheritable Class NativeMethods
         <ComImportAttribute()>
         <GuidAttribute("9FD93CCF-3280-4391-B3A9-96E1CDE77C8D")>
         <InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIUnknown)>
-        Friend Interface INativeRuntimeHost
+        Friend Interface IClrStrongName
             <PreserveSig()>
-            Function QueryRuntimeMetadata() As Integer
+            Function GetHashFromAssemblyFile() As Integer
             <PreserveSig()>
-            Function QueryRuntimeVersion() As Integer
+            Function GetHashFromAssemblyFileW() As Integer
             <PreserveSig()>
-            Function QueryRuntimeHost() As Integer
+            Function GetHashFromBlob() As Integer
             <PreserveSig()>
-            Function QueryRuntimeFlags() As Integer
+            Function GetHashFromFile() As Integer
             <PreserveSig()>
-            Function QueryRuntimeState() As Integer
+            Function GetHashFromFileW() As Integer
             <PreserveSig()>
-            Function QueryRuntimeDirectory() As Integer
+            Function GetHashFromHandle() As Integer
             <PreserveSig()>
-            Function QueryRuntimeBinding() As Integer
+            Function StrongNameCompressPublicKey() As Integer
             <PreserveSig()>
-            Function QueryRuntimeSize() As Integer
+            Function StrongNameFreeBuffer() As Integer
             <PreserveSig()>
-            Function QueryRuntimeSettings() As Integer
+            Function StrongNameGetBlob() As Integer
             <PreserveSig()>
-            Function QueryRuntimeConfig() As Integer
+            Function StrongNameGetBlobFromImage() As Integer
             <PreserveSig()>
-            Function QueryRuntimeBuffer() As Integer
+            Function StrongNameGetPublicKey() As Integer
             <PreserveSig()>
-            Function QueryRuntimeStatus() As Integer
+            Function StrongNameHashSize() As Integer
             <PreserveSig()>
-            Function QueryRuntimeOptions() As Integer
+            Function StrongNameKeyDelete() As Integer
             <PreserveSig()>
-            Function QueryRuntimeCache() As Integer
+            Function StrongNameKeyGen() As Integer
             <PreserveSig()>
-            Function QueryRuntimeStore() As Integer
+            Function StrongNameKeyGenEx() As Integer
             <PreserveSig()>
-            Function QueryRuntimeRegistry() As Integer
+            Function StrongNameKeyInstall() As Integer
             <PreserveSig()>
-            Function QueryRuntimeEvents() As Integer
+            Function StrongNameSignatureGeneration() As Integer
             <PreserveSig()>
-            Function QueryRuntimeTrace() As Integer
+            Function StrongNameSignatureGenerationEx() As Integer
             <PreserveSig()>
-            Function QueryRuntimeCounters() As Integer
+            Function StrongNameSignatureSize() As Integer
             <PreserveSig()>
-            Function QueryRuntimeLimits() As Integer
+            Function StrongNameSignatureVerification() As Integer
             ''' <summary>
             ''' Twenty members precede this one, so its zero-based vtable index is 3 + 20 = 23.
             ''' The Byte parameters carry one-byte flags: 0 is false and any other value is
             ''' true.
             ''' </summary>
             <PreserveSig()>
-            Function QueryRuntimeFlagByName(
+            Function StrongNameSignatureVerificationEx(
                 ByVal filePath As String,
                 ByVal forceVerification As Byte,
                 ByRef wasVerified As Byte
             ) As Integer
             <PreserveSig()>
-            Function QueryRuntimeAttributes() As Integer
+            Function StrongNameSignatureVerificationFromImage() As Integer
             <PreserveSig()>
-            Function QueryRuntimeSignature() As Integer
+            Function StrongNameTokenFromAssembly() As Integer
             <PreserveSig()>
-            Function QueryRuntimeImage() As Integer
+            Function StrongNameTokenFromAssemblyEx() As Integer
             <PreserveSig()>
-            Function QueryRuntimeToken() As Integer
+            Function StrongNameTokenFromPublicKey() As Integer
         End Interface
 
     End Class

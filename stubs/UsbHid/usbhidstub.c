@@ -11,7 +11,7 @@
 #define REPORT 65
 #define BOARD_PATH "\\\\?\\hid#vid_04d8&pid_2116#1#{4d1e55b2-f16f-11cf-88cb-001111000030}"
 
-typedef struct { uint32_t a; uint16_t b, c; uint8_t d[8]; } GUID;
+typedef struct { uint32_t Data1; uint16_t Data2, Data3; uint8_t Data4[8]; } GUID;
 typedef struct { uint32_t cbSize; GUID InterfaceClassGuid; uint32_t Flags; uintptr_t Reserved; } SP_DEVICE_INTERFACE_DATA;
 typedef struct { uint32_t Size; uint16_t VendorID, ProductID, VersionNumber; } HIDD_ATTRIBUTES;
 

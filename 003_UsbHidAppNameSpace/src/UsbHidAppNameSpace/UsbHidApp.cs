@@ -19,9 +19,7 @@ namespace UsbHidAppNameSpace
             {
                 this.InitializeComponent();
                 this.a_usbHidCommunication = new usbHidCommunicationNameSpace.usbHidCommunication();
-                IntPtr handle;
-                handle = this.Handle;
-                this.a_usbHidCommunication.requestDeviceNotificationsToForm(handle);
+                this.a_usbHidCommunication.requestDeviceNotificationsToForm(this.Handle);
                 constructed = true;
             }
             finally
@@ -37,11 +35,11 @@ namespace UsbHidAppNameSpace
         {
             if (this.components != null)
             {
-                ((IDisposable)this.components).Dispose();
+                this.components.Dispose();
             }
             if (this.a_usbHidCommunication != null)
             {
-                ((IDisposable)this.a_usbHidCommunication).Dispose();
+                this.a_usbHidCommunication.Dispose();
             }
         }
 
@@ -52,16 +50,12 @@ namespace UsbHidAppNameSpace
             this.Text = "UsbHidApp";
             this.Padding = new System.Windows.Forms.Padding(0);
             this.AutoScaleMode = AutoScaleMode.Font;
-            return;
-
         }
 
         protected override void WndProc(ref Message m)
         {
             this.a_usbHidCommunication.handleDeviceChangeMessages(ref m, 0x4d8, 0x2116);
             base.WndProc(ref m);
-            return;
-
         }
 
         [return: MarshalAs(UnmanagedType.U1)]
@@ -113,8 +107,6 @@ namespace UsbHidAppNameSpace
         public void detachUsbDevice()
         {
             this.a_usbHidCommunication.detachUsbDevice();
-            return;
-
         }
 
         [HandleProcessCorruptedStateExceptions]
@@ -135,8 +127,6 @@ namespace UsbHidAppNameSpace
             {
                 base.Dispose(false);
             }
-            return;
-
         }
 
 

@@ -4,7 +4,7 @@ using System.Runtime.InteropServices;
 namespace usbHidCommunicationNameSpace
 {
 
-    internal static unsafe class Module1
+    internal static unsafe class NativeMethods
     {
 
         // kernel32.dll
@@ -77,7 +77,7 @@ namespace usbHidCommunicationNameSpace
             }
             return crc;
         }
-    } //Module1
+    } //NativeMethods
 
     [StructLayout(LayoutKind.Sequential)]
     internal struct HIDD_ATTRIBUTES

@@ -22,10 +22,9 @@ namespace usbHidCommunicationNameSpace
             filter.dbcc_size = (uint)sizeof(DEV_BROADCAST_DEVICEINTERFACE);
             filter.dbcc_devicetype = 5;             // DBT_DEVTYP_DEVICEINTERFACE
             filter.dbcc_reserved = 0;
-            usbHidCommunicationNameSpace.Module1.HidD_GetHidGuid(&filter.dbcc_classguid);
+            NativeMethods.HidD_GetHidGuid(&filter.dbcc_classguid);
             filter.dbcc_name = '\0';
-            usbHidCommunicationNameSpace.Module1.RegisterDeviceNotification((void*)handle, &filter, 0u);    // DEVICE_NOTIFY_WINDOW_HANDLE
-            return;
+            NativeMethods.RegisterDeviceNotification((void*)handle, &filter, 0u);    // DEVICE_NOTIFY_WINDOW_HANDLE
         }
 
         [return: MarshalAs(UnmanagedType.U1)]
@@ -41,21 +40,21 @@ namespace usbHidCommunicationNameSpace
             string devicePath;
             void* queryHandle;
             bool found;
-            usbHidCommunicationNameSpace.Module1.HidD_GetHidGuid(&hidGuid);
-            deviceInfoSet = usbHidCommunicationNameSpace.Module1.SetupDiGetClassDevs(&hidGuid, null, null, 0x12u);   // DIGCF_PRESENT | DIGCF_DEVICEINTERFACE
+            NativeMethods.HidD_GetHidGuid(&hidGuid);
+            deviceInfoSet = NativeMethods.SetupDiGetClassDevs(&hidGuid, null, null, 0x12u);   // DIGCF_PRESENT | DIGCF_DEVICEINTERFACE
             index = 0;
             found = false;
             interfaceData.cbSize = (uint)sizeof(SP_DEVICE_INTERFACE_DATA);
-            while (!found && 0 != usbHidCommunicationNameSpace.Module1.SetupDiEnumDeviceInterfaces(deviceInfoSet, null, &hidGuid, index, &interfaceData))
+            while (!found && 0 != NativeMethods.SetupDiEnumDeviceInterfaces(deviceInfoSet, null, &hidGuid, index, &interfaceData))
             {
                 index++;
                 requiredSize = 0;
-                usbHidCommunicationNameSpace.Module1.SetupDiGetDeviceInterfaceDetail(deviceInfoSet, &interfaceData, null, 0u, &requiredSize, null);
+                NativeMethods.SetupDiGetDeviceInterfaceDetail(deviceInfoSet, &interfaceData, null, 0u, &requiredSize, null);
                 detailData = (byte*)Marshal.AllocHGlobal((int)requiredSize);
                 try
                 {
                     *((uint*)detailData) = (8 == IntPtr.Size) ? 8u : 6u;   // sizeof(SP_DEVICE_INTERFACE_DETAIL_DATA_W)
-                    if (0 == usbHidCommunicationNameSpace.Module1.SetupDiGetDeviceInterfaceDetail(deviceInfoSet, &interfaceData, detailData, requiredSize, null, null))
+                    if (0 == NativeMethods.SetupDiGetDeviceInterfaceDetail(deviceInfoSet, &interfaceData, detailData, requiredSize, null, null))
                     {
                         continue;
                     }
@@ -65,29 +64,29 @@ namespace usbHidCommunicationNameSpace
                 {
                     Marshal.FreeHGlobal((IntPtr)detailData);
                 }
-                queryHandle = usbHidCommunicationNameSpace.Module1.CreateFile(devicePath, 0u, 3u, null, 3u, 0u, null);    // no access, FILE_SHARE_READ | FILE_SHARE_WRITE, OPEN_EXISTING
+                queryHandle = NativeMethods.CreateFile(devicePath, 0u, 3u, null, 3u, 0u, null);    // no access, FILE_SHARE_READ | FILE_SHARE_WRITE, OPEN_EXISTING
                 if (-1 == (long)queryHandle)
                 {
                     continue;
                 }
                 attributes.Size = (uint)sizeof(HIDD_ATTRIBUTES);
-                found = 0 != usbHidCommunicationNameSpace.Module1.HidD_GetAttributes(queryHandle, &attributes) && (ushort)vid == attributes.VendorID && (ushort)pid == attributes.ProductID;
+                found = 0 != NativeMethods.HidD_GetAttributes(queryHandle, &attributes) && (ushort)vid == attributes.VendorID && (ushort)pid == attributes.ProductID;
                 if (found && !this.deviceAttached)
                 {
                     // detachUsbDevice drops the buffers, so an attach makes them anew
                     this.outputBuffer = new byte[0x41];
                     this.inputBuffer = new byte[0x41];
-                    this.WriteHandleToUSBDevice = usbHidCommunicationNameSpace.Module1.CreateFile(devicePath, 0x40000000u, 3u, null, 3u, 0u, null);   // GENERIC_WRITE
-                    this.ReadHandleToUSBDevice = usbHidCommunicationNameSpace.Module1.CreateFile(devicePath, 0x80000000u, 3u, null, 3u, 0u, null);    // GENERIC_READ
+                    this.WriteHandleToUSBDevice = NativeMethods.CreateFile(devicePath, 0x40000000u, 3u, null, 3u, 0u, null);   // GENERIC_WRITE
+                    this.ReadHandleToUSBDevice = NativeMethods.CreateFile(devicePath, 0x80000000u, 3u, null, 3u, 0u, null);    // GENERIC_READ
                     this.deviceAttached = true;
                     this.deviceAttachedButBroken = false;
                     this.the_usbWorkerThread = new Thread(new ThreadStart(this.usbWorkerThread));
                     this.the_usbWorkerThread.IsBackground = true;
                     this.the_usbWorkerThread.Start();
                 }
-                usbHidCommunicationNameSpace.Module1.CloseHandle(queryHandle);
+                NativeMethods.CloseHandle(queryHandle);
             }
-            usbHidCommunicationNameSpace.Module1.SetupDiDestroyDeviceInfoList(deviceInfoSet);
+            NativeMethods.SetupDiDestroyDeviceInfoList(deviceInfoSet);
             if (!found)
             {
                 // the board was removed (or never there)
@@ -105,18 +104,18 @@ namespace usbHidCommunicationNameSpace
             {
                 if (eWorkerThreadState.idle == this.workerThreadState)
                 {
-                    usbHidCommunicationNameSpace.Module1.Sleep((uint)1);
+                    NativeMethods.Sleep(1);
                     continue;
                 }
                 fixed (byte* pOutput = this.outputBuffer)
                 {
-                    usbHidCommunicationNameSpace.Module1.WriteFile(this.WriteHandleToUSBDevice, pOutput, 0x41u, &bytesWritten, null);
+                    NativeMethods.WriteFile(this.WriteHandleToUSBDevice, pOutput, 0x41u, &bytesWritten, null);
                 }
                 if (eWorkerThreadState.writeRead == this.workerThreadState)
                 {
                     fixed (byte* pInput = this.inputBuffer)
                     {
-                        usbHidCommunicationNameSpace.Module1.ReadFile(this.ReadHandleToUSBDevice, pInput, 0x41u, &bytesRead, null);
+                        NativeMethods.ReadFile(this.ReadHandleToUSBDevice, pInput, 0x41u, &bytesRead, null);
                     }
                 }
                 this.workerThreadState = eWorkerThreadState.idle;
@@ -136,10 +135,10 @@ namespace usbHidCommunicationNameSpace
             header.start = 1;
             header.command = command;
             header.length = (ushort)length;
-            header.crc = usbHidCommunicationNameSpace.Module1.crc16((ushort)0, (byte*)&header, 4u);
+            header.crc = NativeMethods.crc16(0, (byte*)&header, 4u);
             if (0 < length)
             {
-                header.crc = usbHidCommunicationNameSpace.Module1.crc16(header.crc, buffer, (uint)length);
+                header.crc = NativeMethods.crc16(header.crc, buffer, (uint)length);
             }
             index = 1;
             while (index < sizeof(ims_comm_s))

@@ -38,13 +38,11 @@ namespace usbHidCommunicationNameSpace
             }
             while (index < 0x41);
             this.workerThreadState = eWorkerThreadState.idle;
-            return;
         }
 
         private void releaseDevice()
         {
             this.detachUsbDevice();
-            return;
         }
 
         public void handleDeviceChangeMessages(ref System.Windows.Forms.Message m, short vid, short pid)
@@ -58,7 +56,6 @@ namespace usbHidCommunicationNameSpace
                     this.findDevice(vid, pid);
                 }
             }
-            return;
         }
 
         [return: MarshalAs(UnmanagedType.U1)]
@@ -84,7 +81,7 @@ namespace usbHidCommunicationNameSpace
             {
                 while (attempts < 600)
                 {
-                    usbHidCommunicationNameSpace.Module1.Sleep((uint)5);
+                    NativeMethods.Sleep(5);
                     attempts++;
                     if (eWorkerThreadState.idle == this.workerThreadState)
                     {
@@ -176,8 +173,8 @@ namespace usbHidCommunicationNameSpace
             {
                 if (eWorkerThreadState.idle != this.workerThreadState)
                 {
-                    usbHidCommunicationNameSpace.Module1.CancelIo(this.WriteHandleToUSBDevice);
-                    usbHidCommunicationNameSpace.Module1.CancelIo(this.ReadHandleToUSBDevice);
+                    NativeMethods.CancelIo(this.WriteHandleToUSBDevice);
+                    NativeMethods.CancelIo(this.ReadHandleToUSBDevice);
                     this.workerThreadState = eWorkerThreadState.idle;
                 }
                 this.deviceAttached = false;
@@ -185,15 +182,13 @@ namespace usbHidCommunicationNameSpace
                 this.the_usbWorkerThread.Abort();
                 if (this.WriteHandleToUSBDevice != null)
                 {
-                    usbHidCommunicationNameSpace.Module1.CloseHandle(this.WriteHandleToUSBDevice);
+                    NativeMethods.CloseHandle(this.WriteHandleToUSBDevice);
                 }
                 if (this.ReadHandleToUSBDevice != null)
                 {
-                    usbHidCommunicationNameSpace.Module1.CloseHandle(this.ReadHandleToUSBDevice);
+                    NativeMethods.CloseHandle(this.ReadHandleToUSBDevice);
                 }
             }
-            return;
-
         }
 
         public void detachUsbDevice()
@@ -202,8 +197,8 @@ namespace usbHidCommunicationNameSpace
             {
                 if (eWorkerThreadState.idle != this.workerThreadState)
                 {
-                    usbHidCommunicationNameSpace.Module1.CancelIo(this.WriteHandleToUSBDevice);
-                    usbHidCommunicationNameSpace.Module1.CancelIo(this.ReadHandleToUSBDevice);
+                    NativeMethods.CancelIo(this.WriteHandleToUSBDevice);
+                    NativeMethods.CancelIo(this.ReadHandleToUSBDevice);
                     this.workerThreadState = eWorkerThreadState.idle;
                 }
                 this.deviceAttached = false;
@@ -211,19 +206,17 @@ namespace usbHidCommunicationNameSpace
                 this.the_usbWorkerThread.Abort();
                 if (-1 != (long)this.WriteHandleToUSBDevice)
                 {
-                    usbHidCommunicationNameSpace.Module1.CloseHandle(this.WriteHandleToUSBDevice);
+                    NativeMethods.CloseHandle(this.WriteHandleToUSBDevice);
                     this.WriteHandleToUSBDevice = (void*)(-1);
                 }
                 if (-1 != (long)this.ReadHandleToUSBDevice)
                 {
-                    usbHidCommunicationNameSpace.Module1.CloseHandle(this.ReadHandleToUSBDevice);
+                    NativeMethods.CloseHandle(this.ReadHandleToUSBDevice);
                     this.ReadHandleToUSBDevice = (void*)(-1);
                 }
                 this.outputBuffer = null;
                 this.inputBuffer = null;
             }
-            return;
-
         }
 
         public byte verifyRespondPacket(byte command, byte* pData)
@@ -247,7 +240,7 @@ namespace usbHidCommunicationNameSpace
             {
                 dataLength = *((ushort*)(((byte*)header) + 2));
                 receivedCrc = *((ushort*)(((byte*)header) + 4));
-                calculatedCrc = usbHidCommunicationNameSpace.Module1.crc16((ushort)0, (byte*)header, 4u);
+                calculatedCrc = NativeMethods.crc16(0, (byte*)header, 4u);
                 if (0x41 - 7 < dataLength)
                 {
                     // The data would run past the 65-byte report: no such packet is whole.
@@ -255,7 +248,7 @@ namespace usbHidCommunicationNameSpace
                 }
                 else if (0 < dataLength)
                 {
-                    calculatedCrc = usbHidCommunicationNameSpace.Module1.crc16(calculatedCrc, pData + 7, dataLength);
+                    calculatedCrc = NativeMethods.crc16(calculatedCrc, pData + 7, dataLength);
                 }
                 if (receivedCrc != calculatedCrc)
                 {
@@ -272,16 +265,12 @@ namespace usbHidCommunicationNameSpace
             {
                 this.detachUsbDevice();
             }
-            return;
-
         }
 
         public void Dispose()
         {
             this.Dispose(true);
             GC.SuppressFinalize(this);
-            return;
-
         }
 
         // Nested Types

@@ -33,9 +33,9 @@ namespace Pribero.Misc {
             // The discovered devices are copied into a list that will be pruned, so that at the
             // end it holds only the devices that no group claims.
             List<IDevice> devs = new List<IDevice>( await Discovery.AllDevicesAsync( cancellationToken ).ConfigureAwait( false ) );
-            Synchronized1 sync1 = null;
-            Synchronized2 sync2 = null;
-            Synchronized3 sync3 = null;
+            DI2108PSynchronized syncDI2108P = null;
+            DI2008Synchronized syncDI2008 = null;
+            DI1120DI4108DI4208Synchronized syncDI1120DI4108DI4208 = null;
 
             cancellationToken.ThrowIfCancellationRequested( );
 
@@ -44,42 +44,42 @@ namespace Pribero.Misc {
             // are never grouped and end up disposed.
             foreach( IDevice d in devs ) {
                 if( d is Devices.DI2108P.Device ) {
-                    if( sync1 == null ) {
-                        sync1 = new Synchronized1( );
-                        ret.Add( sync1 );
+                    if( syncDI2108P == null ) {
+                        syncDI2108P = new DI2108PSynchronized( );
+                        ret.Add( syncDI2108P );
                     }
 
-                    sync1.Devices.Add( d );
+                    syncDI2108P.Devices.Add( d );
                 } else if( d is Devices.DI2008.Device ) {
-                    if( sync2 == null ) {
-                        sync2 = new Synchronized2( );
-                        ret.Add( sync2 );
+                    if( syncDI2008 == null ) {
+                        syncDI2008 = new DI2008Synchronized( );
+                        ret.Add( syncDI2008 );
                     }
 
-                    sync2.Devices.Add( d );
+                    syncDI2008.Devices.Add( d );
                 } else if( (d is Devices.DI1120.Device) || (d is Devices.DI4108.Device) || (d is Devices.DI4208.Device) ) {
-                    if( sync3 == null ) {
-                        sync3 = new Synchronized3( );
-                        ret.Add( sync3 );
+                    if( syncDI1120DI4108DI4208 == null ) {
+                        syncDI1120DI4108DI4208 = new DI1120DI4108DI4208Synchronized( );
+                        ret.Add( syncDI1120DI4108DI4208 );
                     }
 
-                    sync3.Devices.Add( d );
+                    syncDI1120DI4108DI4208.Devices.Add( d );
                 }
 
                 cancellationToken.ThrowIfCancellationRequested( );
             }
 
-            if( sync1 != null ) {
+            if( syncDI2108P != null ) {
                 // A group of one cannot synchronize, so it is dropped and its device stays in devs
                 // to be disposed. For example, one DI2008 and three DI2108P devices give a single
                 // group of three, and the DI2008 is released.
-                if( sync1.Devices.Count == 1 ) {
-                    ret.Remove( sync1 );
-                    sync1 = null;
+                if( syncDI2108P.Devices.Count == 1 ) {
+                    ret.Remove( syncDI2108P );
+                    syncDI2108P = null;
                 } else {
                     // Claimed devices are taken out of devs so that the disposal loop below leaves
                     // them open.
-                    foreach( IDevice d in sync1.Devices ) {
+                    foreach( IDevice d in syncDI2108P.Devices ) {
                         if( devs.Contains( d ) ) {
                             devs.Remove( d );
                         }
@@ -87,12 +87,12 @@ namespace Pribero.Misc {
                 }
             }
 
-            if( sync2 != null ) {
-                if( sync2.Devices.Count == 1 ) {
-                    ret.Remove( sync2 );
-                    sync2 = null;
+            if( syncDI2008 != null ) {
+                if( syncDI2008.Devices.Count == 1 ) {
+                    ret.Remove( syncDI2008 );
+                    syncDI2008 = null;
                 } else {
-                    foreach( IDevice d in sync2.Devices ) {
+                    foreach( IDevice d in syncDI2008.Devices ) {
                         if( devs.Contains( d ) ) {
                             devs.Remove( d );
                         }
@@ -100,12 +100,12 @@ namespace Pribero.Misc {
                 }
             }
 
-            if( sync3 != null ) {
-                if( sync3.Devices.Count == 1 ) {
-                    ret.Remove( sync3 );
-                    sync3 = null;
+            if( syncDI1120DI4108DI4208 != null ) {
+                if( syncDI1120DI4108DI4208.Devices.Count == 1 ) {
+                    ret.Remove( syncDI1120DI4108DI4208 );
+                    syncDI1120DI4108DI4208 = null;
                 } else {
-                    foreach( IDevice d in sync3.Devices ) {
+                    foreach( IDevice d in syncDI1120DI4108DI4208.Devices ) {
                         if( devs.Contains( d ) ) {
                             devs.Remove( d );
                         }

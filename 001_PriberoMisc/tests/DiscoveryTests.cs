@@ -81,7 +81,7 @@ namespace Pribero.Misc.Tests
         {
             attached = new Attached(new[] { "DI2108P", "DI1120", "DI2008", "DI2108P", "DI4108", "DI1100" }, "DI4208");
             var groups = await SynchronizableDiscovery.AllSynchronizableAsync();
-            Assert.Equal(new[] { typeof(Synchronized1), typeof(Synchronized3) }, groups.Select(g => g.GetType()));
+            Assert.Equal(new[] { typeof(DI2108PSynchronized), typeof(DI1120DI4108DI4208Synchronized) }, groups.Select(g => g.GetType()));
             Assert.Equal(new[] { "DI2108P", "DI2108P" }, groups[0].Devices.Select(Model));
             Assert.Equal(new[] { "DI1120", "DI4108", "DI4208" }, groups[1].Devices.Select(Model));
             // The lone DI-2008 and the DI-1100 were disposed.
@@ -94,7 +94,7 @@ namespace Pribero.Misc.Tests
         {
             attached = new Attached(new[] { "DI2108P", "DI4108", "DI2108P", "DI1120" });
             var groups = await SynchronizableDiscovery.ByCompatibilityAsync(typeof(Devices.DI4108.Device));
-            Assert.IsType<Synchronized3>(Assert.Single(groups));
+            Assert.IsType<DI1120DI4108DI4208Synchronized>(Assert.Single(groups));
             Assert.Equal(new[] { "DI4108", "DI1120" }, groups[0].Devices.Select(Model));
             Assert.Equal(2uL, UsbInUse);
             DisposeAll(groups[0].Devices);

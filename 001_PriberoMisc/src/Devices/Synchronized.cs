@@ -34,24 +34,24 @@ namespace Pribero.Devices
     /// <summary>
     /// A group of DI-2108P devices.
     /// </summary>
-    public sealed class Synchronized1 : Synchronized
+    public sealed class DI2108PSynchronized : Synchronized
     {
-        public Synchronized1() : base(typeof(DI2108P.Device)) { }
+        public DI2108PSynchronized() : base(typeof(DI2108P.Device)) { }
     }
 
     /// <summary>
     /// A group of DI-2008 devices.
     /// </summary>
-    public sealed class Synchronized2 : Synchronized
+    public sealed class DI2008Synchronized : Synchronized
     {
-        public Synchronized2() : base(typeof(DI2008.Device)) { }
+        public DI2008Synchronized() : base(typeof(DI2008.Device)) { }
     }
 
     /// <summary>
     /// A group of DI-1120, DI-4108 and DI-4208 devices.
     /// </summary>
-    public sealed class Synchronized3 : Synchronized
+    public sealed class DI1120DI4108DI4208Synchronized : Synchronized
     {
-        public Synchronized3() : base(typeof(DI1120.Device), typeof(DI4108.Device), typeof(DI4208.Device)) { }
+        public DI1120DI4108DI4208Synchronized() : base(typeof(DI1120.Device), typeof(DI4108.Device), typeof(DI4208.Device)) { }
     }
 }

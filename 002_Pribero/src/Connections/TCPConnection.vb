@@ -171,16 +171,16 @@ Namespace Connections
 
             'Reset timeout
             Dim ConnectLoopCounter As Integer = 0
-            Dim Timeout As Boolean = False
+            Dim connected As Boolean = False
             ConnectLoopCounter = 0
             Dim ConnectStopWatch As New Stopwatch
 
             ConnectStopWatch.Restart()
 
-            While Not Timeout And ConnectLoopCounter < 5
+            While Not connected And ConnectLoopCounter < 5
                 Try
 
-                    Dim TimeHHmm As Long
+                    Dim elapsedMs As Long
 
                     ConnectLoopCounter = ConnectLoopCounter + 1
                     ' The log files use relative paths, so they land in the current working
@@ -205,24 +205,24 @@ Namespace Connections
                                 Dim sendTimeout As Integer = _TCPSocket.SendTimeout, receiveTimeout As Integer = _TCPSocket.ReceiveTimeout
                                 _TCPSocket.Close()
                                 _TCPSocket = New TcpClient With {.SendTimeout = sendTimeout, .ReceiveTimeout = receiveTimeout}
-                                TimeHHmm = ConnectStopWatch.ElapsedMilliseconds
+                                elapsedMs = ConnectStopWatch.ElapsedMilliseconds
                                 Using SW As New IO.StreamWriter("Connect.txt", True)
-                                    SW.WriteLine(Now.ToString & "  connect timeout: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                                    SW.WriteLine(Now.ToString & "  connect timeout: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                                 End Using
                                 Using SW As New IO.StreamWriter("ConnectTimes.txt", True)
-                                    SW.WriteLine(Now.ToString & "  connect timeout: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                                    SW.WriteLine(Now.ToString & "  connect timeout: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                                 End Using
                                 ' Continue While starts the next attempt and skips GetStream.
                                 Continue While
                             End If
                         Catch ex As Exception
                             _TCPSocket.EndConnect(IAsync)
-                            TimeHHmm = ConnectStopWatch.ElapsedMilliseconds
+                            elapsedMs = ConnectStopWatch.ElapsedMilliseconds
                             Using SW As New IO.StreamWriter("Connect.txt", True)
-                                SW.WriteLine(Now.ToString & "  connect error: " & ex.Message & "  time: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                                SW.WriteLine(Now.ToString & "  connect error: " & ex.Message & "  time: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                             End Using
                             Using SW As New IO.StreamWriter("ConnectTimes.txt", True)
-                                SW.WriteLine(Now.ToString & "  connect error: " & ex.Message & "  time: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                                SW.WriteLine(Now.ToString & "  connect error: " & ex.Message & "  time: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                             End Using
                             Continue While
                         Finally
@@ -234,25 +234,25 @@ Namespace Connections
                     _IsConnected = _TCPSocket.Connected
                     If _IsConnected Then
 
-                        Timeout = True
+                        connected = True
                     Else
-                        TimeHHmm = ConnectStopWatch.ElapsedMilliseconds
+                        elapsedMs = ConnectStopWatch.ElapsedMilliseconds
                         Using SW As New IO.StreamWriter("Connect.txt", True)
-                            SW.WriteLine(Now.ToString & "  connect time: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                            SW.WriteLine(Now.ToString & "  connect time: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                         End Using
                         Using SW As New IO.StreamWriter("ConnectTimes.txt", True)
-                            SW.WriteLine(Now.ToString & "  connect time: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                            SW.WriteLine(Now.ToString & "  connect time: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                         End Using
                     End If
                 Catch ex As Exception
                     _IsConnected = _TCPSocket.Connected
 
-                    Dim TimeHHmm As Long = ConnectStopWatch.ElapsedMilliseconds
+                    Dim elapsedMs As Long = ConnectStopWatch.ElapsedMilliseconds
                     Using SW As New IO.StreamWriter("Connect.txt", True)
-                        SW.WriteLine(ex.Message & "  " & Now.ToString & "  connect time: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                        SW.WriteLine(ex.Message & "  " & Now.ToString & "  connect time: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                     End Using
                     Using SW As New IO.StreamWriter("ConnectTimes.txt", True)
-                        SW.WriteLine(ex.Message & "  " & Now.ToString & "  connect time: " & TimeHHmm & "   counter: " & ConnectLoopCounter.ToString)
+                        SW.WriteLine(ex.Message & "  " & Now.ToString & "  connect time: " & elapsedMs & "   counter: " & ConnectLoopCounter.ToString)
                     End Using
                 End Try
             End While
@@ -260,12 +260,12 @@ Namespace Connections
             ' Reached after a success or after five failures. This method does not throw for a
             ' failed connect, so callers must check IsConnected.
             ConnectStopWatch.Stop()
-            Dim TimeHHmm2 As Long = ConnectStopWatch.ElapsedMilliseconds
+            Dim totalElapsedMs As Long = ConnectStopWatch.ElapsedMilliseconds
             Using SW As New IO.StreamWriter("Connect.txt", True)
-                SW.WriteLine(Now.ToString & "  connect time: " & TimeHHmm2 & "   counter: " & ConnectLoopCounter.ToString)
+                SW.WriteLine(Now.ToString & "  connect time: " & totalElapsedMs & "   counter: " & ConnectLoopCounter.ToString)
             End Using
             Using SW As New IO.StreamWriter("ConnectTimes.txt", True)
-                SW.WriteLine(Now.ToString & "  connect time: " & TimeHHmm2 & "   counter: " & ConnectLoopCounter.ToString)
+                SW.WriteLine(Now.ToString & "  connect time: " & totalElapsedMs & "   counter: " & ConnectLoopCounter.ToString)
             End Using
 
             ' The worker starts only for a connection, and only once: a second Connect with no
@@ -389,8 +389,6 @@ Namespace Connections
         End Function
         Public Function Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IConnectionIO.Write
             Try
-                Dim i As String
-                i = System.Text.Encoding.ASCII.GetString(buffer)
                 ' Returns 0 on success and -1 on any failure. UsbConnection.Write returns size
                 ' instead.
                 networkStream.Write(buffer, offset, size)

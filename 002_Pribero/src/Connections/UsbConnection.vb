@@ -99,9 +99,9 @@ Namespace Connections
         ''' <remarks>The default value is 500 ms.</remarks>
         Public Property ReadTimeout() As Integer Implements IConnection.ReadTimeout
             Get
-                ' -1 is SerialPort.InfiniteTimeout. It is reported as 0 to match the interface
+                ' SerialPort.InfiniteTimeout (-1) is reported as 0 to match the interface
                 ' contract.
-                If _SerialPort.ReadTimeout = -1 Then
+                If _SerialPort.ReadTimeout = SerialPort.InfiniteTimeout Then
                     Return 0
                 Else
                     Return _SerialPort.ReadTimeout
@@ -110,7 +110,7 @@ Namespace Connections
             Set(ByVal value As Integer)
                 ' 0 means infinite. Negative values are ignored and the previous timeout is kept.
                 If value = 0 Then
-                    _SerialPort.ReadTimeout = -1
+                    _SerialPort.ReadTimeout = SerialPort.InfiniteTimeout
                 ElseIf value > 0 Then
                     _SerialPort.ReadTimeout = value
                 End If
@@ -125,7 +125,7 @@ Namespace Connections
         ''' <remarks>The default value is 500 ms.</remarks>
         Public Property WriteTimeout() As Integer Implements IConnection.WriteTimeout
             Get
-                If _SerialPort.WriteTimeout = -1 Then
+                If _SerialPort.WriteTimeout = SerialPort.InfiniteTimeout Then
                     Return 0
                 Else
                     Return _SerialPort.WriteTimeout
@@ -133,7 +133,7 @@ Namespace Connections
             End Get
             Set(ByVal value As Integer)
                 If value = 0 Then
-                    _SerialPort.WriteTimeout = -1
+                    _SerialPort.WriteTimeout = SerialPort.InfiniteTimeout
                 ElseIf value > 0 Then
                     _SerialPort.WriteTimeout = value
                 End If

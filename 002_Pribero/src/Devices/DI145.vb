@@ -29,7 +29,7 @@ Public Class DI145
     Friend _scanList As List(Of Channels.IChannel)
     Private _gainList() As Double
     Private _offsetList() As Double
-    Private _asciData As String = ""
+    Private _asciiData As String = ""
     Private _digitalChannelEnabled As Boolean = False
     Private _BaseClockFrequency As Double = 750000
     Private _ClockDivider As List(Of Double)
@@ -203,7 +203,7 @@ Public Class DI145
         _availableScans = 0
         _currentWrapCount = 0
         _previousWrapCount = 0
-        _asciData = ""
+        _asciiData = ""
         ResetChannels()
 
         'open connection if not already opened
@@ -221,9 +221,9 @@ Public Class DI145
         End If
 
         Dim stopCommand As String = Chr(0) & "N0"
-        Dim startBuffer() As Byte
-        startBuffer = System.Text.ASCIIEncoding.ASCII.GetBytes(stopCommand)
-        _Connection.Write(startBuffer, 0, Len(stopCommand))
+        Dim stopBuffer() As Byte
+        stopBuffer = System.Text.ASCIIEncoding.ASCII.GetBytes(stopCommand)
+        _Connection.Write(stopBuffer, 0, Len(stopCommand))
         System.Threading.Thread.Sleep(100)
         If _Connection.Available > 0 Then
             bytesReady = _Connection.Available
@@ -306,7 +306,7 @@ Public Class DI145
                 confirmation = confirmation & System.Text.ASCIIEncoding.ASCII.GetString(binBuffer)
                 If confirmation = startCommand Then gotConfirmation = True
                 For i As Integer = 0 To Len(confirmation) - 1
-                    If Not CStr(confirmation.Substring(0)) = CStr(startCommand.Substring(0, Len(confirmation))) Then
+                    If Not confirmation.Substring(0) = startCommand.Substring(0, Len(confirmation)) Then
                         confirmation = confirmation.Substring(1)
                     End If
                 Next i
@@ -344,7 +344,6 @@ Public Class DI145
     ''' <param name="scans"></param>
     Public Function GetInterleavedData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal scans As Integer) As Integer Implements IDevice.GetInterleavedData
         Dim i As Integer
-        Dim result As Integer
         Try
             Dim scanCount As Integer = 0
             Dim minAvailable As Integer = 0
@@ -383,9 +382,7 @@ Public Class DI145
             Next
             ' After the loop i equals scans, so a normal return is the scan count. Any exception
             ' returns -1 instead.
-            result = i
-
-            Return result
+            Return i
         Catch ex As Exception
             Return -1
         End Try
@@ -540,11 +537,11 @@ Public Class DI145
             Return 0
         End If
 
-        ' Only whole scans are read. uBytes is really a scan count. With 4 channels and 37 bytes
+        ' Only whole scans are read. uScans is the scan count. With 4 channels and 37 bytes
         ' waiting, 37 \ 8 = 4 scans, so 16 samples (32 bytes) are read and 5 bytes stay in the
         ' port for the next event.
-        Dim uBytes As Integer = _Connection.Available \ (2 * _channelsEnabled)
-        Dim uSamples As Integer = uBytes * _channelsEnabled
+        Dim uScans As Integer = _Connection.Available \ (2 * _channelsEnabled)
+        Dim uSamples As Integer = uScans * _channelsEnabled
         Dim uFIFO_Available As Integer = _DataBuffer.Count - _headIndex
         Dim uByteCounter As Integer = 0
         Dim uSampleCounter As Integer = 0
@@ -554,7 +551,7 @@ Public Class DI145
         Dim byteArr As Integer = 0
 
         Try
-            If uBytes < 1 Then Return 0
+            If uScans < 1 Then Return 0
             SyncLock Me
                 Dim bIn(((2 * uSamples) - 1)) As Byte
                 _Connection.Read(bIn, 0, (2 * uSamples))
@@ -780,7 +777,7 @@ Public Class DI145
         If Len(response) >= 18 Then
             Dim location As Integer
             Try
-                location = CInt(response.IndexOf("info 6"))
+                location = response.IndexOf("info 6")
 
                 ' Takes the 8 characters following "info 6 " (7 characters from the match). The
                 ' 18-character check and the catch return "" when the reply is too short.

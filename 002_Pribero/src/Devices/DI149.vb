@@ -25,7 +25,7 @@ Namespace Devices
         Private _acquiring As Boolean = False
         Private _DataBuffer() As Short
         Friend _channelsEnabled As Integer = 0
-        Private _channelCounter As Integer = 0
+        Private _rateDivider As Integer = 0
         Private _headIndex As Integer = 0
         Friend _interleavedTailIndex As Integer = 0
         Friend _currentWrapCount As Integer = 0
@@ -36,7 +36,7 @@ Namespace Devices
         Private _gainList() As Double
         Private _offsetList() As Double
         Private _Dataqueue As Queue
-        Private _asciData As String = ""
+        Private _asciiData As String = ""
         Private _BaseClockFrequency As Double
         Private _ClockDivider As List(Of Double)
         Private ch0 As DI149AnalogVoltageIn
@@ -236,7 +236,7 @@ Namespace Devices
             _availableScans = 0
             _previousWrapCount = 0
             _currentWrapCount = 0
-            _asciData = ""
+            _asciiData = ""
 
             ResetChannels()
             Dim cmdString As String
@@ -259,10 +259,10 @@ Namespace Devices
             End If
 
             ' set sample rate
-            _channelCounter = CInt(750000 / Channels(0).SampleRate)
+            _rateDivider = CInt(750000 / Channels(0).SampleRate)
             ' The divider sent is 750000 over channel 0's sample rate. For example, 100 S/s gives
             ' "srate 7500", which matches the default in _ClockDivider.
-            cmdString = "srate " & CStr(_channelCounter) & vbCr
+            cmdString = "srate " & CStr(_rateDivider) & vbCr
             Dim cmdBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(cmdString)
             _Connection.Write(cmdBytes, 0, Len(cmdString))
             System.Threading.Thread.Sleep(100)
@@ -376,10 +376,9 @@ Namespace Devices
             Try
 
 
-                Dim bytesRemaining As Integer = 0
                 Dim returnScans As Integer = scans
                 Dim scanStart As Integer = 0
-                Dim bytesavailable As Integer = 0
+                Dim scansAvailable As Integer = 0
                 Dim scanCounter As Integer = 0
                 Dim scanEnd As Integer = 0
                 Dim bufferPosition As Integer = offset
@@ -391,11 +390,11 @@ Namespace Devices
                     If GetType(IIn).IsAssignableFrom(channel.GetType) Then 'Kludgy
                         If channel.Enabled = True Then
                             'Pull in data from channels; 10 s with no new scan gives -1
-                            bytesavailable = WaitForScans(CType(channel, IIn), scans, bytesavailable)
-                            If bytesavailable < scans Then Return -1
-                            Dim bytebuffer(scans) As Short
-                            CType(channel, IIn).GetData(Of Short)(bytebuffer, 0, scans)
-                            Dim tempQueue As New Queue(Of Short)(bytebuffer)
+                            scansAvailable = WaitForScans(CType(channel, IIn), scans, scansAvailable)
+                            If scansAvailable < scans Then Return -1
+                            Dim channelData(scans) As Short
+                            CType(channel, IIn).GetData(Of Short)(channelData, 0, scans)
+                            Dim tempQueue As New Queue(Of Short)(channelData)
                             Dataqueues.Add(tempQueue)
                         End If
                     End If
@@ -412,8 +411,7 @@ Namespace Devices
 
                 ' After a completed For loop the counter equals scans, so the requested scan count
                 ' is returned. Any exception returns -1.
-                bytesRemaining = scanCounter
-                Return (bytesRemaining)
+                Return scanCounter
             Catch ex As Exception
                 Return -1
 
@@ -445,14 +443,14 @@ Namespace Devices
             RaiseEvent Gap(Me, e)
         End Sub
 
-        Private Function DeriveSampleRate(ByVal _SampleRate As Double) As Double
-            _channelCounter = DeriveChannelCounter(_SampleRate)
+        Private Function DeriveSampleRate(ByVal sampleRate As Double) As Double
+            _rateDivider = DeriveRateDivider(sampleRate)
             ' This returns the rate the device actually runs at. For example, a request of 333
             ' rounds to 2252, which gives about 333.04 S/s.
-            Return 750000 / _channelCounter
+            Return 750000 / _rateDivider
         End Function
 
-        Private Function DeriveChannelCounter(ByVal _SampleRate As Double) As Integer
+        Private Function DeriveRateDivider(ByVal sampleRate As Double) As Integer
             _channelsEnabled = 0
             Dim chCount As Integer = 0
 
@@ -466,13 +464,13 @@ Namespace Devices
             If _channelsEnabled > 0 Then
                 ' The divider is rounded to an integer because the device takes a whole-number
                 ' count. For example, 300 S/s gives 2500. With no enabled channels it is 0.
-                _channelCounter = CInt(Math.Round(750000 / _SampleRate))
+                _rateDivider = CInt(Math.Round(750000 / sampleRate))
 
             Else
-                _channelCounter = 0
+                _rateDivider = 0
             End If
 
-            Return _channelCounter
+            Return _rateDivider
         End Function
 
         ' private members
@@ -523,7 +521,7 @@ Namespace Devices
             _scanList.Clear()
             Dim channelcheckcount As Integer
 
-            Dim startbytes As Integer = 0
+            Dim slotIndex As Integer = 0
             Dim cmdString As String
             Dim streamByte As Byte
             Dim daqLengthByte() As Byte
@@ -550,10 +548,10 @@ Namespace Devices
                         ' The first number is the scan-list slot, counted from 0 over enabled
                         ' inputs only, and the second is the channel number. Slot order is the
                         ' order samples arrive in the stream.
-                        cmdString = "slist " & CStr(startbytes) & " " & channel.Number & vbCr
+                        cmdString = "slist " & CStr(slotIndex) & " " & channel.Number & vbCr
 
                         _Connection.Write(System.Text.Encoding.ASCII.GetBytes(cmdString), 0, Len(cmdString))
-                        startbytes += 1
+                        slotIndex += 1
 
                         System.Threading.Thread.Sleep(100)
                         ' The device reply to each slist command is read only to clear the input.
@@ -573,10 +571,10 @@ Namespace Devices
                     If channel.Enabled = True Then
                         _scanList.Add(channel)
 
-                        cmdString = "slist " & CStr(startbytes) & " " & channel.Number & vbCr
+                        cmdString = "slist " & CStr(slotIndex) & " " & channel.Number & vbCr
 
                         _Connection.Write(System.Text.Encoding.ASCII.GetBytes(cmdString), 0, Len(cmdString))
-                        startbytes += 1
+                        slotIndex += 1
 
                         System.Threading.Thread.Sleep(100)
                         If _Connection.Available > 0 Then
@@ -594,14 +592,14 @@ Namespace Devices
                 ElseIf TypeOf (channel) Is DI149FrequencyIn Then
                     If channel.Enabled = True Then
                         _scanList.Add(channel)
-                        Dim slistValueByte As Integer
-                        slistValueByte = CType(channel, DI149FrequencyIn)._gainIndex
+                        Dim channelCode As Integer
+                        channelCode = CType(channel, DI149FrequencyIn)._gainIndex
                         ' The gain index goes in the high byte above the channel number. For
                         ' example, gain index 2 on channel 9 gives 2 * 256 + 9 = 521.
-                        slistValueByte = (slistValueByte << 8) + channel.Number
-                        cmdString = "slist " & CStr(startbytes) & " " & CStr(slistValueByte) & vbCr
+                        channelCode = (channelCode << 8) + channel.Number
+                        cmdString = "slist " & CStr(slotIndex) & " " & CStr(channelCode) & vbCr
 
-                        startbytes += 1
+                        slotIndex += 1
 
                         _Connection.Write(System.Text.Encoding.ASCII.GetBytes(cmdString), 0, Len(cmdString))
 
@@ -621,10 +619,10 @@ Namespace Devices
                     If channel.Enabled = True Then
                         _scanList.Add(channel)
 
-                        cmdString = "slist " & CStr(startbytes) & " " & channel.Number & vbCr
+                        cmdString = "slist " & CStr(slotIndex) & " " & channel.Number & vbCr
 
                         _Connection.Write(System.Text.Encoding.ASCII.GetBytes(cmdString), 0, Len(cmdString))
-                        startbytes += 1
+                        slotIndex += 1
 
                         System.Threading.Thread.Sleep(100)
                         If _Connection.Available > 0 Then
@@ -662,10 +660,10 @@ Namespace Devices
             ReDim daqStreamByte(totalBytes - 1)
             _Connection.Read(daqStreamByte, 0, totalBytes)
 
-            _asciData = _asciData & System.Text.Encoding.ASCII.GetString(daqStreamByte)
+            _asciiData = _asciiData & System.Text.Encoding.ASCII.GetString(daqStreamByte)
 
             ' Readings end in CR, so the last split element is the text after the final CR.
-            daqReadings = Split(_asciData, Chr(13))
+            daqReadings = Split(_asciiData, Chr(13))
             lastIndex = daqReadings.Count - 1
 
             If lastIndex >= 0 Then
@@ -688,7 +686,7 @@ Namespace Devices
                         ascString = ascString.Substring(3, Len(ascString) - 3)
                         _Dataqueue.Enqueue(ascString)
                     Else
-                        _asciData = ascString ' not complete so save for the next read
+                        _asciiData = ascString ' not complete so save for the next read
                     End If
                 Else
                 End If
@@ -715,7 +713,7 @@ Namespace Devices
             ' No scan list means nothing can be decoded, so the function returns 0.
             If _channelsEnabled <= 0 Then Exit Function
             ' get number of complete scans in buffer
-            Scans = (CInt(_Connection.Available \ (2 * _channelsEnabled)))
+            Scans = _Connection.Available \ (2 * _channelsEnabled)
             samples = Scans * _channelsEnabled
             Dim registerCount As Integer = _DataBuffer.Count - _headIndex
             Dim dataindex As Integer = 0
@@ -979,7 +977,6 @@ Namespace Devices
             ' testing 5.12 so value is easy divide by 1000 for mV
             Dim testgain As Double = 1.0
 
-            Dim cmdString1 As String = "chan "
             Dim cmdbytes() As Byte
             Dim readDataBytes As Integer
             Dim readDataString As String
@@ -994,19 +991,19 @@ Namespace Devices
 
             For Each channel In scanList
                 If GetType(IAnalogVoltage).IsAssignableFrom(channel.GetType) Then
-                    Dim cInputRange As Double = CType(channel, DI149AnalogVoltageIn).InputRange.Maximum
-                    Dim ciMOffset As Double = CType(channel, DI149AnalogVoltageIn).InputRange.Minimum
+                    Dim maxValue As Double = CType(channel, DI149AnalogVoltageIn).InputRange.Maximum
+                    Dim minValue As Double = CType(channel, DI149AnalogVoltageIn).InputRange.Minimum
                     ' The analog slope spreads the full input span over 4096 codes. For example,
                     ' -10..10 V gives 20 / 4096, about 0.00488 V per code.
-                    Dim cvSlope As Double = (cInputRange - ciMOffset) / 4096
+                    Dim cvSlope As Double = (maxValue - minValue) / 4096
                     CType(channel, DI149AnalogVoltageIn)._slope = cvSlope
                 End If
                 If GetType(IFrequency).IsAssignableFrom(channel.GetType) Then
-                    Dim cInputRange As Double = CType(channel, DI149FrequencyIn).InputRange.Maximum
-                    Dim ciMOffset As Double = CType(channel, DI149FrequencyIn).InputRange.Minimum
+                    Dim maxValue As Double = CType(channel, DI149FrequencyIn).InputRange.Maximum
+                    Dim minValue As Double = CType(channel, DI149FrequencyIn).InputRange.Minimum
                     ' The frequency slope uses only Maximum, over 16384 codes, and Minimum is not
                     ' applied.
-                    Dim cvSlope As Double = (cInputRange) / 16384
+                    Dim cvSlope As Double = (maxValue) / 16384
                     CType(channel, DI149FrequencyIn)._slope = cvSlope
 
                 End If

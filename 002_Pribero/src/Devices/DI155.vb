@@ -57,10 +57,10 @@ Namespace Devices
             _Description = ""
             _Running = False
             _acquiring = False
-            _avaialableScans = 0
+            _availableScans = 0
             _newDataMinimum = 0
             ' 750000 / 7500 = 100, the same as the default sample rate above. The rate
-            ' calculations in Start and DeriveChannelCounter use the literal 750000 rather than
+            ' calculations in Start and DeriveRateDivider use the literal 750000 rather than
             ' this field.
             _BaseClockFrequency = 750000
             _ClockDivider = New List(Of Double)
@@ -202,19 +202,19 @@ Namespace Devices
         ''' <remarks>Must be connected before starting data acqusition.</remarks>
         Public Function Start() As StartResultCode Implements IDevice.Start
             Dim Success As Boolean = False
-            Dim returnString As String
-            Dim responseString As String
+            Dim commandString As String
+            Dim startCommand As String
             Dim sampleRate As Double
 
             'reset local state
             _headIndex = 0
             _interleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
 
             'initialize local buffers
-            _asciData = ""
+            _asciiData = ""
 
             'reset channels
             ResetChannels()
@@ -233,12 +233,12 @@ Namespace Devices
                 Dim tempString As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
             End If
             'turn off software handshaking
-            returnString = vbNullChar & "N0"
-            Dim byteArray() As Byte = System.Text.Encoding.ASCII.GetBytes(returnString)
+            commandString = vbNullChar & "N0"
+            Dim byteArray() As Byte = System.Text.Encoding.ASCII.GetBytes(commandString)
             ' Len counts characters, and it equals the byte count only because every character
             ' sent here is ASCII. The 100 ms sleep gives the device time to reply before Available
             ' is checked. The reply is read and discarded without being checked.
-            _Connection.Write(byteArray, 0, Len(returnString))
+            _Connection.Write(byteArray, 0, Len(commandString))
             Threading.Thread.Sleep(100)
 
             'read response
@@ -257,10 +257,10 @@ Namespace Devices
             If enabledChannelCount >= 0 Then _channelsEnabled = enabledChannelCount
 
             'Set the sample rate
-            _channelCounter = CInt(750000 / (Me.Channels(0).SampleRate * _channelsEnabled))
-            returnString = "srate " & _channelCounter & vbCr
-            byteArray = System.Text.Encoding.ASCII.GetBytes(returnString)
-            _Connection.Write(byteArray, 0, Len(returnString))
+            _rateDivider = CInt(750000 / (Me.Channels(0).SampleRate * _channelsEnabled))
+            commandString = "srate " & _rateDivider & vbCr
+            byteArray = System.Text.Encoding.ASCII.GetBytes(commandString)
+            _Connection.Write(byteArray, 0, Len(commandString))
             Threading.Thread.Sleep(100)
 
             'read response
@@ -294,10 +294,10 @@ Namespace Devices
 
             'try setting binary mode 
             'implied byte pair binary data that is too large
-            returnString = "bin" & vbCr
+            commandString = "bin" & vbCr
             ' ProcessBinaryData decodes two bytes per sample, which relies on the device being in
             ' the mode this command selects.
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandString), 0, Len(commandString))
             Threading.Thread.Sleep(100)
 
             'checj for response
@@ -314,33 +314,33 @@ Namespace Devices
             ' zero with the first streamed sample whatever the set-up steps left behind.
             _interleavedTailIndex = 0
             _currentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
 
             'send start command. Note, string also used to compare with echo
-            responseString = "start" & vbCr
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(responseString), 0, Len(responseString))
+            startCommand = "start" & vbCr
+            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(startCommand), 0, Len(startCommand))
 
             'read back response
             Dim buffer(0) As Byte
             Dim bufferString As String = ""
-            Dim test As New Stopwatch
-            test.Start()
+            Dim responseTimer As New Stopwatch
+            responseTimer.Start()
             ' This loop waits until the bytes gathered equal "start" & CR, for at most 10 s. When
             ' a byte breaks the prefix, the first bytes gathered are dropped until what is left is
             ' a prefix again, so stray bytes before the echo do not hide it.
-            While Success = False And test.ElapsedMilliseconds < 10000
+            While Success = False And responseTimer.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(5)
                 If _Connection.Available > 0 Then
                     'read back what we got
                     Dim returnCount As Integer = _Connection.Read(buffer, 0, 1)
                     bufferString = bufferString & System.Text.Encoding.ASCII.GetString(buffer)
                     'try to match to start command
-                    If bufferString = responseString Then
+                    If bufferString = startCommand Then
                         Success = True
                     End If
                     'try to find partial match
                     For index = 0 To Len(bufferString) - 1
-                        If bufferString.Substring(0) <> responseString.Substring(0, Len(bufferString)) Then
+                        If bufferString.Substring(0) <> startCommand.Substring(0, Len(bufferString)) Then
                             bufferString = bufferString.Substring(1)
                         End If
                     Next
@@ -370,11 +370,11 @@ Namespace Devices
             _acquiring = False
             _Running = False
             'send stop command
-            Dim responseString As String = vbNullChar & "S0"
+            Dim stopCommand As String = vbNullChar & "S0"
             ' _acquiring is already False, so bytes still arriving are not decoded. NUL then "S0"
             ' stops streaming, and the 100 ms pause gives the tail of the stream time to arrive
             ' before the purge below discards it.
-            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(responseString), 0, Len(responseString))
+            _Connection.Write(System.Text.Encoding.ASCII.GetBytes(stopCommand), 0, Len(stopCommand))
             Threading.Thread.Sleep(100)
             'purge serial port buffer
             If _Connection.Available > 0 Then
@@ -397,22 +397,18 @@ Namespace Devices
             Dim index As Integer
             Dim innerIndex As Integer
             Dim scanCount As Integer
-            Dim scansCopied As Integer
             Dim offsetTo As Integer
             Dim available As Integer
-            Dim index2 As Integer
             Dim scanIndex As Integer
             Dim channelScansAvailable As Integer = 0
 
             Try
                 'initialize local variables
-                scansCopied = 0
                 scanCount = scans
                 index = 0
                 channelScansAvailable = 0
                 available = 0
                 offsetTo = offset
-                index2 = 0
                 scanIndex = 0
 
                 'create a two-dimensional collection so we can queue queques of channel data.
@@ -463,9 +459,8 @@ Namespace Devices
                 'everything went fine so set result
                 'assume that what we copied is the minimum number of interleaved scans
                 ' that were avaialble for each enabled channel
-                scansCopied = index
                 'set the result
-                Return scansCopied
+                Return index
 
             Catch ex As Exception
                 Return -1 'indicate error
@@ -496,26 +491,26 @@ Namespace Devices
 
 #Region "Private Methods"
         ''' <summary>
-        ''' Calculates the sample rate. Firt determines channel counts for supplied sample rate by calling DeriveChannelCounter() method Then calculates sample rate from values.
+        ''' Calculates the sample rate. Firt determines channel counts for supplied sample rate by calling DeriveRateDivider() method Then calculates sample rate from values.
         ''' </summary>
-        ''' <param name="_SampleRate"></param>
+        ''' <param name="sampleRate"></param>
         ''' <returns></returns>
-        ''' <remarks>_channelsEnabled and _channelCounter must be set for proper calculation</remarks>
-        Private Function DeriveSampleRate(_SampleRate As Double) As Double
-            _channelCounter = DeriveChannelCounter(_SampleRate)
+        ''' <remarks>_channelsEnabled and _rateDivider must be set for proper calculation</remarks>
+        Private Function DeriveSampleRate(sampleRate As Double) As Double
+            _rateDivider = DeriveRateDivider(sampleRate)
             ' Example: a counter of 30000 with 4 channels gives 750000 * 4 / 30000 = 100. With no
             ' enabled channels the counter is 0, and 0 / 0 gives NaN rather than an exception.
-            Return 750000.0R * (_channelsEnabled / _channelCounter)
+            Return 750000.0R * (_channelsEnabled / _rateDivider)
         End Function
         ''' <summary>
         ''' Derives the proper base sample rate for the DI-155 based on enabled channels.
         ''' Counts the number of enabled channels and sets that to _channelsEnabled private varidable, used in calculating the channel counter value.
         ''' Channel Counter = 750,000 * _channelsEnabled / sample rate
         ''' </summary>
-        ''' <param name="_SampleRate">sample rate per channel for base rate.</param>
+        ''' <param name="sampleRate">sample rate per channel for base rate.</param>
         ''' <returns>channel counter value for sendidng to DI155 device</returns>
         ''' <remarks></remarks>
-        Private Function DeriveChannelCounter(_SampleRate As Double) As Integer
+        Private Function DeriveRateDivider(sampleRate As Double) As Integer
             'find number of enabled channels
             _channelsEnabled = 0
             Dim enabledIndex As Integer = 0
@@ -529,11 +524,11 @@ Namespace Devices
                 ' halves to even. Example: 4 channels at 100 Hz give 750000 * 4 / 100 = 30000. A
                 ' sample rate of 0 makes the quotient infinite, and CInt then throws
                 ' OverflowException.
-                _channelCounter = CInt(Math.Round(750000 * _channelsEnabled / _SampleRate))
+                _rateDivider = CInt(Math.Round(750000 * _channelsEnabled / sampleRate))
             Else
-                _channelCounter = 0
+                _rateDivider = 0
             End If
-            Return _channelCounter
+            Return _rateDivider
         End Function
         ''' <summary>
         ''' Resets (reinitialies) channel objects between acuisition sessions.
@@ -591,7 +586,7 @@ Namespace Devices
         ''' <summary>
         ''' Sets up scan list for data collection. Calculates proper base sample rate. Populates local _scanList collection of enabled channels.
         ''' Loops through _Channels array and indexed by _scanOrder array.
-        ''' Sets _channelCounter memeber based on enabled channels.
+        ''' Sets _rateDivider memeber based on enabled channels.
         ''' </summary>
         ''' <returns>Number of enabled channels, indicates success or failure.</returns>
         ''' <remarks> DI155-BASE firmware does not support the querysample rate command
@@ -605,10 +600,10 @@ Namespace Devices
             Dim enabledCount As Integer = 0
             Dim scanlistIndex As Integer = 0
             For Each channel In _Channels
-                Dim returnString As String
+                Dim commandString As String
                 Dim responseString As String
                 Dim buffer() As Byte
-                Dim dataByte As Integer
+                Dim channelCode As Integer
                 Dim readResult As Integer
                 If TypeOf channel Is DI155AnalogVoltageIn Then
 
@@ -621,15 +616,15 @@ Namespace Devices
                         Dim channeltype As Integer = DirectCast(channel, DI155AnalogVoltageIn)._gainIndex
 
                         'calculate the channel code
-                        dataByte = (channeltype << 8) + channel.Number
+                        channelCode = (channeltype << 8) + channel.Number
 
                         'Add the current channel
-                        returnString = "slist " & scanlistIndex & " " & dataByte & vbCr
+                        commandString = "slist " & scanlistIndex & " " & channelCode & vbCr
                         ' Analog and frequency channels send (_gainIndex << 8) + number. Example:
                         ' _gainIndex 2 on channel 3 gives 512 + 3 = 515, sent as "slist 0 515"
                         ' when it is first in the list. Digital and counter channels send the bare
                         ' number.
-                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandString), 0, Len(commandString))
                         scanlistIndex = scanlistIndex + 1
                         Threading.Thread.Sleep(100)
                         'check for response
@@ -650,8 +645,8 @@ Namespace Devices
                         _scanList.Add(channel)
 
                         'Add the current channel
-                        returnString = "slist " & scanlistIndex & " " & channel.Number & vbCr
-                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+                        commandString = "slist " & scanlistIndex & " " & channel.Number & vbCr
+                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandString), 0, Len(commandString))
                         scanlistIndex = scanlistIndex + 1
                         Threading.Thread.Sleep(100)
                         'check for response
@@ -676,11 +671,11 @@ Namespace Devices
                         Dim channeltype As Integer = DirectCast(channel, DI155FrequencyIn)._gainIndex
 
                         'calculate the channel code
-                        dataByte = (channeltype << 8) + channel.Number
+                        channelCode = (channeltype << 8) + channel.Number
 
                         'Add the current channel
-                        returnString = "slist " & scanlistIndex & " " & dataByte & vbCr
-                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+                        commandString = "slist " & scanlistIndex & " " & channelCode & vbCr
+                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandString), 0, Len(commandString))
                         scanlistIndex = scanlistIndex + 1
                         Threading.Thread.Sleep(100)
                         'check for response
@@ -701,8 +696,8 @@ Namespace Devices
                         _scanList.Add(channel)
 
                         'Add the current channel
-                        returnString = "slist " & scanlistIndex & " " & channel.Number & vbCr
-                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
+                        commandString = "slist " & scanlistIndex & " " & channel.Number & vbCr
+                        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandString), 0, Len(commandString))
                         scanlistIndex = scanlistIndex + 1
                         Threading.Thread.Sleep(100)
                         'check for response
@@ -728,7 +723,7 @@ Namespace Devices
         ''' </summary>
         ''' <returns>Number of Scans Available</returns>
         Private Function ProcessAscData() As Integer
-            Return _avaialableScans
+            Return _availableScans
         End Function
         ''' <summary>
         ''' Processes binary interleaved, raw data and populates channel objects with data.
@@ -751,11 +746,11 @@ Namespace Devices
             'check to see the proper number of bytes are in serial port buffer
             ' 2 bytes per channel per scans will constitute a full buffer
             Dim fullScans As Integer = _Connection.Available \ (2 * _channelsEnabled) 'number of full scans available to read
-            ' Despite its name, this counts samples rather than bytes, and each sample is two
+            ' This counts samples rather than bytes, and each sample is two
             ' bytes. Example: 4 channels with 1000 bytes waiting give 1000 \ 8 = 125 scans, 500
             ' samples and a 1000-byte read. Bytes of an incomplete scan stay in the connection for
             ' the next pass.
-            Dim fullBytesAvailable As Integer = fullScans * _channelsEnabled 'number of bytes scans * enabled channels
+            Dim fullSamplesAvailable As Integer = fullScans * _channelsEnabled 'number of bytes scans * enabled channels
             Dim tempTailIndex As Integer = _DataBuffer.Count - _headIndex
             Dim tempBuffer() As Byte
             Dim bufferIndex As Integer = 0
@@ -768,9 +763,9 @@ Namespace Devices
                     ' held.
                     SyncLock Me
                         'read full data bytes from com port directly 
-                        ReDim tempBuffer(2 * fullBytesAvailable - 1)
-                        _Connection.Read(tempBuffer, 0, 2 * fullBytesAvailable)
-                        For bufferIndex = 0 To (fullBytesAvailable - 1) * 2 Step 2
+                        ReDim tempBuffer(2 * fullSamplesAvailable - 1)
+                        _Connection.Read(tempBuffer, 0, 2 * fullSamplesAvailable)
+                        For bufferIndex = 0 To (fullSamplesAvailable - 1) * 2 Step 2
                             'figure out enabled channel
                             'this process assumes data always starts with channel 0
                             If (localHead Mod _channelsEnabled) = 0 Then
@@ -962,16 +957,16 @@ Namespace Devices
                         ' is released, so NewData handlers can read NumberOfScansAvailable without
                         ' waiting on this pass. A result of -1 never raises NewData unless
                         ' NewDataMinimum is negative.
-                        _avaialableScans = CalculateAvailableScans()
+                        _availableScans = CalculateAvailableScans()
                     End SyncLock
                     'test whether to fire event
-                    If _avaialableScans >= _newDataMinimum Then
+                    If _availableScans >= _newDataMinimum Then
                         e.ChannelsEnabled = _channelsEnabled
-                        e.Scans = _avaialableScans
+                        e.Scans = _availableScans
                         RaiseEvent NewData(Me, e)
                     End If
                     'indicate number of bytes processed
-                    Return fullBytesAvailable
+                    Return fullSamplesAvailable
                 Else
                     'indicate not enough data available
                     Return 0
@@ -1044,17 +1039,17 @@ Namespace Devices
                 ' cast to the DI155 classes, so any other implementer makes DirectCast throw out
                 ' of Start.
                 If GetType(IAnalogVoltage).IsAssignableFrom(channel.GetType) Then
-                    Dim _max As Double = DirectCast(channel, DI155AnalogVoltageIn).InputRange.Maximum
-                    Dim _min As Double = DirectCast(channel, DI155AnalogVoltageIn).InputRange.Minimum
-                    Dim slope As Double = (_max - _min) / (2 ^ 14)
+                    Dim maxValue As Double = DirectCast(channel, DI155AnalogVoltageIn).InputRange.Maximum
+                    Dim minValue As Double = DirectCast(channel, DI155AnalogVoltageIn).InputRange.Minimum
+                    Dim slope As Double = (maxValue - minValue) / (2 ^ 14)
                     DirectCast(channel, DI155AnalogVoltageIn)._slope = slope
                 End If
                 If GetType(IFrequency).IsAssignableFrom(channel.GetType) Then
-                    Dim _max As Double = DirectCast(channel, DI155FrequencyIn).InputRange.Maximum
-                    Dim _min As Double = DirectCast(channel, DI155FrequencyIn).InputRange.Minimum
+                    Dim maxValue As Double = DirectCast(channel, DI155FrequencyIn).InputRange.Maximum
+                    Dim minValue As Double = DirectCast(channel, DI155FrequencyIn).InputRange.Minimum
                     ' This scale starts from zero. Example: a Maximum of 10000 Hz gives 10000 /
                     ' 16384, about 0.61 Hz per code.
-                    Dim slope As Double = _max / (2 ^ 14)
+                    Dim slope As Double = maxValue / (2 ^ 14)
                     DirectCast(channel, DI155FrequencyIn)._slope = slope
                 End If
             Next
@@ -1070,12 +1065,12 @@ Namespace Devices
         Private Function GetSerialNumber() As String
             Dim returnString As String
             Try
-                Dim disconnectFlag As Boolean = False
+                Dim wasConnected As Boolean = False
                 'setup connection. If already connected. Use that one
                 If _Connection.IsConnected Then
-                    disconnectFlag = True
+                    wasConnected = True
                 Else
-                    disconnectFlag = False
+                    wasConnected = False
                     _Connection.Connect()
                 End If
                 ' Discarding the input buffer drops any stream bytes waiting in the port, so
@@ -1152,8 +1147,8 @@ Namespace Devices
         Private _DataBuffer() As Short
         'tracks number of enabled channels
         Friend _channelsEnabled As Integer = 0
-        'tracks number of samples per channel that will be taken per second
-        Private _channelCounter As Integer = 0
+        'tracks the srate divider sent to the device
+        Private _rateDivider As Integer = 0
         'tracks the index for available (unread) data
         Private _headIndex As Integer = 0
         'trackes the "tail" of unread data for the interleaved buffer
@@ -1163,7 +1158,7 @@ Namespace Devices
         'tracks the previous wrap count to find out if we have lost data
         Friend _previousWrapCount As Integer = 0
         'tracks the number of scans avaiable for reading
-        Private _avaialableScans As Integer = 0
+        Private _availableScans As Integer = 0
         'tracks the number of interleaved scan required before running the NewData event
         Private _newDataMinimum As Integer = 0
         'collection of enabled channels in scan order
@@ -1173,7 +1168,7 @@ Namespace Devices
         'list of device offsets stored as individual variables
         Private _offsetList() As Double
         'ascii data buffer
-        Private _asciData As String = ""
+        Private _asciiData As String = ""
         'tracks the index of the next gain/range to be evaluated
         Private _gainIndex As Integer = 0
         'tracks the current base clock rate

@@ -26,7 +26,7 @@ Namespace Devices
         ''' Number of interleaved samples per scan, including the digital input.
         ''' </summary>
         Friend _channelsEnabled As Integer = 0
-        Private _channelCounter As Integer = 0
+        Private _rateDivider As Integer = 0
         Private _headIndex As Integer = 0
         Friend _interleavedTailIndex As Integer = 0
         Friend _currentWrapCount As Integer = 0
@@ -36,7 +36,7 @@ Namespace Devices
         Friend _scanList As List(Of IChannel)
         Private _gainList() As Double
         Private _offsetList() As Double
-        Private _asciData As String = ""
+        Private _asciiData As String = ""
         Private _digitalChannelEnabled As Boolean = False
         Private _BaseClockFrequency As Double = 8000.0
         Dim _ClockDivider As List(Of Double)
@@ -323,28 +323,29 @@ Namespace Devices
             _previousWrapCount = 0
             _currentWrapCount = 0
 
-            _asciData = ""
+            _asciiData = ""
             ResetChannels()
             Dim channelsEnabled As Integer = GetChannelsEnabled()
             DeriveSampleRate(_SampleRatePerChannel, channelsEnabled, _SF, _AF, _Sinc4)
             ' The rate word packs Sinc4 into bit 12, AF into bits 8..11 and SF into the low byte.
             ' Example: SF 15, AF 0, Sinc4 1 gives 4096 + 15 = 4111.
             Dim frequencySetting As Integer = (_Sinc4 * 4096) + (_AF * 256) + _SF
-            Dim c As Integer
+            Dim actualSampleRate As Integer
 
-            ' c is the resulting aggregate rate, computed with the same 8000-based formula as
-            ' DeriveSampleRate and floored at 5. Example: SF 3 with AF 0 gives 8000 \ 4 = 2000.
+            ' actualSampleRate is the resulting aggregate rate, computed with the same 8000-based
+            ' formula as DeriveSampleRate and floored at 5. Example: SF 3 with AF 0 gives 8000 \ 4 =
+            ' 2000.
             If _AF = 0 Then
-                c = 8000 \ (_SF + 1)
+                actualSampleRate = 8000 \ (_SF + 1)
             Else
-                c = 8000 \ ((_SF + 1) * (_AF + 3))
+                actualSampleRate = 8000 \ ((_SF + 1) * (_AF + 3))
             End If
 
-            If c < 5 Then c = 5
+            If actualSampleRate < 5 Then actualSampleRate = 5
 
             ' Str puts a leading space before non-negative numbers, so this builds "xrate 4111
             ' 2000".
-            command = "xrate" + Str(frequencySetting) + " " + Str(c) + vbCr
+            command = "xrate" + Str(frequencySetting) + " " + Str(actualSampleRate) + vbCr
             buffer = System.Text.Encoding.ASCII.GetBytes(command)
             _Connection.Write(buffer, 0, Len(command))
             Thread.Sleep(100)
@@ -443,10 +444,9 @@ Namespace Devices
         ''' 0 is returned.
         ''' </summary>
         Public Function GetInterleavedData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal scans As Integer) As Integer Implements Pribero.Devices.IDevice.GetInterleavedData
-            Dim temp As Integer
             Dim latestTail As Integer = 0
             Dim currentPosition As Integer = 0
-            Dim maxSamples As Integer
+            Dim scansAvailable As Integer
             Dim numTicks As Integer
             Dim currentSample As Integer = offset
             Dim scan As Integer = 0
@@ -463,7 +463,7 @@ Namespace Devices
             Try
                 nscans = scans      ' To be internally consistent, use _nscans
                 nchans = 0          ' Start with no channels
-                maxSamples = 0      ' Also no samples
+                scansAvailable = 0      ' Also no samples
                 numTicks = 0        ' Reading 0 ticks
 
                 chanQueueList = New List(Of Queue(Of Short))
@@ -473,8 +473,8 @@ Namespace Devices
                         If chan.Enabled Then
                             ' A wait in which no new scan comes for 10 s gives -1, as Start gives up
                             ' on its echo after 10 s.
-                            maxSamples = WaitForScans(CType(chan, IIn), scans, maxSamples)
-                            If maxSamples < scans Then Return -1
+                            scansAvailable = WaitForScans(CType(chan, IIn), scans, scansAvailable)
+                            If scansAvailable < scans Then Return -1
 
                             Dim data(scans) As Short
                             CType(chan, IIn).GetData(data, 0, scans)
@@ -503,9 +503,8 @@ Namespace Devices
                 End SyncLock
                 ' After the For loop, iscans equals scans, so this returns the number of scans
                 ' written.
-                temp = iscans
 
-                Return temp
+                Return iscans
 
 
             Catch ex As Exception
@@ -884,11 +883,11 @@ Namespace Devices
             Dim data As Byte()
             Dim headIndex As Integer
             Dim channel As Integer
-            Dim maxSamples As Integer
+            Dim fullScans As Integer
             Dim tickCount As Integer
             Dim channelCount As Integer
             Dim nchan As Integer
-            Dim m As Integer
+            Dim samples As Integer
 
             If tc Then
                 nchan = _channelsEnabled
@@ -903,10 +902,10 @@ Namespace Devices
             Else
                 ' Only whole scans are read, so headIndex Mod channelCount stays aligned with the
                 ' scan list across calls. Example: 4 channels with 37 bytes available give 37 \ 8
-                ' = 4 scans and m = 16 samples, so 32 bytes are read and the other 5 wait for the
+                ' = 4 scans and samples = 16, so 32 bytes are read and the other 5 wait for the
                 ' next event.
-                maxSamples = _Connection.Available \ (2 * nchan)
-                m = maxSamples * nchan
+                fullScans = _Connection.Available \ (2 * nchan)
+                samples = fullScans * nchan
                 channelCount = nchan
                 tickCount = (_DataBuffer.Count) - _headIndex
                 scan = 0
@@ -915,13 +914,13 @@ Namespace Devices
                 channel = 0
 
                 Try
-                    If maxSamples >= 1 Then
+                    If fullScans >= 1 Then
                         SyncLock Me
 
-                            ReDim data((2 * m) - 1)
-                            _Connection.Read(data, 0, 2 * m)
+                            ReDim data((2 * samples) - 1)
+                            _Connection.Read(data, 0, 2 * samples)
 
-                            For i As Integer = 0 To ((m - 1) * 2) Step 2
+                            For i As Integer = 0 To ((samples - 1) * 2) Step 2
                                 ' Bit 0 of a sample's first byte marks the scan boundary: it must
                                 ' be 0 in the first slot of a scan and 1 in every other slot. Any
                                 ' mismatch raises Gap with the interleaved position, but the
@@ -1063,7 +1062,7 @@ Namespace Devices
                                             ' The digital input value is bit 1 of the second byte
                                             ' combined with bit 7 of the first byte, giving 0 to
                                             ' 3. Example: bytes &H80, &H02 give 2 Or 1 = 3.
-                                            _DataBuffer(headIndex) = CType((CType(data(i + 1) And &H2, Short) Or (CType(data(i) And &H80, Short) >> 7)), Short)
+                                            _DataBuffer(headIndex) = CType(data(i + 1) And &H2, Short) Or (CType(data(i) And &H80, Short) >> 7)
                                             CType(_Channels(channel), DI245DigitalIn)._channelBuffer(headIndex \ channelCount) = _DataBuffer(headIndex)
                                             CType(_Channels(channel), DI245DigitalIn)._headIndex = ((headIndex \ channelCount) + 1) Mod 1000000
                                             If CType(_Channels(channel), DI245DigitalIn)._tailIndex = CType(_Channels(channel), DI245DigitalIn)._headIndex Then
@@ -1172,7 +1171,7 @@ Namespace Devices
                         ' Returns the number of samples decoded. It returns 0 when no whole scan
                         ' was available or no channel is enabled, and -1 on any exception,
                         ' including NotSupportedException for an unknown channel type.
-                        ProcessBinaryData = m
+                        ProcessBinaryData = samples
                     Else
                         ProcessBinaryData = 0
                     End If
@@ -1200,7 +1199,7 @@ Namespace Devices
             ' "dchn 1" or "dchn 0". Disabled voltage and thermocouple channels send nothing.
             ' Replies are read after 100 ms and discarded. Returns the scan list count, which
             ' includes an enabled digital input.
-            Dim channelsEnabled As Integer
+            Dim channelCode As Integer
             Dim channelCount As Integer = 0
             Dim command As String
             Dim response As Byte()
@@ -1222,16 +1221,16 @@ Namespace Devices
                         _scanList.Add(chan)
                         ' Example: gain index 2 on channel 1 gives 512 + 1 = 513, and 513 Or
                         ' &HE000 = 57857.
-                        channelsEnabled = (CType(chan, DI245AnalogVoltageIn)._gainIndex * 256) + chan.Number
-                        channelsEnabled = channelsEnabled Or &HE000
-                        command = "chn " & channelCount & " " & channelsEnabled.ToString() & vbCr
+                        channelCode = (CType(chan, DI245AnalogVoltageIn)._gainIndex * 256) + chan.Number
+                        channelCode = channelCode Or &HE000
+                        command = "chn " & channelCount & " " & channelCode.ToString() & vbCr
                         channelCount += 1
                     Else
                         If TypeOf chan Is DI245ThermocoupleIn Then
                             _scanList.Add(chan)
                             ' Example: gain index 0 on channel 3 gives &H1000 + 3 = 4099.
-                            channelsEnabled = &H1000 + (CType(chan, DI245ThermocoupleIn)._gainIndex * 256) + chan.Number
-                            command = "chn " & channelCount & " " & channelsEnabled.ToString & vbCr
+                            channelCode = &H1000 + (CType(chan, DI245ThermocoupleIn)._gainIndex * 256) + chan.Number
+                            command = "chn " & channelCount & " " & channelCode.ToString & vbCr
                             channelCount += 1
                         Else
                             If TypeOf chan Is DI245DigitalIn Then
@@ -1274,17 +1273,17 @@ Namespace Devices
         ''' step raised an error.
         ''' </summary>
         Private Function StoreToFlash(ByVal Data As String, ByVal offset As Integer) As Integer
-            On Error GoTo L0
+            On Error GoTo STORE_FLASH_END
 
             ' Convert the string into an array of bytes
             Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(Data)
             Dim addr As Integer = offset Mod 512
             Dim sect As Integer = offset - addr
             Dim command As String = "ewrite -1 " & sect.ToString & vbCr
-            Dim b1 As Byte() = System.Text.Encoding.ASCII.GetBytes(command)
+            Dim commandBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(command)
 
             ' Send the ewrite command. Force the memory into program mode
-            _Connection.Write(b1, 0, b1.GetUpperBound(0) + 1)
+            _Connection.Write(commandBytes, 0, commandBytes.GetUpperBound(0) + 1)
             ' Total kludge < wish there was a response
             ' to the command
             Thread.Sleep(100)
@@ -1295,20 +1294,20 @@ Namespace Devices
                 ' encoding yields one byte per character, so Len(Data) matches the byte count;
                 ' characters outside ASCII become "?".
                 command = "ewrite" & Str(i + addr) & " " & bytes(i).ToString & vbCr
-                b1 = System.Text.Encoding.ASCII.GetBytes(command)
-                _Connection.Write(b1, 0, b1.GetUpperBound(0) + 1)
+                commandBytes = System.Text.Encoding.ASCII.GetBytes(command)
+                _Connection.Write(commandBytes, 0, commandBytes.GetUpperBound(0) + 1)
                 ' Total kludge < wish there was a response
                 Thread.Sleep(100)
             Next
             command = "ewrite -1 -1" & vbCr      ' Write it
             ' Note QUICK response
-            b1 = System.Text.Encoding.ASCII.GetBytes(command)
-            _Connection.Write(b1, 0, b1.GetUpperBound(0) + 1)
+            commandBytes = System.Text.Encoding.ASCII.GetBytes(command)
+            _Connection.Write(commandBytes, 0, commandBytes.GetUpperBound(0) + 1)
 
             'Flash was written successfully
             Return 0
 
-L0:
+STORE_FLASH_END:
             'Flash was not written
             Return -1
 

@@ -23,7 +23,7 @@ Public Class DI2008
     Private _acquiring As Boolean = False
     Private _DataBuffer() As Int16
     Friend _channelsEnabled As Integer = 0
-    Private _channelCounter As Integer = 0
+    Private _rateDivider As Integer = 0
     Private _headIndex As Integer = 0
     Friend _interleavedTailIndex As Integer = 0
     Friend _currentWrapCount As Integer = 0
@@ -33,7 +33,7 @@ Public Class DI2008
     Friend _scanList As New List(Of IChannel)
     Private _gainList() As Double
     Private _offsetList() As Double
-    Private _asciData As String = ""
+    Private _asciiData As String = ""
     Private _digitalChannelEnabled As Boolean = False
     Private _BaseClockFrequency As Double = 8000
     Private _ClockDivider As List(Of Double)
@@ -367,7 +367,7 @@ Public Class DI2008
         _availableScans = 0
         _previousWrapCount = 0
         _currentWrapCount = 0
-        _asciData = ""
+        _asciiData = ""
         ResetChannels()
 
         ' Only channels 0 to 7 are counted for the rate derivation.
@@ -420,9 +420,9 @@ Public Class DI2008
         'check for any responses from the calibration which follow the "Start"
         If CType(_Connection, IConnectionIO).Available > 0 Then
             Dim iBytes As Integer = CType(_Connection, IConnectionIO).Available
-            Dim bytes2(iBytes - 1) As Byte
-            Dim iRead As Integer = CType(_Connection, IConnectionIO).Read(bytes2, 0, iBytes)
-            Dim rx_data As String = System.Text.Encoding.ASCII.GetString(bytes2)
+            Dim staleBytes(iBytes - 1) As Byte
+            Dim iRead As Integer = CType(_Connection, IConnectionIO).Read(staleBytes, 0, iBytes)
+            Dim rx_data As String = System.Text.Encoding.ASCII.GetString(staleBytes)
         End If
         s = "start" & vbCr
         CType(_Connection, IConnectionIO).Write(System.Text.ASCIIEncoding.ASCII.GetBytes(s), 0, Len(s))
@@ -453,9 +453,9 @@ Public Class DI2008
         System.Threading.Thread.Sleep(100)
         If CType(_Connection, IConnectionIO).Available > 0 Then
             Dim iBytes As Integer = CType(_Connection, IConnectionIO).Available
-            Dim bytes2 As Byte()
-            ReDim bytes2(iBytes)
-            Dim iRead As Integer = CType(_Connection, IConnectionIO).Read(bytes2, 0, iBytes)
+            Dim staleBytes As Byte()
+            ReDim staleBytes(iBytes)
+            Dim iRead As Integer = CType(_Connection, IConnectionIO).Read(staleBytes, 0, iBytes)
         End If
     End Sub
 
@@ -484,9 +484,7 @@ Public Class DI2008
     ''' </remarks>
     Public Function GetInterleavedData(Of T)(buffer() As T, offset As Integer, scans As Integer) As Integer Implements IDevice.GetInterleavedData
         Try
-            Dim returnValue As Integer = 0
             Dim scansToGet As Integer = scans
-            Dim p1 As Integer = 0
             Dim numberOfAvailableScans As Integer = 0
             Dim counter As Integer = 0
             Dim numberOfItemsTransfered As Integer = 0
@@ -510,8 +508,8 @@ Public Class DI2008
                     ' dequeued below.
                     ReDim tempBuffer(scans)
                     channel.GetData(tempBuffer, 0, scans)
-                    Dim customerQueue As New Queue(Of Int16)(tempBuffer)
-                    queueList.Add(customerQueue)
+                    Dim channelQueue As New Queue(Of Int16)(tempBuffer)
+                    queueList.Add(channelQueue)
                 End If
             Next
 
@@ -532,8 +530,7 @@ Public Class DI2008
                 If tailBefore + scans * _channelsEnabled >= _DataBuffer.Length Or _previousWrapCount + 1 < _currentWrapCount Then _previousWrapCount = _currentWrapCount
             End SyncLock
             ' After the loop, a equals scans. With scans 0 nothing is copied and 0 is returned.
-            returnValue = a
-            Return returnValue
+            Return a
 
         Catch ex As Exception
             ' A buffer that is too short, or one whose element type cannot take an Int16, ends
@@ -551,7 +548,7 @@ Public Class DI2008
     ''' This is the flash byte offset of the description; StoreToFlash splits it into block 1024,
     ''' position 0.
     ''' </summary>
-    Private Const DI808_DESCRIPTION_OFFSET As Integer = 1024
+    Private Const DI2008_DESCRIPTION_OFFSET As Integer = 1024
     ''' <summary>
     ''' This property is used to set or get a string value used that the user may 
     ''' wish to identify which device this is.  This function restricts the decription to 16
@@ -574,7 +571,7 @@ Public Class DI2008
             Else : str = value
             End If
 
-            result = StoreToFlash(str, DI808_DESCRIPTION_OFFSET)
+            result = StoreToFlash(str, DI2008_DESCRIPTION_OFFSET)
 
             _Description = str
         End Set
@@ -659,15 +656,15 @@ Public Class DI2008
                     sfValue = 123
                 End If
 
-                Dim rate As Double = resSampleRate - 8000 / (sfValue + 1) / (tempAF + 3)
+                Dim rateError As Double = resSampleRate - 8000 / (sfValue + 1) / (tempAF + 3)
 
-                If rate = 0 Then
+                If rateError = 0 Then
                     resultAF = tempAF
                     resultSF = CInt(sfValue)
                     Exit For
                 End If
-                If Math.Abs(rate) < Math.Abs(diff) Then
-                    diff = rate
+                If Math.Abs(rateError) < Math.Abs(diff) Then
+                    diff = rateError
                     resultAF = tempAF
                     resultSF = CInt(sfValue)
                 End If
@@ -754,22 +751,22 @@ Public Class DI2008
                 Case _currentWrapCount
                     ' Same wrap: the scans between tail and head. Head 12, tail 4 and 4 channels
                     ' give (12 - 4) \ 4 = 2.
-                    Dim m1 As Integer = (_headIndex - _interleavedTailIndex) \ _channelsEnabled
+                    Dim scansAvailable As Integer = (_headIndex - _interleavedTailIndex) \ _channelsEnabled
 
-                    If m1 < 0 Then
-                        m1 = 0
+                    If scansAvailable < 0 Then
+                        scansAvailable = 0
                     End If
-                    Return m1
+                    Return scansAvailable
 
                 ' Two or more wraps behind means everything has been overwritten at least once, so
                 ' the whole 1,000,000-scan capacity is reported.
                 Case Is < _currentWrapCount - 1
-                    Dim m2 As Integer = 1000000
+                    Dim scansAvailable As Integer = 1000000
 
-                    If m2 < 0 Then
-                        m2 = 0
+                    If scansAvailable < 0 Then
+                        scansAvailable = 0
                     End If
-                    Return m2
+                    Return scansAvailable
 
                 Case Is < _currentWrapCount
                     ' One wrap behind, with the head at or past the tail, means the buffer has
@@ -779,12 +776,12 @@ Public Class DI2008
                     Else
                         ' Otherwise the unread part spans the end of the buffer. With 4 channels,
                         ' tail 3,999,996 and head 4: 1,000,000 - 3,999,992 \ 4 = 2 scans.
-                        Dim m3 As Integer = 1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
+                        Dim scansAvailable As Integer = 1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
 
-                        If m3 < 0 Then
-                            m3 = 0
+                        If scansAvailable < 0 Then
+                            scansAvailable = 0
                         End If
-                        Return m3
+                        Return scansAvailable
                     End If
 
                 Case Else
@@ -951,7 +948,7 @@ Public Class DI2008
     Private Function ProcessBinaryData() As Integer
         Dim e As New NewDataEventArgs
         Dim g As New GapEventArgs
-        Dim tempChannelsEnabled, numberOfBytesRead, numberOfScansRead As Integer
+        Dim tempChannelsEnabled, numberOfScans, numberOfSamples As Integer
 
         If _Channels(4).Enabled Then
             tempChannelsEnabled = _channelsEnabled
@@ -969,21 +966,21 @@ Public Class DI2008
         ' This counts whole scans, not bytes: Available is divided by two bytes per sample times
         ' the channel count. With 4 channels and 21 bytes waiting, 21 \ 8 = 2 scans, so 8 samples
         ' (16 bytes) are read and the last 5 bytes stay queued for the next event.
-        numberOfBytesRead = CType(_Connection, IConnectionIO).Available \ (2 * tempChannelsEnabled)
+        numberOfScans = CType(_Connection, IConnectionIO).Available \ (2 * tempChannelsEnabled)
 
-        numberOfScansRead = numberOfBytesRead * tempChannelsEnabled
+        numberOfSamples = numberOfScans * tempChannelsEnabled
 
         Dim remainingBufferLength As Integer = _DataBuffer.Count - _headIndex
         Dim channelNumber As Integer = 0
-        Dim temp, temp1 As Integer
+        Dim temp As Integer
         Dim I, sampleCount, threadSafeHead As Integer
-        Dim bytes(), sample_byte1, sample_byte2 As Byte
+        Dim bytes() As Byte
         Dim index As Integer = 0
         threadSafeHead = _headIndex
         Dim idx As Integer = 0
 
         Try
-            If numberOfBytesRead >= 1 Then
+            If numberOfScans >= 1 Then
                 SyncLock Me
 
 
@@ -993,11 +990,11 @@ Public Class DI2008
                     'The head index is adjusted for the number of 
                     'scans read.  If this is larger than the buffer size
                     'the head index is wrapped.
-                    ReDim bytes(numberOfScansRead * 2 - 1)
+                    ReDim bytes(numberOfSamples * 2 - 1)
                     'Read everything into a local buffer
-                    CType(_Connection, IConnectionIO).Read(bytes, 0, numberOfScansRead * 2)
+                    CType(_Connection, IConnectionIO).Read(bytes, 0, numberOfSamples * 2)
 
-                    For V As Integer = 0 To (numberOfScansRead - 1) * 2 Step 2
+                    For V As Integer = 0 To (numberOfSamples - 1) * 2 Step 2
 
                         ' The channel for each sample comes from its interleaved position modulo
                         ' the channel count. Every read must therefore end on a scan boundary, or
@@ -1141,7 +1138,7 @@ Public Class DI2008
                 End If
                 ' The value returned is the number of samples (scans times channels) read in this
                 ' batch.
-                Return numberOfScansRead
+                Return numberOfSamples
 
             End If
 
@@ -1163,7 +1160,7 @@ Public Class DI2008
         Dim chanCount As Integer = 0
         Dim digitalCount As Integer = 0
         Dim commandString As String
-        Dim rawgain As Integer
+        Dim channelCode As Integer
 
         ' Scan order is slot order 0 to 12. ProcessBinaryData relies on _scanList matching the
         ' order in which samples arrive.
@@ -1174,15 +1171,14 @@ Public Class DI2008
                 If TypeOf channel Is DI2008AnalogVoltageIn Then
                     _scanList.Add(channel)
                     ''Extract ADC gain from user's gain
-                    rawgain = ((CType(channel, DI2008AnalogVoltageIn)._gainIndex * &H100) + channel.Number)
-                    rawgain = rawgain
-                    commandString = "chn " & chanCount & " " & rawgain.ToString & vbCr
+                    channelCode = ((CType(channel, DI2008AnalogVoltageIn)._gainIndex * &H100) + channel.Number)
+                    commandString = "chn " & chanCount & " " & channelCode.ToString & vbCr
                     chanCount += 1
                 ElseIf TypeOf channel Is DI2008ThermocoupleIn Then
                     _scanList.Add(channel)
                     ''Extract ADC gain from user's gain
-                    rawgain = &H1000 + ((CType(channel, DI2008ThermocoupleIn)._gainIndex * &H100) + channel.Number)
-                    commandString = "chn " & chanCount & " " & rawgain.ToString & vbCr
+                    channelCode = &H1000 + ((CType(channel, DI2008ThermocoupleIn)._gainIndex * &H100) + channel.Number)
+                    commandString = "chn " & chanCount & " " & channelCode.ToString & vbCr
                     chanCount += 1
                 ElseIf TypeOf channel Is DI2008DigitalIn Then
                     _scanList.Add(channel)

@@ -279,8 +279,8 @@ Public Class DI808
         'discard any responses still waiting before the "start"
         If CType(_Connection, IConnectionIO).Available > 0 Then
             Dim iBytes As Integer = CType(_Connection, IConnectionIO).Available
-            Dim bytes2(iBytes - 1) As Byte
-            CType(_Connection, IConnectionIO).Read(bytes2, 0, iBytes)
+            Dim staleBytes(iBytes - 1) As Byte
+            CType(_Connection, IConnectionIO).Read(staleBytes, 0, iBytes)
         End If
         s = "start" & vbCr
         CType(_Connection, IConnectionIO).Write(System.Text.ASCIIEncoding.ASCII.GetBytes(s), 0, Len(s))
@@ -304,8 +304,8 @@ Public Class DI808
         System.Threading.Thread.Sleep(100)
         If CType(_Connection, IConnectionIO).Available > 0 Then
             Dim iBytes As Integer = CType(_Connection, IConnectionIO).Available
-            Dim bytes2(iBytes - 1) As Byte
-            CType(_Connection, IConnectionIO).Read(bytes2, 0, iBytes)
+            Dim staleBytes(iBytes - 1) As Byte
+            CType(_Connection, IConnectionIO).Read(staleBytes, 0, iBytes)
         End If
     End Sub
 
@@ -339,8 +339,8 @@ Public Class DI808
                     If numberOfAvailableScans < scans Then Return -1
                     ReDim tempBuffer(scans)
                     channel.GetData(tempBuffer, 0, scans)
-                    Dim customerQueue As New Queue(Of Int16)(tempBuffer)
-                    queueList.Add(customerQueue)
+                    Dim channelQueue As New Queue(Of Int16)(tempBuffer)
+                    queueList.Add(channelQueue)
                 End If
             Next
 
@@ -480,15 +480,15 @@ Public Class DI808
                     sfValue = 123
                 End If
 
-                Dim rate As Double = resSampleRate - 8000 / (sfValue + 1) / (tempAF + 3)
+                Dim rateError As Double = resSampleRate - 8000 / (sfValue + 1) / (tempAF + 3)
 
-                If rate = 0 Then
+                If rateError = 0 Then
                     resultAF = tempAF
                     resultSF = CInt(sfValue)
                     Exit For
                 End If
-                If Math.Abs(rate) < Math.Abs(diff) Then
-                    diff = rate
+                If Math.Abs(rateError) < Math.Abs(diff) Then
+                    diff = rateError
                     resultAF = tempAF
                     resultSF = CInt(sfValue)
                 End If
@@ -561,12 +561,12 @@ Public Class DI808
             Select Case _previousWrapCount
                 Case _currentWrapCount
                     ' Same wrap: the scans between tail and head.
-                    Dim m1 As Integer = (_headIndex - _interleavedTailIndex) \ _channelsEnabled
+                    Dim scansAvailable As Integer = (_headIndex - _interleavedTailIndex) \ _channelsEnabled
 
-                    If m1 < 0 Then
-                        m1 = 0
+                    If scansAvailable < 0 Then
+                        scansAvailable = 0
                     End If
-                    Return m1
+                    Return scansAvailable
 
                 ' Two or more wraps behind: the whole 1,000,000-scan capacity.
                 Case Is < _currentWrapCount - 1
@@ -578,12 +578,12 @@ Public Class DI808
                         Return 1000000
                     Else
                         ' Otherwise the unread part spans the end of the buffer.
-                        Dim m3 As Integer = 1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
+                        Dim scansAvailable As Integer = 1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
 
-                        If m3 < 0 Then
-                            m3 = 0
+                        If scansAvailable < 0 Then
+                            scansAvailable = 0
                         End If
-                        Return m3
+                        Return scansAvailable
                     End If
 
                 Case Else
@@ -894,7 +894,7 @@ Public Class DI808
         Dim chanCount As Integer = 0
         Dim digitalCount As Integer = 0
         Dim commandString As String = ""
-        Dim rawgain As Integer
+        Dim channelCode As Integer
 
         ' Scan order is slot order 0 to 12. ProcessBinaryData relies on _scanList matching the
         ' order in which samples arrive.
@@ -904,13 +904,13 @@ Public Class DI808
 
                 If TypeOf channel Is DI808AnalogVoltageIn Then
                     _scanList.Add(channel)
-                    rawgain = ((CType(channel, DI808AnalogVoltageIn)._gainIndex * &H100) + channel.Number)
-                    commandString = "chn " & chanCount & " " & rawgain.ToString & vbCr
+                    channelCode = ((CType(channel, DI808AnalogVoltageIn)._gainIndex * &H100) + channel.Number)
+                    commandString = "chn " & chanCount & " " & channelCode.ToString & vbCr
                     chanCount += 1
                 ElseIf TypeOf channel Is DI808ThermocoupleIn Then
                     _scanList.Add(channel)
-                    rawgain = &H1000 + ((CType(channel, DI808ThermocoupleIn)._gainIndex * &H100) + channel.Number)
-                    commandString = "chn " & chanCount & " " & rawgain.ToString & vbCr
+                    channelCode = &H1000 + ((CType(channel, DI808ThermocoupleIn)._gainIndex * &H100) + channel.Number)
+                    commandString = "chn " & chanCount & " " & channelCode.ToString & vbCr
                     chanCount += 1
                 ElseIf TypeOf channel Is DI808DigitalIn Then
                     _scanList.Add(channel)

@@ -161,17 +161,17 @@ Public class DI145AnalogVoltageIn
         Try
             ' An empty input gives UBound -1 and so an empty result.
             Dim _returnArray(UBound(rawData)) As Y
-            Dim _step As Double
+            Dim _volts As Double
             Dim i As Integer
             Dim _tempResult As Y
 
             For i = 0 To UBound(rawData)
                 ' Val reads "." as the decimal point whatever the culture, and it gives 0 for text
                 ' it cannot parse.
-                _step = Val(rawData(i).ToString) * _slope + _offset
+                _volts = Val(rawData(i).ToString) * _slope + _offset
                 ' _tempResult is still Nothing here, so Y must be a value type such as Double. A
                 ' reference type makes GetType throw, and the method then returns Nothing.
-                _tempResult = CType(Convert.ChangeType(_step, _tempResult.GetType), Y)
+                _tempResult = CType(Convert.ChangeType(_volts, _tempResult.GetType), Y)
                 _returnArray(i) = _tempResult
             Next
             Return _returnArray
@@ -203,7 +203,7 @@ Public class DI145AnalogVoltageIn
                      ByVal size As Integer) As Integer Implements IIn.GetData
         Try
             Dim _copySize As Integer
-            Dim _fetchSize As Integer = 0
+            Dim _availableCount As Integer = 0
             Dim _bufferPosition As Integer = offset
             Dim _firstCopySize As Integer
             Dim _secondCopySize As Integer
@@ -213,18 +213,18 @@ Public class DI145AnalogVoltageIn
             Do Until (_sizeCounter <= 0)
 
                 SyncLock _Device
-                    _fetchSize = CalculateAvailablePoints()
+                    _availableCount = CalculateAvailablePoints()
                 End SyncLock
 
-                If (_fetchSize < 0) Then
-                ElseIf (_fetchSize = 0) Then
+                If (_availableCount < 0) Then
+                ElseIf (_availableCount = 0) Then
                 Else
                     SyncLock _Device
 
-                        If (_fetchSize > _sizeCounter) Then
+                        If (_availableCount > _sizeCounter) Then
                             _copySize = _sizeCounter
                         Else
-                            _copySize = _fetchSize
+                            _copySize = _availableCount
                         End If
 
                         ' When the read runs past the end of the ring it is split in two. For
@@ -320,13 +320,13 @@ Public class DI145AnalogVoltageIn
 
             If (_previousWrapCount = _currentWrapCount) Then
 
-                Dim err As Integer = _headIndex - _tailIndex
+                Dim availableCount As Integer = _headIndex - _tailIndex
 
-                If (err < 0) Then
-                    err = 0
+                If (availableCount < 0) Then
+                    availableCount = 0
                 End If
 
-                Return err
+                Return availableCount
 
             Else
                 If (_previousWrapCount < _currentWrapCount - 1) Then
@@ -340,11 +340,11 @@ Public class DI145AnalogVoltageIn
                             'Rollover occurred
                             Return 1000000
                         Else
-                            Dim err As Integer = 1000000 - (_tailIndex - _headIndex)
-                            If (err < 0) Then
-                                err = 0
+                            Dim availableCount As Integer = 1000000 - (_tailIndex - _headIndex)
+                            If (availableCount < 0) Then
+                                availableCount = 0
                             End If
-                            Return err
+                            Return availableCount
                         End If
 
                     End If
@@ -357,7 +357,6 @@ Public class DI145AnalogVoltageIn
             Return -1
 
         Catch ex As Exception
-            Dim _exceptionString As String = ex.Message
             Return -1
         End Try
 
@@ -384,9 +383,9 @@ Public class DI145AnalogVoltageIn
     ''' channels get 80 each. With none enabled, the rate is 0. A stored rate of zero or less
     ''' throws ArgumentException.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
 
-        If _desiredSampleRate > 0.0 Then
+        If desiredSampleRate > 0.0 Then
 
             Dim _count As Integer = GetScanListSize()
 

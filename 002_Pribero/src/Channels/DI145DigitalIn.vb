@@ -180,7 +180,7 @@ Public Class DI145DigitalIn
                            ByVal size As Integer) As Integer Implements IIn.GetData
         Try
             Dim _copySize As Integer
-            Dim _fetchSize As Integer = 0
+            Dim _availableCount As Integer = 0
             Dim _bufferPosition As Integer = offset
             Dim _firstCopySize As Integer
             Dim _secondCopySize As Integer
@@ -190,18 +190,18 @@ Public Class DI145DigitalIn
             Do Until (_sizeCounter <= 0)
 
                 SyncLock _Device
-                    _fetchSize = CalculateAvailablePoints()
+                    _availableCount = CalculateAvailablePoints()
                 End SyncLock
 
-                If (_fetchSize < 0) Then
-                ElseIf (_fetchSize = 0) Then
+                If (_availableCount < 0) Then
+                ElseIf (_availableCount = 0) Then
                 Else
                     SyncLock _Device
 
-                        If (_fetchSize > _sizeCounter) Then
+                        If (_availableCount > _sizeCounter) Then
                             _copySize = _sizeCounter
                         Else
-                            _copySize = _fetchSize
+                            _copySize = _availableCount
                         End If
 
                         ' The copy splits at the end of the ring. For example, _tailIndex 999,995
@@ -289,13 +289,13 @@ Public Class DI145DigitalIn
 
             If (_previousWrapCount = _currentWrapCount) Then
 
-                Dim err As Integer = _headIndex - _tailIndex
+                Dim availableCount As Integer = _headIndex - _tailIndex
 
-                If (err < 0) Then
-                    err = 0
+                If (availableCount < 0) Then
+                    availableCount = 0
                 End If
 
-                Return err
+                Return availableCount
 
             Else
                 If (_previousWrapCount < _currentWrapCount - 1) Then
@@ -309,11 +309,11 @@ Public Class DI145DigitalIn
                             'Rollover occurred
                             Return 1000000
                         Else
-                            Dim err As Integer = 1000000 - (_tailIndex - _headIndex)
-                            If (err < 0) Then
-                                err = 0
+                            Dim availableCount As Integer = 1000000 - (_tailIndex - _headIndex)
+                            If (availableCount < 0) Then
+                                availableCount = 0
                             End If
-                            Return err
+                            Return availableCount
                         End If
 
                     End If
@@ -326,7 +326,6 @@ Public Class DI145DigitalIn
             Return -1
 
         Catch ex As Exception
-            Dim _exceptionString As String = ex.Message
 
             Return -1
         End Try
@@ -353,10 +352,10 @@ Public Class DI145DigitalIn
     ''' The enabled channels share 240 samples per second; for example, two analog channels plus
     ''' Item(4) give 80 each. A stored rate of zero or less throws ArgumentException.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
 
 
-        If _desiredSampleRate > 0.0 Then
+        If desiredSampleRate > 0.0 Then
             Dim _count As Integer = GetScanListSize()
             If _count > 0 Then
 

@@ -6,8 +6,6 @@
 '
 '=============================================================================================
 
-Imports Pribero.Common
-
 Imports System.Threading
 
 Namespace Channels
@@ -298,7 +296,7 @@ Namespace Channels
             ' Array.Copy converts Short to T only for widening primitive types such as Integer,
             ' Long, Single or Double. Any other T, or a buffer shorter than offset + size, throws,
             ' and the method returns -1.
-            Dim tagetIndex As Integer = offset
+            Dim targetIndex As Integer = offset
             Try
                 While sizeLeft > 0
                     ' The lock is released between this check and the copy below, so count comes
@@ -322,13 +320,13 @@ Namespace Channels
 
                                 copyCount = 1000000 - _tailIndex
 
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, copyCount)
-                                tagetIndex = tagetIndex + copyCount
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, copyCount)
+                                targetIndex = targetIndex + copyCount
 
                                 secondCopyCount = count - copyCount
 
-                                Array.Copy(_channelBuffer, 0, buffer, tagetIndex, secondCopyCount)
-                                tagetIndex = tagetIndex + secondCopyCount
+                                Array.Copy(_channelBuffer, 0, buffer, targetIndex, secondCopyCount)
+                                targetIndex = targetIndex + secondCopyCount
 
                                 _tailIndex = (count - copyCount)
 
@@ -342,9 +340,9 @@ Namespace Channels
                                 ' 1000000, which is not a valid index.
                                 If ((_tailIndex + count) = (1000000)) Then
 
-                                    Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, count)
+                                    Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, count)
 
-                                    tagetIndex = tagetIndex + count
+                                    targetIndex = targetIndex + count
 
                                     _tailIndex = 0
 
@@ -352,9 +350,9 @@ Namespace Channels
 
                                 Else
 
-                                    Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, count)
+                                    Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, count)
 
-                                    tagetIndex = tagetIndex + count
+                                    targetIndex = targetIndex + count
                                     _tailIndex = (_tailIndex + count)
 
                                     ' If the reader was more than one lap behind before this read,
@@ -449,7 +447,6 @@ Namespace Channels
                     End If
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return -1
             End Try
             ' This is reached only when _previousWrapCount is ahead of _currentWrapCount. GetData
@@ -477,13 +474,13 @@ Namespace Channels
         '=========================================================================================
         '   Name        : DI149AnalogVoltageIn.GetActualSampleRate
         ' ----------------------------------------------------------------------------------------
-        '   Parameters  : _desiredSampleRate - desired sample rate
+        '   Parameters  : desiredSampleRate - desired sample rate
         '   Returns     : Double
         ' ----------------------------------------------------------------------------------------
         '   Description : Gets the sample rate at which data can be collected for the enabled channels.
         '=========================================================================================
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
-            If (_desiredSampleRate > 0) Then
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+            If (desiredSampleRate > 0) Then
 
                 Dim currentEnabledChannels As Integer = GetScanListSize()
                 If (currentEnabledChannels > 0) Then
@@ -492,7 +489,7 @@ Namespace Channels
                     ' The achievable rate is 750000 divided by a whole-number divisor. Math.Round
                     ' rounds halves to even. The cast throws OverflowException when the quotient
                     ' exceeds the Integer range, that is, for a desired rate below about 0.00035.
-                    Dim currentDivisor As Integer = CType(Math.Round(750000 / _desiredSampleRate), Integer)
+                    Dim currentDivisor As Integer = CType(Math.Round(750000 / desiredSampleRate), Integer)
 
                     'boundary checking, setting minimum supported sample rate
                     If (currentDivisor < (75 * currentEnabledChannels)) Then
@@ -507,8 +504,7 @@ Namespace Channels
                     End If
 
 
-                    Dim actualSampleRate As Double = (750000 / currentDivisor)
-                    Return actualSampleRate
+                    Return 750000 / currentDivisor
                 Else
 
                     ' With no channel enabled, the rate reads as 0 instead of throwing.

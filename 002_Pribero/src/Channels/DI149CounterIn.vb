@@ -7,7 +7,6 @@
 '=============================================================================================
 Imports System.Threading
 
-Imports Pribero.Common
 Imports Pribero.Devices
 
 Namespace Channels
@@ -280,7 +279,7 @@ Namespace Channels
             Dim availablePoints As Integer = 0
             ' Array.Copy only widens Short to primitive types such as Integer or Double. Any other
             ' T, or a buffer too short, makes the method return -1.
-            Dim tagetIndex As Integer = offset
+            Dim targetIndex As Integer = offset
             Try
                 While sizeLeft > 0
                     ' The lock is dropped before the copy, so count comes from this earlier
@@ -304,13 +303,13 @@ Namespace Channels
 
                                 copyCount = 1000000 - _tailIndex
 
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, copyCount)
-                                tagetIndex = tagetIndex + copyCount
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, copyCount)
+                                targetIndex = targetIndex + copyCount
 
                                 secondCopyCount = count - copyCount
 
-                                Array.Copy(_channelBuffer, 0, buffer, tagetIndex, secondCopyCount)
-                                tagetIndex = tagetIndex + secondCopyCount
+                                Array.Copy(_channelBuffer, 0, buffer, targetIndex, secondCopyCount)
+                                targetIndex = targetIndex + secondCopyCount
 
                                 _tailIndex = (count - copyCount)
 
@@ -322,9 +321,9 @@ Namespace Channels
                                 ' is not a valid index.
                                 If ((_tailIndex + count) = (1000000)) Then
 
-                                    Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, count)
+                                    Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, count)
 
-                                    tagetIndex = tagetIndex + count
+                                    targetIndex = targetIndex + count
 
                                     _tailIndex = 0
 
@@ -332,9 +331,9 @@ Namespace Channels
 
                                 Else
 
-                                    Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, count)
+                                    Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, count)
 
-                                    tagetIndex = tagetIndex + count
+                                    targetIndex = targetIndex + count
                                     _tailIndex = (_tailIndex + count)
 
                                     ' If the reader was more than one lap behind, the tail is now on
@@ -419,7 +418,6 @@ Namespace Channels
                     End If
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return -1
             End Try
             ' This is reached only when _previousWrapCount is ahead of _currentWrapCount.
@@ -437,8 +435,8 @@ Namespace Channels
             Return enabledChannelCount
         End Function
 
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
-            If (_desiredSampleRate > 0) Then
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+            If (desiredSampleRate > 0) Then
 
                 Dim currentEnabledChannels As Integer = GetScanListSize()
                 If (currentEnabledChannels > 0) Then
@@ -446,7 +444,7 @@ Namespace Channels
 
                     ' Math.Round rounds halves to even. The cast throws OverflowException for a
                     ' desired rate below about 0.00035.
-                    Dim currentDivisor As Integer = CType(Math.Round(750000 / _desiredSampleRate), Integer)
+                    Dim currentDivisor As Integer = CType(Math.Round(750000 / desiredSampleRate), Integer)
 
                     'boundary checking, setting minimum supported sample rate
                     If (currentDivisor < (75 * currentEnabledChannels)) Then
@@ -460,8 +458,7 @@ Namespace Channels
                     End If
 
 
-                    Dim actualSampleRate As Double = (750000 / currentDivisor)
-                    Return actualSampleRate
+                    Return 750000 / currentDivisor
                 Else
 
                     ' With no channel enabled, the rate reads 0.

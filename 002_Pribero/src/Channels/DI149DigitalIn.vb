@@ -110,9 +110,9 @@ Public Class DI149DigitalIn
     ''' </summary>
     Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
-            Dim numRanges As List(Of Range(Of Double)) = New List(Of Range(Of Double))
-            numRanges.Add(_InputRange)
-            Return numRanges
+            Dim ranges As List(Of Range(Of Double)) = New List(Of Range(Of Double))
+            ranges.Add(_InputRange)
+            Return ranges
         End Get
     End Property
 
@@ -193,14 +193,14 @@ Public Class DI149DigitalIn
     ''' copied, waiting while none are available. Returns 0 on an invalid count, -1 on any exception.
     ''' </summary>
     Public Function GetData(Of T)(buffer() As T, offset As Integer, size As Integer) As Integer Implements IIn.GetData
-        Dim sizeAdcBlock As Integer = size
-        Dim aChunkSize As Integer = 0
+        Dim sizeLeft As Integer = size
+        Dim chunkSize As Integer = 0
         Dim availableCount As Integer = 0
 
         Dim currentBufferIndex As Integer = offset
 
         Try
-            While (sizeAdcBlock > 0)
+            While (sizeLeft > 0)
 
                 SyncLock _Device
                     availableCount = CalculateAvailablePoints()
@@ -215,39 +215,39 @@ Public Class DI149DigitalIn
                 End If
 
                 SyncLock _Device
-                    If (availableCount > sizeAdcBlock) Then
-                        aChunkSize = sizeAdcBlock
+                    If (availableCount > sizeLeft) Then
+                        chunkSize = sizeLeft
                     Else
-                        aChunkSize = availableCount
+                        chunkSize = availableCount
                     End If
 
-                    If aChunkSize < 0 Then
+                    If chunkSize < 0 Then
                         Return 0
                     End If
 
                     ' Split copy across the wrap. With tail 999,990 and chunk 25, 10 readings come
                     ' from the end and 15 from the start, and tail becomes 15.
-                    If (_tailIndex + aChunkSize) > 1000000 Then
+                    If (_tailIndex + chunkSize) > 1000000 Then
                         Dim copyChunk As Integer = 1000000 - _tailIndex
                         Array.Copy(_channelBuffer, _tailIndex, buffer, currentBufferIndex, copyChunk)
                         currentBufferIndex = currentBufferIndex + copyChunk
-                        Dim remaining As Integer = aChunkSize - copyChunk
+                        Dim remaining As Integer = chunkSize - copyChunk
                         If (remaining <= 0) Then Return 0
                         Array.Copy(_channelBuffer, 0, buffer, currentBufferIndex, remaining)
                         currentBufferIndex = currentBufferIndex + remaining
 
-                        _tailIndex = aChunkSize - copyChunk
+                        _tailIndex = chunkSize - copyChunk
                         ' Once the tail wraps, it is on the same wrap as the head again.
                         Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-                    ElseIf (_tailIndex + aChunkSize = 1000000) Then
-                        Array.Copy(_channelBuffer, _tailIndex, buffer, currentBufferIndex, aChunkSize)
-                        currentBufferIndex = currentBufferIndex + aChunkSize
+                    ElseIf (_tailIndex + chunkSize = 1000000) Then
+                        Array.Copy(_channelBuffer, _tailIndex, buffer, currentBufferIndex, chunkSize)
+                        currentBufferIndex = currentBufferIndex + chunkSize
                         _tailIndex = 0
                         Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                     Else
-                        Array.Copy(_channelBuffer, _tailIndex, buffer, currentBufferIndex, aChunkSize)
-                        currentBufferIndex = currentBufferIndex + aChunkSize
-                        _tailIndex = _tailIndex + aChunkSize
+                        Array.Copy(_channelBuffer, _tailIndex, buffer, currentBufferIndex, chunkSize)
+                        currentBufferIndex = currentBufferIndex + chunkSize
+                        _tailIndex = _tailIndex + chunkSize
 
                         ' A writer more than one wrap ahead has overrun unread data: the tail is
                         ' now on the writer's wrap when the head is past it, else one wrap behind.
@@ -261,8 +261,8 @@ Public Class DI149DigitalIn
                         End If
                     End If
 
-                    sizeAdcBlock = sizeAdcBlock - aChunkSize
-                    aChunkSize = 0
+                    sizeLeft = sizeLeft - chunkSize
+                    chunkSize = 0
 
                 End SyncLock
             End While
@@ -314,7 +314,6 @@ Public Class DI149DigitalIn
             End If
 
         Catch e As Exception
-            Dim msg As String = e.Message
             Return -1
         End Try
     End Function
@@ -327,22 +326,22 @@ Public Class DI149DigitalIn
         Next i
         Return scanListSize
     End Function
-    Private Function GetActualSampleRate(_desiredSampleRate As Double) As Double
-        If (_desiredSampleRate > 0) Then
+    Private Function GetActualSampleRate(desiredSampleRate As Double) As Double
+        If (desiredSampleRate > 0) Then
             Dim scanListSize As Integer = GetScanListSize()
             If (scanListSize > 0) Then
                 ' Divisor of a 750,000 base clock. For example, 100 samples/s gives 7,500 and
                 ' exactly 100 back.
-                Dim pacerClockMultiplier As Integer = CType(Math.Round(750000 / _desiredSampleRate), Integer)
+                Dim currentDivisor As Integer = CType(Math.Round(750000 / desiredSampleRate), Integer)
                 ' The divisor is at least 75 per enabled channel, so 3 channels cap the rate at
                 ' 750000/225, about 3,333 samples/s. At most 65535, so the floor is about 11.44
                 ' samples/s.
-                If (pacerClockMultiplier < 75 * scanListSize) Then
-                    pacerClockMultiplier = 75 * scanListSize
-                ElseIf (pacerClockMultiplier > 65535) Then
-                    pacerClockMultiplier = 65535
+                If (currentDivisor < 75 * scanListSize) Then
+                    currentDivisor = 75 * scanListSize
+                ElseIf (currentDivisor > 65535) Then
+                    currentDivisor = 65535
                 End If
-                Return 750000 / (pacerClockMultiplier)
+                Return 750000 / (currentDivisor)
             Else
                 ' With no enabled channels the rate is 0.
                 Return 0

@@ -112,15 +112,15 @@ Public Class DI149DigitalOut
     Public Function SetData(Of T)(buffer() As T, offset As Integer, size As Integer) As Integer Implements IOut.SetData
         'the command to set the port value is the letter "D" 
         'followed by 2 hexadecimal digits for the value
-        Dim v As String
+        Dim hex As String
         Dim cmd As String
         ' Returns 0 once the command is written. Returns -1 on any failure, including an empty
         ' buffer, a non-numeric value or a connection that is not IConnectionIO.
         Try
             ' The value goes through its text form, so 10 becomes "0A". "X2" is only a minimum
             ' width, so 300 gives "12C".
-            v = CInt(buffer(0).ToString).ToString("X2")
-            cmd = "D" & v & vbCr
+            hex = CInt(buffer(0).ToString).ToString("X2")
+            cmd = "D" & hex & vbCr
             ' Len(cmd) equals the byte count because ASCII encodes each character as one byte.
             CType(_Device.Connection, Pribero.Connections.IConnectionIO).Write(Encoding.ASCII.GetBytes(cmd), 0, Len(cmd))
             Return 0

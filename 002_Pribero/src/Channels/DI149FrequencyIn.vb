@@ -7,8 +7,6 @@
 '=============================================================================================
 Imports System.Threading
 
-Imports Pribero.Common
-
 Namespace Channels
     ''' -----------------------------------------------------------------------------
     ''' <summary>
@@ -108,10 +106,6 @@ Namespace Channels
 
             ' 1 selects the first list entry, 0 to 10000, which matches the starting InputRange.
             _gainIndex = 1
-
-            Dim ir0 As New Range(Of Double)
-            ir0.Maximum = 0
-            ir0.Minimum = 0
 
             Dim ir1 As New Range(Of Double)
             ir1.Maximum = 10000
@@ -288,7 +282,7 @@ Namespace Channels
             Set(ByVal value As Range(Of Double))
                 ' This stores the chosen list entry, not the caller's value, and updates
                 ' _gainIndex as a side effect.
-                _InputRange = GetIputRange(value)
+                _InputRange = GetInputRange(value)
             End Set
         End Property
         '=========================================================================================
@@ -366,7 +360,7 @@ Namespace Channels
             Dim availablePoints As Integer = 0
             ' Array.Copy only widens Short to primitive types such as Integer or Double. Any other
             ' T, or a buffer shorter than offset + size, gives -1.
-            Dim tagetIndex As Integer = offset
+            Dim targetIndex As Integer = offset
             Try
                 While sizeLeft > 0
                     ' The lock is dropped before the copy, so count rests on this earlier reading.
@@ -389,13 +383,13 @@ Namespace Channels
 
                                 copyCount = 1000000 - _tailIndex
 
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, copyCount)
-                                tagetIndex = tagetIndex + copyCount
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, copyCount)
+                                targetIndex = targetIndex + copyCount
 
                                 secondCopyCount = count - copyCount
 
-                                Array.Copy(_channelBuffer, 0, buffer, tagetIndex, secondCopyCount)
-                                tagetIndex = tagetIndex + secondCopyCount
+                                Array.Copy(_channelBuffer, 0, buffer, targetIndex, secondCopyCount)
+                                targetIndex = targetIndex + secondCopyCount
 
                                 _tailIndex = (count - copyCount)
 
@@ -407,9 +401,9 @@ Namespace Channels
                                 ' not a valid index.
                                 If ((_tailIndex + count) = (1000000)) Then
 
-                                    Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, count)
+                                    Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, count)
 
-                                    tagetIndex = tagetIndex + count
+                                    targetIndex = targetIndex + count
 
                                     _tailIndex = 0
 
@@ -417,9 +411,9 @@ Namespace Channels
 
                                 Else
 
-                                    Array.Copy(_channelBuffer, _tailIndex, buffer, tagetIndex, count)
+                                    Array.Copy(_channelBuffer, _tailIndex, buffer, targetIndex, count)
 
-                                    tagetIndex = tagetIndex + count
+                                    targetIndex = targetIndex + count
                                     _tailIndex = (_tailIndex + count)
 
                                     ' If the reader was more than one lap behind before this read,
@@ -511,7 +505,6 @@ Namespace Channels
                     End If
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return -1
             End Try
             ' This is reached only when _previousWrapCount is ahead of _currentWrapCount. GetData
@@ -519,14 +512,14 @@ Namespace Channels
             Return -1
         End Function
         '=========================================================================================
-        '   Name        : DI149FrequencyIn.GetIputRange
+        '   Name        : DI149FrequencyIn.GetInputRange
         ' ----------------------------------------------------------------------------------------
-        '   Parameters  : _DesiredInputRange - desired input range
+        '   Parameters  : desiredInputRange - desired input range
         '   Returns     : Range(Of Double)
         ' ----------------------------------------------------------------------------------------
         '   Description : Selects the closest supported input range and its gain index.
         '=========================================================================================
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
             ' Picks the entry whose Maximum is closest to the requested Maximum. On equal distance
             ' the closer Minimum wins, and if that also ties, the earlier entry stays. Example:
             ' 3000 picks 2000 with gain index 3. 7500 is 2500 from both 10000 and 5000, so 10000
@@ -536,24 +529,24 @@ Namespace Channels
             ' match.
             _gainIndex = 1
             Dim suitableInputRange As Range(Of Double) = _inputRangeList(0)
-            Dim closestDifferenceMax As Double = Math.Abs(suitableInputRange.Maximum - _DesiredInputRange.Maximum)
-            Dim closestDifferenceMin As Double = Math.Abs(suitableInputRange.Minimum - _DesiredInputRange.Minimum)
+            Dim closestDifferenceMax As Double = Math.Abs(suitableInputRange.Maximum - desiredInputRange.Maximum)
+            Dim closestDifferenceMin As Double = Math.Abs(suitableInputRange.Minimum - desiredInputRange.Minimum)
             ' Entry 0 is compared with itself and never replaces itself, because a strictly
             ' smaller distance is required.
             For Each candidateRange As Range(Of Double) In _inputRangeList
-                If (closestDifferenceMax > Math.Abs(candidateRange.Maximum - _DesiredInputRange.Maximum)) Then
+                If (closestDifferenceMax > Math.Abs(candidateRange.Maximum - desiredInputRange.Maximum)) Then
                     suitableInputRange = candidateRange
                     _gainIndex = (currentIndex + 1)
-                    closestDifferenceMax = Math.Abs(suitableInputRange.Maximum - _DesiredInputRange.Maximum)
-                    closestDifferenceMin = Math.Abs(suitableInputRange.Minimum - _DesiredInputRange.Minimum)
+                    closestDifferenceMax = Math.Abs(suitableInputRange.Maximum - desiredInputRange.Maximum)
+                    closestDifferenceMin = Math.Abs(suitableInputRange.Minimum - desiredInputRange.Minimum)
 
-                ElseIf closestDifferenceMax = Math.Abs(candidateRange.Maximum - _DesiredInputRange.Maximum) Then
-                    If closestDifferenceMin > Math.Abs(candidateRange.Minimum - _DesiredInputRange.Minimum) Then
+                ElseIf closestDifferenceMax = Math.Abs(candidateRange.Maximum - desiredInputRange.Maximum) Then
+                    If closestDifferenceMin > Math.Abs(candidateRange.Minimum - desiredInputRange.Minimum) Then
 
                         suitableInputRange = candidateRange
                         _gainIndex = (currentIndex + 1)
-                        closestDifferenceMax = Math.Abs(suitableInputRange.Maximum - _DesiredInputRange.Maximum)
-                        closestDifferenceMin = Math.Abs(suitableInputRange.Minimum - _DesiredInputRange.Minimum)
+                        closestDifferenceMax = Math.Abs(suitableInputRange.Maximum - desiredInputRange.Maximum)
+                        closestDifferenceMin = Math.Abs(suitableInputRange.Minimum - desiredInputRange.Minimum)
                     End If
                 End If
                 currentIndex = (currentIndex + 1)
@@ -572,8 +565,8 @@ Namespace Channels
             Return enabledChannelCount
         End Function
 
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
-            If (_desiredSampleRate > 0) Then
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+            If (desiredSampleRate > 0) Then
 
                 Dim currentEnabledChannels As Integer = GetScanListSize()
                 If (currentEnabledChannels > 0) Then
@@ -582,7 +575,7 @@ Namespace Channels
                     ' The achievable rate is 750000 divided by a whole-number divisor. Math.Round
                     ' rounds halves to even. The cast throws OverflowException for a desired rate
                     ' below about 0.00035.
-                    Dim currentDivisor As Integer = CType(Math.Round(750000 / _desiredSampleRate), Integer)
+                    Dim currentDivisor As Integer = CType(Math.Round(750000 / desiredSampleRate), Integer)
 
                     'boundary checking, setting minimum supported sample rate
                     If (currentDivisor < (75 * currentEnabledChannels)) Then
@@ -596,8 +589,7 @@ Namespace Channels
                     End If
 
 
-                    Dim actualSampleRate As Double = (750000 / currentDivisor)
-                    Return actualSampleRate
+                    Return 750000 / currentDivisor
                 Else
 
                     ' With no channel enabled, the rate reads 0.

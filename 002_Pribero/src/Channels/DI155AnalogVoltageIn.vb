@@ -37,50 +37,50 @@ Public Class DI155AnalogVoltageIn
         _sampleRate = 100
         ' Order matters here. A range's position becomes _gainIndex, so reordering or inserting
         ' entries changes the gain index chosen for a given range.
-        Dim r As Range(Of Double)
-        r = New Range(Of Double)()
-        r.Maximum = 50
-        r.Minimum = -50
-        _inputRangeList.Add(r)
-        Dim r1 As Range(Of Double)
-        r1 = New Range(Of Double)()
-        r1.Maximum = 25
-        r1.Minimum = -25
-        _inputRangeList.Add(r1)
-        Dim r3 As Range(Of Double)
-        r3 = New Range(Of Double)()
-        r3.Maximum = 12.5
-        r3.Minimum = -12.5
-        _inputRangeList.Add(r3)
-        Dim r4 As Range(Of Double)
-        r4 = New Range(Of Double)()
-        r4.Maximum = 10
-        r4.Minimum = -10
-        _inputRangeList.Add(r4)
-        Dim r5 As Range(Of Double)
-        r5 = New Range(Of Double)()
-        r5.Maximum = 6.25
-        r5.Minimum = -6.25
-        _inputRangeList.Add(r5)
-        Dim r6 As Range(Of Double)
-        r6 = New Range(Of Double)()
-        r6.Maximum = 5
-        r6.Minimum = -5
-        _inputRangeList.Add(r6)
-        Dim r7 As Range(Of Double)
-        r7 = New Range(Of Double)()
-        r7.Maximum = 3.125
-        r7.Minimum = -3.125
-        _inputRangeList.Add(r7)
-        Dim r8 As Range(Of Double)
-        r8 = New Range(Of Double)()
-        r8.Maximum = 2.5
-        r8.Minimum = -2.5
-        _inputRangeList.Add(r8)
+        Dim range50 As Range(Of Double)
+        range50 = New Range(Of Double)()
+        range50.Maximum = 50
+        range50.Minimum = -50
+        _inputRangeList.Add(range50)
+        Dim range25 As Range(Of Double)
+        range25 = New Range(Of Double)()
+        range25.Maximum = 25
+        range25.Minimum = -25
+        _inputRangeList.Add(range25)
+        Dim range12p5 As Range(Of Double)
+        range12p5 = New Range(Of Double)()
+        range12p5.Maximum = 12.5
+        range12p5.Minimum = -12.5
+        _inputRangeList.Add(range12p5)
+        Dim range10 As Range(Of Double)
+        range10 = New Range(Of Double)()
+        range10.Maximum = 10
+        range10.Minimum = -10
+        _inputRangeList.Add(range10)
+        Dim range6p25 As Range(Of Double)
+        range6p25 = New Range(Of Double)()
+        range6p25.Maximum = 6.25
+        range6p25.Minimum = -6.25
+        _inputRangeList.Add(range6p25)
+        Dim range5 As Range(Of Double)
+        range5 = New Range(Of Double)()
+        range5.Maximum = 5
+        range5.Minimum = -5
+        _inputRangeList.Add(range5)
+        Dim range3p125 As Range(Of Double)
+        range3p125 = New Range(Of Double)()
+        range3p125.Maximum = 3.125
+        range3p125.Minimum = -3.125
+        _inputRangeList.Add(range3p125)
+        Dim range2p5 As Range(Of Double)
+        range2p5 = New Range(Of Double)()
+        range2p5.Maximum = 2.5
+        range2p5.Minimum = -2.5
+        _inputRangeList.Add(range2p5)
 
         ' Assigning through the property rather than the field also sets _gainIndex to 0 and
         ' computes _slope for ±50.
-        Me.InputRange = r
+        Me.InputRange = range50
     End Sub
 #End Region
 
@@ -147,7 +147,7 @@ Public Class DI155AnalogVoltageIn
         Set
             ' The request is snapped to the nearest supported range. The slope is the span per
             ' count over 16384 counts: for ±50 that is 100 / 16384, about 0.0061 per count.
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
         End Set
     End Property
@@ -182,7 +182,7 @@ Public Class DI155AnalogVoltageIn
     ''' </summary>
     Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
         Dim pointsNeeded As Integer = size
-        Dim pointsReadyToCalibrate As Integer = 0
+        Dim pointsToCopy As Integer = 0
         Dim pointsAvailable As Integer = 0
         Dim bufferIndex As Integer = offset
         Try
@@ -195,14 +195,14 @@ Public Class DI155AnalogVoltageIn
                 If pointsAvailable > 0 Then
                     SyncLock _Device
                         If pointsAvailable > pointsNeeded Then
-                            pointsReadyToCalibrate = pointsNeeded
+                            pointsToCopy = pointsNeeded
                         Else
-                            pointsReadyToCalibrate = pointsAvailable
+                            pointsToCopy = pointsAvailable
                         End If
                         ' The read crosses the end of the ring and is split into two copies.
                         ' Example: tail 999,900 with 300 points takes 100 from the end and 200
                         ' from index 0, leaving the tail at 200.
-                        If (_tailIndex + pointsReadyToCalibrate) > 1000000 Then
+                        If (_tailIndex + pointsToCopy) > 1000000 Then
                             'This is the number of points from _tailIndex to the end of the buffer
                             Dim firstHalfCount As Integer = (1000000 - _tailIndex)
                             System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstHalfCount)
@@ -210,18 +210,18 @@ Public Class DI155AnalogVoltageIn
 
 
                             'this is the second half of the buffer. points from 0 to _headIndex
-                            Dim secondHalfCount As Integer = pointsReadyToCalibrate - firstHalfCount
+                            Dim secondHalfCount As Integer = pointsToCopy - firstHalfCount
                             System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, secondHalfCount)
                             bufferIndex += secondHalfCount
 
                             'At this point we should have already processed the whole buffer
-                            _tailIndex = pointsReadyToCalibrate - firstHalfCount
+                            _tailIndex = pointsToCopy - firstHalfCount
                             ' Reading across the end catches up with the producer's wrap, so both
                             ' wrap counts are made equal.
                             Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-                        ElseIf (_tailIndex + pointsReadyToCalibrate) = 1000000 Then
-                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsReadyToCalibrate)
-                            bufferIndex += pointsReadyToCalibrate
+                        ElseIf (_tailIndex + pointsToCopy) = 1000000 Then
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsToCopy)
+                            bufferIndex += pointsToCopy
 
                             ' Ending exactly at the last slot wraps the tail to 0 without a second
                             ' copy.
@@ -229,10 +229,10 @@ Public Class DI155AnalogVoltageIn
                             Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                         Else
                             'If _tailIndex is less than the end of the buffer
-                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsReadyToCalibrate)
-                            bufferIndex += pointsReadyToCalibrate
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsToCopy)
+                            bufferIndex += pointsToCopy
 
-                            _tailIndex += pointsReadyToCalibrate
+                            _tailIndex += pointsToCopy
                             ' Entered when the reader had fallen more than one wrap behind. The
                             ' tail is now on the head's wrap when the head is past it, else one
                             ' wrap behind.
@@ -244,8 +244,8 @@ Public Class DI155AnalogVoltageIn
                                 End If
                             End If
                         End If
-                        pointsNeeded -= pointsReadyToCalibrate
-                        pointsReadyToCalibrate = 0
+                        pointsNeeded -= pointsToCopy
+                        pointsToCopy = 0
                     End SyncLock
                 End If
             Loop
@@ -306,7 +306,6 @@ Public Class DI155AnalogVoltageIn
             ' Reached only when the previous wrap count is ahead of the current one.
             Return -1
         Catch e As Exception
-            Dim x = e.Message
             Return -1
         End Try
     End Function
@@ -318,31 +317,31 @@ Public Class DI155AnalogVoltageIn
     ''' minimum, and remaining ties keep the earlier entry. Also sets _gainIndex to the chosen
     ''' position. Example: ±7 picks ±6.25 at index 4, since |6.25 − 7| = 0.75 beats |5 − 7| = 2.
     ''' </summary>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
-        Dim tempRange As Range(Of Double)
-        Dim lowestIndex As Integer = 0
+    Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
+        Dim bestFit As Range(Of Double)
+        Dim index As Integer = 0
         _gainIndex = 0
-        tempRange = _inputRangeList(0)
-        Dim CurrentMaximumDelta As Double = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum)
-        Dim CurrentMinimumDelta As Double = Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum)
+        bestFit = _inputRangeList(0)
+        Dim CurrentMaximumDelta As Double = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+        Dim CurrentMinimumDelta As Double = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
 
         For Each range As Range(Of Double) In _inputRangeList
-            If CurrentMaximumDelta > Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
-                tempRange = range
-                _gainIndex = lowestIndex
-                CurrentMaximumDelta = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum)
-                CurrentMinimumDelta = Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum)
-            ElseIf CurrentMaximumDelta = Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
-                If CurrentMinimumDelta > Math.Abs(range.Minimum - _DesiredInputRange.Minimum) Then
-                    tempRange = range
-                    _gainIndex = lowestIndex
-                    CurrentMaximumDelta = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum)
-                    CurrentMinimumDelta = Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum)
+            If CurrentMaximumDelta > Math.Abs(range.Maximum - desiredInputRange.Maximum) Then
+                bestFit = range
+                _gainIndex = index
+                CurrentMaximumDelta = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                CurrentMinimumDelta = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
+            ElseIf CurrentMaximumDelta = Math.Abs(range.Maximum - desiredInputRange.Maximum) Then
+                If CurrentMinimumDelta > Math.Abs(range.Minimum - desiredInputRange.Minimum) Then
+                    bestFit = range
+                    _gainIndex = index
+                    CurrentMaximumDelta = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                    CurrentMinimumDelta = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
                 End If
             End If
-            lowestIndex += 1
+            index += 1
         Next
-        Return tempRange
+        Return bestFit
     End Function
 
 #End Region
@@ -369,18 +368,18 @@ Public Class DI155AnalogVoltageIn
     ''' (channels × divisor). Example: 3 channels at 7000 give 35.7, rounded to 36, so about 6944.
     ''' With one channel the range is 10,000 down to about 11.44.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
-        If _desiredSampleRate > 0 Then
+    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+        If desiredSampleRate > 0 Then
             Dim scanListSize As Integer = GetScanListSize()
             If scanListSize > 0 Then
                 ' CInt rounds halves to even, so 37.5 becomes 38.
-                Dim rate As Int32 = CInt(750000 / (scanListSize * _desiredSampleRate))
-                If rate < 75 Then
-                    rate = 75
-                ElseIf rate > 65535 Then
-                    rate = 65535
+                Dim decimationFactor As Int32 = CInt(750000 / (scanListSize * desiredSampleRate))
+                If decimationFactor < 75 Then
+                    decimationFactor = 75
+                ElseIf decimationFactor > 65535 Then
+                    decimationFactor = 65535
                 End If
-                Return 750000 / (scanListSize * rate)
+                Return 750000 / (scanListSize * decimationFactor)
             End If
             ' With no channel enabled the rate is 0 rather than an exception.
             Return 0

@@ -112,17 +112,17 @@ Public Class DI155CounterIn
     ''' Same formula as the analog channels. Example: 2 enabled channels at 100 give divisor 3750
     ''' and exactly 100. A zero or negative request throws ArgumentException.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
-        If _desiredSampleRate > 0 Then
+    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+        If desiredSampleRate > 0 Then
             Dim scanListSize As Integer = GetScanListSize()
             If scanListSize > 0 Then
-                Dim rate As Int32 = CInt(750000 / (scanListSize * _desiredSampleRate))
-                If rate < 75 Then
-                    rate = 75
-                ElseIf rate > 65535 Then
-                    rate = 65535
+                Dim decimationFactor As Int32 = CInt(750000 / (scanListSize * desiredSampleRate))
+                If decimationFactor < 75 Then
+                    decimationFactor = 75
+                ElseIf decimationFactor > 65535 Then
+                    decimationFactor = 65535
                 End If
-                Return 750000 / (scanListSize * rate)
+                Return 750000 / (scanListSize * decimationFactor)
             End If
             Return 0
         End If
@@ -167,7 +167,7 @@ Public Class DI155CounterIn
     ''' </summary>
     Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
         Dim pointsNeeded As Integer = size
-        Dim pointsReadyToCalibrate As Integer = 0
+        Dim pointsToCopy As Integer = 0
         Dim pointsAvailable As Integer = 0
         Dim bufferIndex As Integer = offset
         Try
@@ -180,13 +180,13 @@ Public Class DI155CounterIn
                 If pointsAvailable > 0 Then
                     SyncLock _Device
                         If pointsAvailable > pointsNeeded Then
-                            pointsReadyToCalibrate = pointsNeeded
+                            pointsToCopy = pointsNeeded
                         Else
-                            pointsReadyToCalibrate = pointsAvailable
+                            pointsToCopy = pointsAvailable
                         End If
                         ' Split copy across the end of the ring. Example: tail 999,900 with 300
                         ' points leaves the tail at 200.
-                        If (_tailIndex + pointsReadyToCalibrate) > 1000000 Then
+                        If (_tailIndex + pointsToCopy) > 1000000 Then
                             'This is the number of points from _tailIndex to the end of the buffer
                             Dim firstHalfCount As Integer = (1000000 - _tailIndex)
                             System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstHalfCount)
@@ -194,27 +194,27 @@ Public Class DI155CounterIn
 
 
                             'this is the second half of the buffer. points from 0 to _headIndex
-                            System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, pointsReadyToCalibrate - firstHalfCount)
-                            bufferIndex += pointsReadyToCalibrate - firstHalfCount
+                            System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, pointsToCopy - firstHalfCount)
+                            bufferIndex += pointsToCopy - firstHalfCount
 
                             'At this point we should have already processed the whole buffer
-                            _tailIndex = pointsReadyToCalibrate - firstHalfCount
+                            _tailIndex = pointsToCopy - firstHalfCount
                             ' Reading across the end catches up with the producer's wrap, so the
                             ' counts are made equal.
                             _previousWrapCount = _currentWrapCount
-                        ElseIf (_tailIndex + pointsReadyToCalibrate) = 1000000 Then
-                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsReadyToCalibrate)
-                            bufferIndex += pointsReadyToCalibrate
+                        ElseIf (_tailIndex + pointsToCopy) = 1000000 Then
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsToCopy)
+                            bufferIndex += pointsToCopy
 
 
                             _tailIndex = 0
                             _previousWrapCount = _currentWrapCount
                         Else
                             'If _tailIndex is less than the end of the buffer
-                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsReadyToCalibrate)
-                            bufferIndex += pointsReadyToCalibrate
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, pointsToCopy)
+                            bufferIndex += pointsToCopy
 
-                            _tailIndex += pointsReadyToCalibrate
+                            _tailIndex += pointsToCopy
                             If _previousWrapCount + 1 < _currentWrapCount Then
                                 If _headIndex > _tailIndex Then
                                     _previousWrapCount = _currentWrapCount
@@ -223,8 +223,8 @@ Public Class DI155CounterIn
                                 End If
                             End If
                         End If
-                        pointsNeeded -= pointsReadyToCalibrate
-                        pointsReadyToCalibrate = 0
+                        pointsNeeded -= pointsToCopy
+                        pointsToCopy = 0
                     End SyncLock
                 End If
             Loop
@@ -272,7 +272,6 @@ Public Class DI155CounterIn
             End If
             Return -1
         Catch e As Exception
-            Dim x = e.Message
             Return -1
         End Try
     End Function

@@ -163,32 +163,31 @@ Namespace Channels
         ''' a T that Array.Copy cannot widen Int16 into.
         ''' </summary>
         Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
-            Dim totalSize As Integer = size
+            Dim sizeLeft As Integer = size
             Dim count As Integer = 0
-            Dim remaining As Integer = 0
+            Dim availableCount As Integer = 0
             Dim currentOffset As Integer = offset
             Dim rc As Integer
-            Dim lastError As Exception
             Try
 
-                While (totalSize > 0)
+                While (sizeLeft > 0)
 
                     SyncLock (Me._Device)
-                        remaining = Me.CalculateAvailablePoints()
+                        availableCount = Me.CalculateAvailablePoints()
                     End SyncLock
                     ' Negative and zero counts both loop again.
-                    If (remaining < 0) Then
-                    ElseIf (remaining = 0) Then
+                    If (availableCount < 0) Then
+                    ElseIf (availableCount = 0) Then
                     Else
                         SyncLock (Me._Device)
 
                             ' Count and copy happen under separate locks. The copy never exceeds
                             ' the earlier count.
-                            If (remaining > totalSize) Then
-                                count = totalSize
+                            If (availableCount > sizeLeft) Then
+                                count = sizeLeft
                             Else
                                 'get what data is available
-                                count = remaining
+                                count = availableCount
                             End If
 
                             ' For example, tail 999,800 and count 500 copy 200 from the end and
@@ -222,7 +221,7 @@ Namespace Channels
                                     End If
                                 End If
                             End If
-                            totalSize -= count
+                            sizeLeft -= count
                             count = 0
                         End SyncLock
                     End If
@@ -233,7 +232,6 @@ Namespace Channels
                 CType(Me._Device, Devices.DI155)._previousWrapCount = _previousWrapCount
                 rc = size
             Catch ex As Exception
-                lastError = ex
                 rc = -1
             End Try
             Return rc
@@ -245,13 +243,13 @@ Namespace Channels
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
             Try
-                Dim remaining As Integer
+                Dim availableCount As Integer
                 If Me._previousWrapCount = Me._currentWrapCount Then
-                    remaining = Me._headIndex - Me._tailIndex
-                    If remaining < 0 Then
-                        remaining = 0
+                    availableCount = Me._headIndex - Me._tailIndex
+                    If availableCount < 0 Then
+                        availableCount = 0
                     End If
-                    Return remaining
+                    Return availableCount
                 ElseIf Me._previousWrapCount < Me._currentWrapCount - 1 Then
                     'under flow
                     Return (Me._channelBuffer.Length)
@@ -263,17 +261,16 @@ Namespace Channels
                         Return (Me._channelBuffer.Length)
                     Else
                         ' For example, tail 999,000 and head 500 give 1,000,000 - 998,500 = 1,500.
-                        remaining = Me._channelBuffer.Length - (_tailIndex - _headIndex)
-                        If (remaining < 0) Then
-                            remaining = 0
+                        availableCount = Me._channelBuffer.Length - (_tailIndex - _headIndex)
+                        If (availableCount < 0) Then
+                            availableCount = 0
                         End If
-                        Return remaining
+                        Return availableCount
                     End If
                 Else
                     Return -1
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return -1
             End Try
 
@@ -286,8 +283,7 @@ Namespace Channels
         Private Function GetScanListSize() As Integer
             Dim size As Integer = 0
             For i As Integer = 0 To 6
-                Dim ch As IChannel = Me._Device.Channels(i)
-                If (ch.Enabled) Then
+                If Me._Device.Channels(i).Enabled Then
                     size = size + 1
                 End If
             Next
@@ -299,14 +295,14 @@ Namespace Channels
         ''' clamped to 75..65535. For example, 7 channels at 2,000 round to 54, clamp to 75 and
         ''' give 1,428.57.
         ''' </summary>
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
             Dim rc As Double
-            If (_desiredSampleRate > 0) Then
+            If (desiredSampleRate > 0) Then
                 Dim scanlistSize As Integer = Me.GetScanListSize
                 'Mimimum decimation factor is 75
                 'Max decimation factor is 65535
                 If (scanlistSize > 0) Then
-                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * _desiredSampleRate)))
+                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * desiredSampleRate)))
                     If (decimationFactor < 75) Then
                         decimationFactor = 75
                     ElseIf (decimationFactor > 65535) Then

@@ -120,22 +120,21 @@ Namespace Channels
         Private Function GetScanListSize() As Integer
             Dim size As Integer = 0
             For i As Integer = 0 To 6
-                Dim ch As IChannel = Me._Device.Channels(i)
-                If (ch.Enabled) Then
+                If Me._Device.Channels(i).Enabled Then
                     size = size + 1
                 End If
             Next
             Return size
         End Function
 
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
             Dim rc As Double
-            If (_desiredSampleRate > 0) Then
+            If (desiredSampleRate > 0) Then
                 Dim scanlistSize As Integer = Me.GetScanListSize
                 'Mimimum decimation factor is 75
                 'Max decimation factor is 65535
                 If (scanlistSize > 0) Then
-                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * _desiredSampleRate)))
+                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * desiredSampleRate)))
                     If (decimationFactor < 75) Then
                         decimationFactor = 75
                     ElseIf (decimationFactor > 65535) Then

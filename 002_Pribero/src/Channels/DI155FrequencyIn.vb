@@ -68,82 +68,78 @@ Namespace Channels
             ' This is the 1-based position in _inputRangeList of the selected range, so 1 is the
             ' first entry, 0 to 10000.
             _gainIndex = 1
-            Dim rng8 As Range(Of Double)
-            Dim rng7 As Range(Of Double)
-            Dim rng6 As Range(Of Double)
-            Dim rng5 As Range(Of Double)
-            Dim rng4 As Range(Of Double)
-            Dim rng3 As Range(Of Double)
-            Dim rng2 As Range(Of Double)
-            Dim rng1 As Range(Of Double)
-            Dim rng0 As Range(Of Double)
-            Dim rng9 As Range(Of Double)
-            Dim rng10 As Range(Of Double)
+            Dim range10000 As Range(Of Double)
+            Dim range50 As Range(Of Double)
+            Dim range2000 As Range(Of Double)
+            Dim range1000 As Range(Of Double)
+            Dim range20 As Range(Of Double)
+            Dim range200 As Range(Of Double)
+            Dim range5 As Range(Of Double)
+            Dim range100 As Range(Of Double)
+            Dim range10 As Range(Of Double)
+            Dim range500 As Range(Of Double)
+            Dim range5000 As Range(Of Double)
 
-            Dim rng As New Range(Of Double)
-            rng.Maximum = 0.0#
-            rng.Minimum = 0.0#
-
-            ' Ranges are added widest first, 10000 down to 5. GetIputRange reports an entry's
+            ' Ranges are added widest first, 10000 down to 5. GetInputRange reports an entry's
             ' position plus one as the gain index, so reordering changes the gain index chosen for
             ' a given range.
-            rng8 = New Range(Of Double)
-            rng8.Maximum = 10000
-            rng8.Minimum = 0.0#
-            _inputRangeList.Add(rng8)
+            range10000 = New Range(Of Double)
+            range10000.Maximum = 10000
+            range10000.Minimum = 0.0#
+            _inputRangeList.Add(range10000)
 
 
-            rng10 = New Range(Of Double)
-            rng10.Maximum = 5000.0#
-            rng10.Minimum = 0.0#
-            _inputRangeList.Add(rng10)
+            range5000 = New Range(Of Double)
+            range5000.Maximum = 5000.0#
+            range5000.Minimum = 0.0#
+            _inputRangeList.Add(range5000)
 
 
-            rng6 = New Range(Of Double)
-            rng6.Maximum = 2000.0#
-            rng6.Minimum = 0.0#
-            _inputRangeList.Add(rng6)
+            range2000 = New Range(Of Double)
+            range2000.Maximum = 2000.0#
+            range2000.Minimum = 0.0#
+            _inputRangeList.Add(range2000)
 
-            rng5 = New Range(Of Double)
-            rng5.Maximum = 1000.0#
-            rng5.Minimum = 0.0#
-            _inputRangeList.Add(rng5)
+            range1000 = New Range(Of Double)
+            range1000.Maximum = 1000.0#
+            range1000.Minimum = 0.0#
+            _inputRangeList.Add(range1000)
 
-            rng9 = New Range(Of Double)
-            rng9.Maximum = 500.0#
-            rng9.Minimum = 0.0#
-            _inputRangeList.Add(rng9)
+            range500 = New Range(Of Double)
+            range500.Maximum = 500.0#
+            range500.Minimum = 0.0#
+            _inputRangeList.Add(range500)
 
-            rng3 = New Range(Of Double)
-            rng3.Maximum = 200.0#
-            rng3.Minimum = 0.0#
-            _inputRangeList.Add(rng3)
+            range200 = New Range(Of Double)
+            range200.Maximum = 200.0#
+            range200.Minimum = 0.0#
+            _inputRangeList.Add(range200)
 
-            rng1 = New Range(Of Double)
-            rng1.Maximum = 100.0#
-            rng1.Minimum = 0.0#
-            _inputRangeList.Add(rng1)
+            range100 = New Range(Of Double)
+            range100.Maximum = 100.0#
+            range100.Minimum = 0.0#
+            _inputRangeList.Add(range100)
 
-            rng7 = New Range(Of Double)
-            rng7.Maximum = 50.0#
-            rng7.Minimum = 0.0#
-            _inputRangeList.Add(rng7)
+            range50 = New Range(Of Double)
+            range50.Maximum = 50.0#
+            range50.Minimum = 0.0#
+            _inputRangeList.Add(range50)
 
 
-            rng4 = New Range(Of Double)
-            rng4.Maximum = 20.0#
-            rng4.Minimum = 0.0#
-            _inputRangeList.Add(rng4)
+            range20 = New Range(Of Double)
+            range20.Maximum = 20.0#
+            range20.Minimum = 0.0#
+            _inputRangeList.Add(range20)
 
-            rng0 = New Range(Of Double)
-            rng0.Maximum = 10.0#
-            rng0.Minimum = 0.0#
-            _inputRangeList.Add(rng0)
+            range10 = New Range(Of Double)
+            range10.Maximum = 10.0#
+            range10.Minimum = 0.0#
+            _inputRangeList.Add(range10)
 
-            rng2 = New Range(Of Double)
-            rng2.Maximum = 5.0#
-            rng2.Minimum = 0.0#
-            _inputRangeList.Add(rng2)
+            range5 = New Range(Of Double)
+            range5.Maximum = 5.0#
+            range5.Minimum = 0.0#
+            _inputRangeList.Add(range5)
 
         End Sub
 
@@ -216,14 +212,14 @@ Namespace Channels
             End Get
             Set(ByVal value As Range(Of Double))
                 'the device will adjust the desired input range to the actual avilable range
-                _InputRange = Me.GetIputRange(value)
+                _InputRange = Me.GetInputRange(value)
                 'find the slope for the selected range
                 _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0#
             End Set
         End Property
 
         ''' <summary>
-        ''' The live list is returned, so a caller that edits it changes the choices GetIputRange
+        ''' The live list is returned, so a caller that edits it changes the choices GetInputRange
         ''' picks from.
         ''' </summary>
         Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
@@ -258,33 +254,32 @@ Namespace Channels
         ''' that is too short or a T that Array.Copy cannot widen Int16 into.
         ''' </summary>
         Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
-            Dim totalSize As Integer = size
+            Dim sizeLeft As Integer = size
             Dim count As Integer = 0
-            Dim remaining As Integer = 0
+            Dim availableCount As Integer = 0
             Dim currentOffset As Integer = offset
             Dim rc As Integer
-            Dim lastError As Exception
             Try
 
-                While (totalSize > 0)
+                While (sizeLeft > 0)
 
                     SyncLock (Me._Device)
-                        remaining = Me.CalculateAvailablePoints()
+                        availableCount = Me.CalculateAvailablePoints()
                     End SyncLock
                     ' A negative count (tail lap ahead, or an error) and a zero count both just
                     ' loop again.
-                    If (remaining < 0) Then
-                    ElseIf (remaining = 0) Then
+                    If (availableCount < 0) Then
+                    ElseIf (availableCount = 0) Then
                     Else
                         SyncLock (Me._Device)
 
                             ' The lock is dropped between counting and copying. The copy never
                             ' takes more than the count made above.
-                            If (remaining > totalSize) Then
-                                count = totalSize
+                            If (availableCount > sizeLeft) Then
+                                count = sizeLeft
                             Else
                                 'get what data is available
-                                count = remaining
+                                count = availableCount
                             End If
 
                             ' The copy crosses the buffer end. For example, tail 999,800 and count
@@ -322,7 +317,7 @@ Namespace Channels
                                     End If
                                 End If
                             End If
-                            totalSize -= count
+                            sizeLeft -= count
                             count = 0
                         End SyncLock
                     End If
@@ -334,7 +329,6 @@ Namespace Channels
                 CType(Me._Device, Devices.DI155)._previousWrapCount = _previousWrapCount
                 rc = size
             Catch ex As Exception
-                lastError = ex
                 rc = -1
             End Try
             Return rc
@@ -346,15 +340,15 @@ Namespace Channels
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
             Try
-                Dim remaining As Integer
+                Dim availableCount As Integer
                 If Me._previousWrapCount = Me._currentWrapCount Then
                     ' On the same lap, unread samples lie between tail and head. A tail past the
                     ' head counts as none.
-                    remaining = Me._headIndex - Me._tailIndex
-                    If remaining < 0 Then
-                        remaining = 0
+                    availableCount = Me._headIndex - Me._tailIndex
+                    If availableCount < 0 Then
+                        availableCount = 0
                     End If
-                    Return remaining
+                    Return availableCount
                 ElseIf Me._previousWrapCount < Me._currentWrapCount - 1 Then
                     'under flow
                     Return (Me._channelBuffer.Length)
@@ -367,17 +361,16 @@ Namespace Channels
                     Else
                         ' One lap behind with the tail past the head. For example, tail 999,000
                         ' and head 500 give 1,000,000 - 998,500 = 1,500.
-                        remaining = Me._channelBuffer.Length - (_tailIndex - _headIndex)
-                        If (remaining < 0) Then
-                            remaining = 0
+                        availableCount = Me._channelBuffer.Length - (_tailIndex - _headIndex)
+                        If (availableCount < 0) Then
+                            availableCount = 0
                         End If
-                        Return remaining
+                        Return availableCount
                     End If
                 Else
                     Return -1
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return -1
             End Try
 
@@ -390,29 +383,29 @@ Namespace Channels
         ''' tie the earlier, wider entry stays. For example, 0 to 300 picks 0 to 200, and 0 to 350
         ''' ties 500 and 200 at 150 and keeps 500. Sets _gainIndex as a side effect.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
             Dim i As Integer = 0
             Dim bestFit As Range(Of Double)
             Me._gainIndex = 1
             bestFit = Me._inputRangeList(0)
 
-            Dim differenceMax As Double = System.Math.Abs(bestFit.Maximum - _DesiredInputRange.Maximum)
-            Dim differenceMin As Double = System.Math.Abs(bestFit.Minimum - _DesiredInputRange.Minimum)
+            Dim differenceMax As Double = System.Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+            Dim differenceMin As Double = System.Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
 
             ' i counts from 0 over the whole list, first entry included, so _gainIndex ends as the
             ' chosen entry's position plus one.
             For Each rng As Range(Of Double) In Me._inputRangeList
-                If differenceMax > System.Math.Abs(rng.Maximum - _DesiredInputRange.Maximum) Then
+                If differenceMax > System.Math.Abs(rng.Maximum - desiredInputRange.Maximum) Then
                     bestFit = rng
                     Me._gainIndex = i + 1
-                    differenceMax = System.Math.Abs(bestFit.Maximum - _DesiredInputRange.Maximum)
-                    differenceMin = System.Math.Abs(bestFit.Minimum - _DesiredInputRange.Minimum)
-                ElseIf differenceMax = System.Math.Abs(rng.Maximum - _DesiredInputRange.Maximum) Then
-                    If differenceMin > System.Math.Abs(rng.Minimum - _DesiredInputRange.Minimum) Then
+                    differenceMax = System.Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                    differenceMin = System.Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
+                ElseIf differenceMax = System.Math.Abs(rng.Maximum - desiredInputRange.Maximum) Then
+                    If differenceMin > System.Math.Abs(rng.Minimum - desiredInputRange.Minimum) Then
                         bestFit = rng
                         Me._gainIndex = i + 1
-                        differenceMax = System.Math.Abs(bestFit.Maximum - _DesiredInputRange.Maximum)
-                        differenceMin = System.Math.Abs(bestFit.Minimum - _DesiredInputRange.Minimum)
+                        differenceMax = System.Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                        differenceMin = System.Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
                     End If
                 End If
                 i = i + 1
@@ -426,8 +419,7 @@ Namespace Channels
         Private Function GetScanListSize() As Integer
             Dim size As Integer = 0
             For i As Integer = 0 To 6
-                Dim ch As IChannel = Me._Device.Channels(i)
-                If (ch.Enabled) Then
+                If Me._Device.Channels(i).Enabled Then
                     size = size + 1
                 End If
             Next
@@ -440,14 +432,14 @@ Namespace Channels
         ''' 75..65535. For example, 3 channels at 100 give decimation 2,500 and exactly 100. 7
         ''' channels at 2,000 round to 54, clamp to 75 and give 1,428.57.
         ''' </summary>
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
             Dim rc As Double
-            If (_desiredSampleRate > 0) Then
+            If (desiredSampleRate > 0) Then
                 Dim scanlistSize As Integer = Me.GetScanListSize
                 'Mimimum decimation factor is 75
                 'Max decimation factor is 65535
                 If (scanlistSize > 0) Then
-                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * _desiredSampleRate)))
+                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * desiredSampleRate)))
                     If (decimationFactor < 75) Then
                         decimationFactor = 75
                     ElseIf (decimationFactor > 65535) Then

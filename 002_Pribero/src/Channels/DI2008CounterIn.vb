@@ -200,7 +200,7 @@ Namespace Channels
                 Dim pointsToRead As Integer = 0
                 ' This counts elements of buffer, not bytes. It advances after every copy so that
                 ' later passes append.
-                Dim byteOffset As Integer = offset  'is this optional for current design?
+                Dim bufferOffset As Integer = offset  'is this optional for current design?
 
                 ' Nothing here waits between polls. While no points are available, or the count is
                 ' -1, the loop checks again at once, taking and releasing the lock each time.
@@ -226,11 +226,11 @@ Namespace Channels
                                 '------------------------------------------
                                 Dim startHalf As Integer = 1000000 - _tailIndex
 
-                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, byteOffset, startHalf)
-                                byteOffset += startHalf  'point the offset to the start of the spliced array.
+                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, bufferOffset, startHalf)
+                                bufferOffset += startHalf  'point the offset to the start of the spliced array.
 
-                                Array.Copy(Me._channelBuffer, 0, buffer, byteOffset, pointsToRead - startHalf)
-                                byteOffset += (pointsToRead - startHalf)  'point the offset to the next element in buffer to be iterated.
+                                Array.Copy(Me._channelBuffer, 0, buffer, bufferOffset, pointsToRead - startHalf)
+                                bufferOffset += (pointsToRead - startHalf)  'point the offset to the next element in buffer to be iterated.
 
                                 ' The tail has crossed the end, so the wrap counts are brought
                                 ' level on the next line. CalculateAvailablePoints then goes back
@@ -242,8 +242,8 @@ Namespace Channels
                                 '
                             ElseIf (_tailIndex + pointsToRead) = 1000000 Then
                                 '------------------------------------------
-                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, byteOffset, pointsToRead)
-                                byteOffset += pointsToRead  'point the offset to the start of the next subarray in buffer
+                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, bufferOffset, pointsToRead)
+                                bufferOffset += pointsToRead  'point the offset to the start of the next subarray in buffer
                                 ' Ending exactly at 1,000,000 counts as a wrap, so index 1,000,000
                                 ' is never used as a tail.
                                 _tailIndex = 0  'set to the beginning of the ring buffer
@@ -252,8 +252,8 @@ Namespace Channels
                                 '
                             Else
                                 '------------------------------------------
-                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, byteOffset, pointsToRead)
-                                byteOffset += pointsToRead 'point the offset to the start of the next subarray in buffer
+                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, bufferOffset, pointsToRead)
+                                bufferOffset += pointsToRead 'point the offset to the start of the next subarray in buffer
                                 _tailIndex = _tailIndex + pointsToRead
                                 '-----------------------------------------------
                                 'NOTE:  Similar to _headIndex check below, I think this addresses a situation that should
@@ -300,8 +300,7 @@ Namespace Channels
                 CType(Me._Device, DI2008)._interleavedTailIndex = _tailIndex * CType(Me._Device, DI2008)._channelsEnabled
                 '------------------------------------------
 
-                pointsToRead = size
-                Return pointsToRead
+                Return size
             Catch ex As Exception
                 ' -1 is the only failure signal; the exception itself is dropped.
                 Return -1
@@ -358,7 +357,6 @@ Namespace Channels
                     CalculateAvailablePoints = -1
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message  'Used for debugging...
                 CalculateAvailablePoints = -1
             End Try
         End Function
@@ -372,8 +370,8 @@ Namespace Channels
             GetScanListSize = 0
 
             ' Reads Channels indices 0 to 10 only, so Channels must hold at least eleven entries.
-            For _index As Integer = 0 To 10
-                If _Device.Channels(_index).Enabled Then
+            For index As Integer = 0 To 10
+                If _Device.Channels(index).Enabled Then
                     GetScanListSize = GetScanListSize + 1
                 End If
             Next
@@ -383,7 +381,7 @@ Namespace Channels
         '-----------------------------------------------------------
         ' DI2008CounterInputChannel(GetActualSampleRate) : Private Definition
         '-----------------------------------------------------------
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
 
             '-----------------------------------------------------------
             ' DI2008CounterInputChannel(GetActualSampleRate) : Private Declarations
@@ -393,13 +391,13 @@ Namespace Channels
 
             ' A zero or negative desired rate throws ArgumentException. No enabled channels gives
             ' 0.
-            If _desiredSampleRate > 0 Then
+            If desiredSampleRate > 0 Then
                 nScanListSize = GetScanListSize()
                 If nScanListSize > 0 Then
                     ' The 750,000 base is divided by channels times desired rate, then clamped to
                     ' 75..65,535. Very small desired rates push the quotient past Int32 and CInt
                     ' throws OverflowException before the clamp.
-                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * _desiredSampleRate)))
+                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * desiredSampleRate)))
                     If nPreScale < 75 Then
                         nPreScale = 75
                     ElseIf nPreScale > 65535 Then
@@ -561,8 +559,8 @@ Namespace Channels
 
             GetScanListSize = 0
 
-            For _index As Integer = 0 To 10
-                If _Device.Channels(_index).Enabled Then
+            For index As Integer = 0 To 10
+                If _Device.Channels(index).Enabled Then
                     GetScanListSize = GetScanListSize + 1
                 End If
             Next
@@ -572,7 +570,7 @@ Namespace Channels
         '-----------------------------------------------------------
         ' DI2008DigitalOutChannel(GetActualSampleRate) : Private Definition
         '-----------------------------------------------------------
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
 
             '-----------------------------------------------------------
             ' DI2008DigitalOutChannel(GetActualSampleRate) : Private Declarations
@@ -580,12 +578,12 @@ Namespace Channels
             Dim nScanListSize As Int32
             Dim nPreScale As Int32
 
-            If _desiredSampleRate > 0 Then
+            If desiredSampleRate > 0 Then
                 nScanListSize = GetScanListSize()
                 If nScanListSize > 0 Then
                     ' Same prescale rule as the counter input: 750,000 divided by channels times
                     ' rate, clamped to 75..65,535.
-                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * _desiredSampleRate)))
+                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * desiredSampleRate)))
                     If nPreScale < 75 Then
                         nPreScale = 75
                     ElseIf nPreScale > 65535 Then

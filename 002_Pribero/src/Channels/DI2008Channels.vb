@@ -50,23 +50,23 @@ Namespace Channels
             _DataRange.Minimum = -32768
             _DataRange.Maximum = 32768
             _gainIndex = 0
-            ' The position of each range in _inputRangeList decides its gain code in GetIputRange.
+            ' The position of each range in _inputRangeList decides its gain code in GetInputRange.
             ' Entries 0 to 5 map to codes 8 to 13, and entries 6 to 11 map to codes 0 to 5.
             ' Reordering or inserting entries changes the gain sent for a given range.
-            Dim max100, max50, max25, max5, max2_5, max1, max1_2, _
+            Dim max50, max25, max10, max5, max2_5, max1, max0_5, _
            max0_25, max0_1, max0_05, max0_025, max0_01 As Range(Of Double)
-            max100 = New Range(Of Double)
-            max100.Maximum = 50
-            max100.Minimum = -50
-            _inputRangeList.Add(max100)
             max50 = New Range(Of Double)
-            max50.Maximum = 25
-            max50.Minimum = -25
+            max50.Maximum = 50
+            max50.Minimum = -50
             _inputRangeList.Add(max50)
             max25 = New Range(Of Double)
-            max25.Maximum = 10
-            max25.Minimum = -10
+            max25.Maximum = 25
+            max25.Minimum = -25
             _inputRangeList.Add(max25)
+            max10 = New Range(Of Double)
+            max10.Maximum = 10
+            max10.Minimum = -10
+            _inputRangeList.Add(max10)
             max5 = New Range(Of Double)
             max5.Maximum = 5
             max5.Minimum = -5
@@ -79,10 +79,10 @@ Namespace Channels
             max1.Maximum = 1
             max1.Minimum = -1
             _inputRangeList.Add(max1)
-            max1_2 = New Range(Of Double)
-            max1_2.Maximum = 0.5
-            max1_2.Minimum = -0.5
-            _inputRangeList.Add(max1_2)
+            max0_5 = New Range(Of Double)
+            max0_5.Maximum = 0.5
+            max0_5.Minimum = -0.5
+            _inputRangeList.Add(max0_5)
             max0_25 = New Range(Of Double)
             max0_25.Maximum = 0.25
             max0_25.Minimum = -0.25
@@ -104,9 +104,9 @@ Namespace Channels
             max0_01.Minimum = -0.01
             _inputRangeList.Add(max0_01)
             InputRange = New Range(Of Double)
-            ' Going through the setter runs GetIputRange. It picks ±50 with gain code 8 and sets
+            ' Going through the setter runs GetInputRange. It picks ±50 with gain code 8 and sets
             ' _slope to 100/65536 and _offset to 0.
-            InputRange = max100
+            InputRange = max50
         End Sub
 
         Public ReadOnly Property DataRange() As Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
@@ -181,7 +181,7 @@ Namespace Channels
             Dim pointsRequested As Integer = size
             Dim pointsToCopy As Integer = 0, numAvailablePts As Integer = 0
             Dim currentBufferOffset As Integer = offset
-            Dim i As Integer
+            Dim result As Integer
             Try
 
                 ' Each pass copies whatever is available, up to what is still requested. A large
@@ -252,13 +252,13 @@ Namespace Channels
                 ' with 4 channels enabled gives 2,000. This is only updated after the whole
                 ' request has been copied.
                 CType(_Device, Pribero.Devices.DI2008)._interleavedTailIndex = _tailIndex * CType(_Device, DI2008)._channelsEnabled
-                i = size
+                result = size
             Catch e As Exception
                 ' Samples copied in earlier passes stay consumed, because _tailIndex has already
                 ' moved past them.
                 Return -1
             End Try
-            Return i
+            Return result
         End Function
 
         Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
@@ -269,7 +269,7 @@ Namespace Channels
             Set(ByVal Value As Range(Of Double))
                 ' The requested range is snapped to the nearest supported one. _InputRange must be
                 ' assigned before _slope and _offset are derived from it.
-                _InputRange = GetIputRange(Value)
+                _InputRange = GetInputRange(Value)
                 ' Volts per count over 65536 counts. For ±10 V this is 20/65536, about 0.000305 V.
                 _slope = ((_InputRange.Maximum - _InputRange.Minimum) / 65536)
                 ' This is the midpoint of the range, 0 for every symmetric range in the list.
@@ -292,7 +292,6 @@ Namespace Channels
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
             Dim pts As Integer
-            Dim pointsAvailable As Integer
             Try
                 ' Reader and writer are on the same lap, so the unread samples lie between tail
                 ' and head. A negative difference is treated as empty.
@@ -301,15 +300,12 @@ Namespace Channels
                     If pts < 0 Then
                         pts = 0
                     End If
-                    pointsAvailable = pts
-                    Return pointsAvailable
+                    Return pts
                 ElseIf _previousWrapCount < _currentWrapCount - 1 Then
-                    pointsAvailable = 1000000
-                    Return pointsAvailable
+                    Return 1000000
                 ElseIf _previousWrapCount < _currentWrapCount Then
                     If _headIndex >= _tailIndex Then
-                        pointsAvailable = 1000000
-                        Return pointsAvailable
+                        Return 1000000
                     Else
                         ' Otherwise the unread samples run from the tail to the end and then from
                         ' 0 to the head. For example, tail 900,000 and head 100,000 give 1,000,000
@@ -318,13 +314,11 @@ Namespace Channels
                         If pts < 0 Then
                             pts = 0
                         End If
-                        pointsAvailable = pts
-                        Return pointsAvailable
+                        Return pts
                     End If
                 End If
                 Return -1
             Catch ex As Exception
-                Dim s As String = ex.Message
                 Return -1
             End Try
         End Function
@@ -335,56 +329,55 @@ Namespace Channels
         ''' code for the chosen entry. For example, a request of ±3 selects ±2.5 at list position 4,
         ''' which is gain code 12.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
-            Dim membershipTotal_V As Double
-            Dim RangeValueTotal_V As Double
-            Dim gainIndex_V As Integer = 0
+        Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
+            Dim maxDifference As Double
+            Dim minDifference As Double
             ' Code 8 matches list entry 0, which is the starting best choice.
             _gainIndex = 8
-            Dim testRange_V As Range(Of Double) = New Range(Of Double)
-            Dim bestRange_V As Range(Of Double) = _inputRangeList.Item(0)
-            membershipTotal_V = Math.Abs(bestRange_V.Maximum - _DesiredInputRange.Maximum)
-            RangeValueTotal_V = Math.Abs(bestRange_V.Minimum - _DesiredInputRange.Minimum)
+            Dim candidate As Range(Of Double)
+            Dim bestFit As Range(Of Double) = _inputRangeList.Item(0)
+            maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+            minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
             ' Positions 0 to 5 map to gain codes 8 to 13.
-            For Index_V As Integer = 0 To 5
-                testRange_V = _inputRangeList.Item(Index_V)
+            For index As Integer = 0 To 5
+                candidate = _inputRangeList.Item(index)
                 ' Only a strictly closer Maximum replaces the current best. On a full tie the
                 ' earlier entry is kept.
-                If membershipTotal_V > Math.Abs(testRange_V.Maximum - _DesiredInputRange.Maximum) Then
-                    bestRange_V = testRange_V
-                    _gainIndex = Index_V + 8
-                    membershipTotal_V = Math.Abs(bestRange_V.Maximum - _DesiredInputRange.Maximum)
-                    RangeValueTotal_V = Math.Abs(bestRange_V.Minimum - _DesiredInputRange.Minimum)
-                ElseIf membershipTotal_V = Math.Abs(testRange_V.Maximum - _DesiredInputRange.Maximum) Then
-                    If RangeValueTotal_V > Math.Abs(testRange_V.Minimum - _DesiredInputRange.Minimum) Then
-                        bestRange_V = testRange_V
-                        _gainIndex = Index_V + 8
-                        membershipTotal_V = Math.Abs(bestRange_V.Maximum - _DesiredInputRange.Maximum)
-                        RangeValueTotal_V = Math.Abs(bestRange_V.Minimum - _DesiredInputRange.Minimum)
+                If maxDifference > Math.Abs(candidate.Maximum - desiredInputRange.Maximum) Then
+                    bestFit = candidate
+                    _gainIndex = index + 8
+                    maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                    minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
+                ElseIf maxDifference = Math.Abs(candidate.Maximum - desiredInputRange.Maximum) Then
+                    If minDifference > Math.Abs(candidate.Minimum - desiredInputRange.Minimum) Then
+                        bestFit = candidate
+                        _gainIndex = index + 8
+                        maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                        minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
                     End If
                 End If
             Next
 
             ' Positions 6 to 11 map to gain codes 0 to 5. This loop runs after the first, so it
             ' only wins where it is strictly closer.
-            For Index_V As Integer = 6 To 11
-                testRange_V = _inputRangeList.Item(Index_V)
-                If membershipTotal_V > Math.Abs(testRange_V.Maximum - _DesiredInputRange.Maximum) Then
-                    bestRange_V = testRange_V
-                    _gainIndex = Index_V - 6
-                    membershipTotal_V = Math.Abs(bestRange_V.Maximum - _DesiredInputRange.Maximum)
-                    RangeValueTotal_V = Math.Abs(bestRange_V.Minimum - _DesiredInputRange.Minimum)
-                ElseIf membershipTotal_V = Math.Abs(testRange_V.Maximum - _DesiredInputRange.Maximum) Then
-                    If RangeValueTotal_V > Math.Abs(testRange_V.Minimum - _DesiredInputRange.Minimum) Then
-                        bestRange_V = testRange_V
-                        _gainIndex = Index_V - 6
-                        membershipTotal_V = Math.Abs(bestRange_V.Maximum - _DesiredInputRange.Maximum)
-                        RangeValueTotal_V = Math.Abs(bestRange_V.Minimum - _DesiredInputRange.Minimum)
+            For index As Integer = 6 To 11
+                candidate = _inputRangeList.Item(index)
+                If maxDifference > Math.Abs(candidate.Maximum - desiredInputRange.Maximum) Then
+                    bestFit = candidate
+                    _gainIndex = index - 6
+                    maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                    minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
+                ElseIf maxDifference = Math.Abs(candidate.Maximum - desiredInputRange.Maximum) Then
+                    If minDifference > Math.Abs(candidate.Minimum - desiredInputRange.Minimum) Then
+                        bestFit = candidate
+                        _gainIndex = index - 6
+                        maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                        minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
                     End If
                 End If
             Next
 
-            Return bestRange_V
+            Return bestFit
         End Function
     End Class
 
@@ -432,10 +425,10 @@ Namespace Channels
             _DataRange.Maximum = 1
             _Available = 0
             _AcquisitionMethod = OversamplingMethod.LastPoint
-            Dim digitalRange_V As Range(Of Double) = New Range(Of Double)
-            digitalRange_V.Maximum = 1
-            digitalRange_V.Minimum = 0
-            _inputRangeList.Add(digitalRange_V)
+            Dim digitalRange As Range(Of Double) = New Range(Of Double)
+            digitalRange.Maximum = 1
+            digitalRange.Minimum = 0
+            _inputRangeList.Add(digitalRange)
             InputRange = New Range(Of Double)
             ' The InputRange setter ignores its value, so the range stays 0 to 1 as set above.
             InputRange = _InputRange
@@ -523,7 +516,7 @@ Namespace Channels
             Dim pointsRequested As Integer = size
             Dim pointsToCopy As Integer = 0, numAvailablePts As Integer = 0
             Dim currentBufferOffset As Integer = offset
-            Dim i As Integer
+            Dim result As Integer
             Try
 
                 While pointsRequested > 0
@@ -575,11 +568,11 @@ Namespace Channels
                     End If
                 End While
                 CType(_Device, Pribero.Devices.DI2008)._interleavedTailIndex = _tailIndex * CType(_Device, DI2008)._channelsEnabled
-                i = size
+                result = size
             Catch e As Exception
                 Return -1
             End Try
-            Return i
+            Return result
         End Function
 
         Public Property InputRange() As Range(Of Double)
@@ -595,9 +588,9 @@ Namespace Channels
             Get
                 ' Builds a new single-entry list on each call. Changes made to the returned list
                 ' do not affect the channel.
-                Dim possibleInputRanges_V As New List(Of Range(Of Double))
-                possibleInputRanges_V.Add(_InputRange)
-                Return possibleInputRanges_V
+                Dim ranges As New List(Of Range(Of Double))
+                ranges.Add(_InputRange)
+                Return ranges
             End Get
         End Property
 
@@ -607,34 +600,28 @@ Namespace Channels
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
             Dim pts As Integer
-            Dim pointsAvailable As Integer
             Try
                 If _previousWrapCount = _currentWrapCount Then
                     pts = _headIndex - _tailIndex
                     If pts < 0 Then
                         pts = 0
                     End If
-                    pointsAvailable = pts
-                    Return pointsAvailable
+                    Return pts
                 ElseIf _previousWrapCount < _currentWrapCount - 1 Then
-                    pointsAvailable = 1000000
-                    Return pointsAvailable
+                    Return 1000000
                 ElseIf _previousWrapCount < _currentWrapCount Then
                     If _headIndex >= _tailIndex Then
-                        pointsAvailable = 1000000
-                        Return pointsAvailable
+                        Return 1000000
                     Else
                         pts = 1000000 - (_tailIndex - _headIndex)
                         If pts < 0 Then
                             pts = 0
                         End If
-                        pointsAvailable = pts
-                        Return pointsAvailable
+                        Return pts
                     End If
                 End If
                 Return -1
             Catch ex As Exception
-                Dim s As String = ex.Message
                 Return -1
             End Try
         End Function
@@ -687,36 +674,36 @@ Namespace Channels
             _gainIndex = 0
             _TCType = TCType.K
             ' The list order here does not follow the gain codes, and R and S share one entry.
-            ' Gain codes come only from the TCType switch in GetIputRange.
-            Dim typeE, typeN, typeR, typeS As Range(Of Double)
-            Dim typeK_V As New Range(Of Double)
-            typeK_V.Maximum = 1200
-            typeK_V.Minimum = -210
-            _inputRangeList.Add(typeK_V)
-            Dim typeJ_V As New Range(Of Double)
-            typeJ_V.Maximum = 1372
-            typeJ_V.Minimum = -200
-            _inputRangeList.Add(typeJ_V)
-            Dim typeT_V As New Range(Of Double)
-            typeT_V.Maximum = 400
-            typeT_V.Minimum = -200
-            _inputRangeList.Add(typeT_V)
-            typeE = New Range(Of Double)
-            typeE.Maximum = 1820
-            typeE.Minimum = 250
-            _inputRangeList.Add(typeE)
+            ' Gain codes come only from the TCType switch in GetInputRange.
+            Dim typeB, typeE, typeR, typeN As Range(Of Double)
+            Dim typeJ As New Range(Of Double)
+            typeJ.Maximum = 1200
+            typeJ.Minimum = -210
+            _inputRangeList.Add(typeJ)
+            Dim typeK As New Range(Of Double)
+            typeK.Maximum = 1372
+            typeK.Minimum = -200
+            _inputRangeList.Add(typeK)
+            Dim typeT As New Range(Of Double)
+            typeT.Maximum = 400
+            typeT.Minimum = -200
+            _inputRangeList.Add(typeT)
+            typeB = New Range(Of Double)
+            typeB.Maximum = 1820
+            typeB.Minimum = 250
+            _inputRangeList.Add(typeB)
             typeR = New Range(Of Double)
             typeR.Maximum = 1768
             typeR.Minimum = -50
             _inputRangeList.Add(typeR)
+            typeE = New Range(Of Double)
+            typeE.Maximum = 1000
+            typeE.Minimum = -200
+            _inputRangeList.Add(typeE)
             typeN = New Range(Of Double)
-            typeN.Maximum = 1000
+            typeN.Maximum = 1300
             typeN.Minimum = -200
             _inputRangeList.Add(typeN)
-            typeS = New Range(Of Double)
-            typeS.Maximum = 1300
-            typeS.Minimum = -200
-            _inputRangeList.Add(typeS)
             ' The default type goes through Type, which sets the range, gain code and slope.
             Type = TCType.K
         End Sub
@@ -739,7 +726,7 @@ Namespace Channels
             Dim pointsRequested As Integer = size
             Dim pointsToCopy As Integer = 0, numAvailablePts As Integer = 0
             Dim currentBufferOffset As Integer = offset
-            Dim i As Integer
+            Dim result As Integer
             Try
 
                 While pointsRequested > 0
@@ -791,11 +778,11 @@ Namespace Channels
                     End If
                 End While
                 CType(_Device, Pribero.Devices.DI2008)._interleavedTailIndex = _tailIndex * CType(_Device, DI2008)._channelsEnabled
-                i = size
+                result = size
             Catch e As Exception
                 Return -1
             End Try
-            Return i
+            Return result
         End Function
 
         Public Property InputRange() As Range(Of Double)
@@ -868,10 +855,10 @@ Namespace Channels
                 Return _TCType
             End Get
             Set(ByVal Value As TCType)
-                ' _TCType is stored before GetIputRange runs. If that call throws, the new type is
+                ' _TCType is stored before GetInputRange runs. If that call throws, the new type is
                 ' kept while the old range, slope and gain remain.
                 _TCType = Value
-                _InputRange = GetIputRange(Value)
+                _InputRange = GetInputRange(Value)
                 ' Degrees per count over the positive half of the data range, with no offset. For
                 ' type K this is 1372/32768, about 0.0419.
                 _slope = _InputRange.Maximum / 32768
@@ -885,34 +872,28 @@ Namespace Channels
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
             Dim pts As Integer
-            Dim pointsAvailable As Integer
             Try
                 If _previousWrapCount = _currentWrapCount Then
                     pts = _headIndex - _tailIndex
                     If pts < 0 Then
                         pts = 0
                     End If
-                    pointsAvailable = pts
-                    Return pointsAvailable
+                    Return pts
                 ElseIf _previousWrapCount < _currentWrapCount - 1 Then
-                    pointsAvailable = 1000000
-                    Return pointsAvailable
+                    Return 1000000
                 ElseIf _previousWrapCount < _currentWrapCount Then
                     If _headIndex >= _tailIndex Then
-                        pointsAvailable = 1000000
-                        Return pointsAvailable
+                        Return 1000000
                     Else
                         pts = 1000000 - (_tailIndex - _headIndex)
                         If pts < 0 Then
                             pts = 0
                         End If
-                        pointsAvailable = pts
-                        Return pointsAvailable
+                        Return pts
                     End If
                 End If
                 Return -1
             Catch ex As Exception
-                Dim s As String = ex.Message
                 Return -1
             End Try
         End Function
@@ -921,46 +902,46 @@ Namespace Channels
         ''' Maps each TCType to its standard range and gain code. The codes are B 0, E 1, J 2, K 3,
         ''' N 4, R 5, S 6 and T 7.
         ''' </summary>
-        Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
-            Dim range_V As New Range(Of Double)
+        Private Function GetInputRange(ByVal value As TCType) As Range(Of Double)
+            Dim range As New Range(Of Double)
             Select Case value
                 Case TCType.J
-                    range_V.Maximum = 1200
-                    range_V.Minimum = -210
+                    range.Maximum = 1200
+                    range.Minimum = -210
                     _gainIndex = 2
                 Case TCType.K
-                    range_V.Maximum = 1372
-                    range_V.Minimum = -200
+                    range.Maximum = 1372
+                    range.Minimum = -200
                     _gainIndex = 3
                 Case TCType.T
-                    range_V.Maximum = 400
-                    range_V.Minimum = -200
+                    range.Maximum = 400
+                    range.Minimum = -200
                     _gainIndex = 7
                 Case TCType.B
-                    range_V.Maximum = 1820
-                    range_V.Minimum = 250
+                    range.Maximum = 1820
+                    range.Minimum = 250
                     _gainIndex = 0
                 Case TCType.R
-                    range_V.Maximum = 1768
-                    range_V.Minimum = -50
+                    range.Maximum = 1768
+                    range.Minimum = -50
                     _gainIndex = 5
                 Case TCType.E
-                    range_V.Maximum = 1000
-                    range_V.Minimum = -200
+                    range.Maximum = 1000
+                    range.Minimum = -200
                     _gainIndex = 1
                 Case TCType.N
-                    range_V.Maximum = 1300
-                    range_V.Minimum = -200
+                    range.Maximum = 1300
+                    range.Minimum = -200
                     _gainIndex = 4
                 Case TCType.S
-                    range_V.Maximum = 1768
-                    range_V.Minimum = -50
+                    range.Maximum = 1768
+                    range.Minimum = -50
                     _gainIndex = 6
                 ' Any TCType not listed throws, and _gainIndex is left unchanged.
                 Case Else
                     Throw New NotSupportedException
             End Select
-            Return range_V
+            Return range
         End Function
     End Class
 

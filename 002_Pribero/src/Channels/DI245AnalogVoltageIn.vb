@@ -1,5 +1,4 @@
 Imports Pribero.Devices
-Imports Pribero.Devices.Types.DI245
 Imports System.Threading
 Imports System.Threading.Interlocked
 
@@ -36,7 +35,7 @@ Namespace Channels
             _DataRange.Maximum = 8192
             'fill in our list of possible input ranges
             _gainIndex = 0
-            ' List order matters. GetIputRange treats entries 0 to 5 as ±50 down to ±1 and entries
+            ' List order matters. GetInputRange treats entries 0 to 5 as ±50 down to ±1 and entries
             ' 6 to 11 as ±0.5 down to ±0.01 when it maps a choice to a gain index.
             Dim i50 As New Range(Of Double)
             i50.Maximum = 50
@@ -151,15 +150,15 @@ Namespace Channels
         'get the sample rate
         Public Property SampleRate As Double Implements IAnalogVoltage.SampleRate
             Get
-                Dim AdjustedSampleRates As Integer
-                Dim ChannelSampleIntervals As Integer
-                Dim MinimumIntervalIndex As Integer
-                Dim ChannelCreditAccumulatorValues As Integer
+                Dim enabledChannelCount As Integer
+                Dim af As Integer
+                Dim sf As Integer
+                Dim sinc4 As Integer
 
-                AdjustedSampleRates = 0
-                MinimumIntervalIndex = 0
-                ChannelSampleIntervals = 0
-                ChannelCreditAccumulatorValues = 0
+                enabledChannelCount = 0
+                sf = 0
+                af = 0
+                sinc4 = 0
 
                 'Determine which channels are enabled as well as how many channels are enabled
                 'in order to calculate the sample interval for each channel.
@@ -167,18 +166,18 @@ Namespace Channels
                     ' Only enabled analog voltage and thermocouple channels count toward the
                     ' divisor; digital channels on the device do not.
                     If GetType(IAnalogVoltage).IsAssignableFrom(channel.GetType) AndAlso channel.Enabled = True Then
-                        AdjustedSampleRates += 1
+                        enabledChannelCount += 1
                     ElseIf (GetType(IThermocouple).IsAssignableFrom(channel.GetType)) AndAlso channel.Enabled = True Then
-                        AdjustedSampleRates += 1
+                        enabledChannelCount += 1
                     End If
                 Next
 
-                If AdjustedSampleRates > 1 Then
+                If enabledChannelCount > 1 Then
                     ' With several channels the device rate is shared out. A derived rate of 800
                     ' with 4 channels gives 800 / (10 * 4) = 20.
-                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, AdjustedSampleRates, MinimumIntervalIndex, ChannelSampleIntervals, ChannelCreditAccumulatorValues) / (10 * AdjustedSampleRates)
-                ElseIf AdjustedSampleRates > 0 Then
-                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, AdjustedSampleRates, MinimumIntervalIndex, ChannelSampleIntervals, ChannelCreditAccumulatorValues)
+                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, enabledChannelCount, sf, af, sinc4) / (10 * enabledChannelCount)
+                ElseIf enabledChannelCount > 0 Then
+                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, enabledChannelCount, sf, af, sinc4)
                 Else
                     ' With no enabled analog or thermocouple channel it returns 0 without calling
                     ' the device.
@@ -221,12 +220,11 @@ Namespace Channels
             ' at once without waiting, and a negative count copies nothing and repeats. Any
             ' exception, such as a destination too short for offset plus size, makes it return -1.
             Dim availableData As Integer
-            Dim retrieveNumPointer As Integer
-            Dim bytesRetrieved As Integer
+            Dim pointsToCopy As Integer
             Dim remainingPoints As Integer
-            Dim wrapArroundCopySize As Integer
+            Dim wrapAroundCopySize As Integer
             Dim unprocessedPoints As Integer = size
-            retrieveNumPointer = 0
+            pointsToCopy = 0
             availableData = 0
             Dim bufferOffset = offset
 
@@ -238,19 +236,17 @@ Namespace Channels
 
                     If availableData < 0 Then
                         'overflow error has occured
-                        bytesRetrieved = 0
                     ElseIf availableData = 0 Then
-                        bytesRetrieved = 0
                     Else
                         SyncLock _Device
                             ' Takes the smaller of what is waiting and what is still owed, so one
                             ' pass never reads past the head.
                             If availableData > unprocessedPoints Then
-                                retrieveNumPointer = unprocessedPoints
+                                pointsToCopy = unprocessedPoints
                             Else
-                                retrieveNumPointer = availableData
+                                pointsToCopy = availableData
                             End If
-                            If retrieveNumPointer < 0 Then
+                            If pointsToCopy < 0 Then
                                 'this is a validation for parameters checks 
                             End If
 
@@ -261,18 +257,18 @@ Namespace Channels
                             'copy section of data in our channel's buffer to client's 
 
                             'determine if our cdo will wrap around the buffer
-                            If _tailIndex + retrieveNumPointer > 1000000 Then
+                            If _tailIndex + pointsToCopy > 1000000 Then
                                 'cdo wraps around the buffer, copy in two steps
                                 'copy from the cdo to the end of our buffer
-                                wrapArroundCopySize = 1000000 - _tailIndex
+                                wrapAroundCopySize = 1000000 - _tailIndex
                                 ' Wrap example: with the tail at 999,000 and 1,500 points to read,
                                 ' this copies 1,000 to the end, the next copy takes 500 from index
                                 ' 0, and the tail ends at 500.
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, wrapArroundCopySize)
-                                bufferOffset += wrapArroundCopySize
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, wrapAroundCopySize)
+                                bufferOffset += wrapAroundCopySize
 
                                 'copy from beginning of buffer to client
-                                remainingPoints = retrieveNumPointer - wrapArroundCopySize
+                                remainingPoints = pointsToCopy - wrapAroundCopySize
 
                                 If remainingPoints <= 0 Then
                                 End If
@@ -280,15 +276,15 @@ Namespace Channels
                                 Array.Copy(_channelBuffer, 0, buffer, bufferOffset, remainingPoints)
                                 bufferOffset += remainingPoints
 
-                                _tailIndex = retrieveNumPointer - wrapArroundCopySize
+                                _tailIndex = pointsToCopy - wrapAroundCopySize
                                 ' After reading across the end the tail is in the head's wrap, so
                                 ' the previous count is brought up to the current one.
                                 System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-                            ElseIf _tailIndex + retrieveNumPointer = 1000000 Then
+                            ElseIf _tailIndex + pointsToCopy = 1000000 Then
                                 'buffer just fits
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, retrieveNumPointer)
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, pointsToCopy)
 
-                                bufferOffset += retrieveNumPointer
+                                bufferOffset += pointsToCopy
 
                                 ' An exact fit to the end leaves the tail at 0 and, as in the wrap
                                 ' case, in the head's current wrap.
@@ -297,9 +293,9 @@ Namespace Channels
 
                             Else
                                 'buffer will not wrapafound
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, retrieveNumPointer)
-                                bufferOffset += retrieveNumPointer
-                                _tailIndex = _tailIndex + retrieveNumPointer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, pointsToCopy)
+                                bufferOffset += pointsToCopy
+                                _tailIndex = _tailIndex + pointsToCopy
 
                                 ' Two or more wraps behind: the reader takes the writer's lap if the
                                 ' head is past the tail, else the lap before it.
@@ -316,8 +312,8 @@ Namespace Channels
 
                             ' The loop ends only when this reaches zero. A size of zero or below
                             ' skips the loop and returns size at once.
-                            unprocessedPoints -= retrieveNumPointer
-                            retrieveNumPointer = 0
+                            unprocessedPoints -= pointsToCopy
+                            pointsToCopy = 0
                         End SyncLock
                     End If
                 Loop
@@ -343,7 +339,7 @@ Namespace Channels
             Set(ByVal value As Range(Of Double))
                 ' Snaps the request to the closest listed range, so the stored range can differ
                 ' from value.
-                _InputRange = GetIputRange(value)
+                _InputRange = GetInputRange(value)
                 ' Volts per count over a 32,768-count span. For ±10 this is 20 / 32768, about
                 ' 0.00061.
                 _slope = (_InputRange.Maximum - _InputRange.Minimum) / 32768
@@ -355,7 +351,7 @@ Namespace Channels
         Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
             Get
                 ' Returns the field itself, so a caller's changes to this list change what
-                ' GetIputRange chooses from.
+                ' GetInputRange chooses from.
                 Return _inputRangeList
             End Get
         End Property
@@ -413,7 +409,6 @@ Namespace Channels
                     availableData = -1
                 End If
             Catch ex As Exception
-                Dim msg As String = ex.Message
 
                 'avaliable data is no good so we set it to error (negative number)
                 availableData = -1
@@ -427,32 +422,31 @@ Namespace Channels
         ''' ties, and a later entry must be strictly closer to replace an earlier one. A request of
         ''' 0 to 10 gives ±10, ±3 gives ±2.5 with gain index 12, and anything above 50 gives ±50.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
             'set the gain index
-            Dim CurrentGainValue As Integer = 0
             ' 8 is the gain index of entry 0, the ±50 range, which is the starting choice.
             _gainIndex = 8
             Dim closestRange As Range(Of Double)
-            Dim tempRange As New Range(Of Double)
+            Dim tempRange As Range(Of Double)
             closestRange = _inputRangeList(0)
 
-            Dim maxDifferential = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
-            Dim minDifferential = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
+            Dim maxDifferential = Math.Abs(closestRange.Maximum - desiredInputRange.Maximum)
+            Dim minDifferential = Math.Abs(closestRange.Minimum - desiredInputRange.Minimum)
             'loop thru the 50 to 1 ranges
             For i As Integer = 0 To 5
                 tempRange = _inputRangeList(i)
-                If maxDifferential > Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum) Then
+                If maxDifferential > Math.Abs(tempRange.Maximum - desiredInputRange.Maximum) Then
                     closestRange = tempRange
                     ' Entries 0 to 5 map to gain indices 8 to 13.
                     _gainIndex = i + 8
-                    maxDifferential = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
-                    minDifferential = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
-                ElseIf maxDifferential = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum) Then
-                    If minDifferential > Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum) Then
+                    maxDifferential = Math.Abs(closestRange.Maximum - desiredInputRange.Maximum)
+                    minDifferential = Math.Abs(closestRange.Minimum - desiredInputRange.Minimum)
+                ElseIf maxDifferential = Math.Abs(tempRange.Maximum - desiredInputRange.Maximum) Then
+                    If minDifferential > Math.Abs(tempRange.Minimum - desiredInputRange.Minimum) Then
                         closestRange = tempRange
                         _gainIndex = i + 8
-                        maxDifferential = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
-                        minDifferential = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
+                        maxDifferential = Math.Abs(closestRange.Maximum - desiredInputRange.Maximum)
+                        minDifferential = Math.Abs(closestRange.Minimum - desiredInputRange.Minimum)
                     End If
 
                 End If
@@ -460,18 +454,18 @@ Namespace Channels
 
             For i As Integer = 6 To 11
                 tempRange = _inputRangeList(i)
-                If maxDifferential > Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum) Then
+                If maxDifferential > Math.Abs(tempRange.Maximum - desiredInputRange.Maximum) Then
                     closestRange = tempRange
                     ' Entries 6 to 11 map to gain indices 0 to 5.
                     _gainIndex = i - 6
-                    maxDifferential = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
-                    minDifferential = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
-                ElseIf maxDifferential = Math.Abs(tempRange.Maximum - _DesiredInputRange.Maximum) Then
-                    If minDifferential > Math.Abs(tempRange.Minimum - _DesiredInputRange.Minimum) Then
+                    maxDifferential = Math.Abs(closestRange.Maximum - desiredInputRange.Maximum)
+                    minDifferential = Math.Abs(closestRange.Minimum - desiredInputRange.Minimum)
+                ElseIf maxDifferential = Math.Abs(tempRange.Maximum - desiredInputRange.Maximum) Then
+                    If minDifferential > Math.Abs(tempRange.Minimum - desiredInputRange.Minimum) Then
                         closestRange = tempRange
                         _gainIndex = i - 6
-                        maxDifferential = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
-                        minDifferential = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
+                        maxDifferential = Math.Abs(closestRange.Maximum - desiredInputRange.Maximum)
+                        minDifferential = Math.Abs(closestRange.Minimum - desiredInputRange.Minimum)
                     End If
 
                 End If

@@ -1,5 +1,4 @@
 Imports Pribero.Devices
-Imports Pribero.Devices.Types.DI245
 Imports System.Threading
 Imports System.Threading.Interlocked
 
@@ -96,15 +95,15 @@ Namespace Channels
         'get the sample rate
         Public Property SampleRate As Double Implements IDigital.SampleRate
             Get
-                Dim AdjustedSampleRates As Integer
-                Dim ChannelSampleIntervals As Integer
-                Dim MinimumIntervalIndex As Integer
-                Dim ChannelCreditAccumulatorValues As Integer
+                Dim enabledChannelCount As Integer
+                Dim af As Integer
+                Dim sf As Integer
+                Dim sinc4 As Integer
 
-                AdjustedSampleRates = 0
-                MinimumIntervalIndex = 0
-                ChannelSampleIntervals = 0
-                ChannelCreditAccumulatorValues = 0
+                enabledChannelCount = 0
+                sf = 0
+                af = 0
+                sinc4 = 0
 
                 'Determine which channels are enabled as well as how many channels are enabled
                 'in order to calculate the sample interval for each channel.
@@ -112,18 +111,18 @@ Namespace Channels
                     ' Only analog voltage and thermocouple channels count, so no digital channel's
                     ' enabled state, this one included, changes the rate reported here.
                     If GetType(IAnalogVoltage).IsAssignableFrom(channel.GetType) AndAlso channel.Enabled = True Then
-                        AdjustedSampleRates += 1
+                        enabledChannelCount += 1
                     ElseIf (GetType(IThermocouple).IsAssignableFrom(channel.GetType)) AndAlso channel.Enabled = True Then
-                        AdjustedSampleRates += 1
+                        enabledChannelCount += 1
                     End If
                 Next
 
-                If AdjustedSampleRates > 1 Then
+                If enabledChannelCount > 1 Then
                     ' Same sharing as the analog channel: a derived 800 with 4 counted channels
                     ' gives 20.
-                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, AdjustedSampleRates, MinimumIntervalIndex, ChannelSampleIntervals, ChannelCreditAccumulatorValues) / (10 * AdjustedSampleRates)
-                ElseIf AdjustedSampleRates > 0 Then
-                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, AdjustedSampleRates, MinimumIntervalIndex, ChannelSampleIntervals, ChannelCreditAccumulatorValues)
+                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, enabledChannelCount, sf, af, sinc4) / (10 * enabledChannelCount)
+                ElseIf enabledChannelCount > 0 Then
+                    Return DirectCast(_Device, DI245).DeriveSampleRate(DirectCast(_Device, DI245)._SampleRatePerChannel, enabledChannelCount, sf, af, sinc4)
                 Else
                     Return 0
                 End If
@@ -175,12 +174,11 @@ Namespace Channels
             ' Returns only after size points are copied, polling at once when none are waiting. A
             ' negative count copies nothing and repeats, and any exception returns -1.
             Dim availableData As Integer
-            Dim retrieveNumPointer As Integer
-            Dim bytesRetrieved As Integer
+            Dim pointsToCopy As Integer
             Dim remainingPoints As Integer
-            Dim wrapArroundCopySize As Integer
+            Dim wrapAroundCopySize As Integer
             Dim unprocessedPoints As Integer = size
-            retrieveNumPointer = 0
+            pointsToCopy = 0
             availableData = 0
             Dim bufferOffset = offset
 
@@ -192,18 +190,16 @@ Namespace Channels
 
                     If availableData < 0 Then
                         'overflow error has occured
-                        bytesRetrieved = 0
                     ElseIf availableData = 0 Then
-                        bytesRetrieved = 0
                     Else
                         SyncLock _Device
                             ' Never reads more than is waiting or more than is still owed.
                             If availableData > unprocessedPoints Then
-                                retrieveNumPointer = unprocessedPoints
+                                pointsToCopy = unprocessedPoints
                             Else
-                                retrieveNumPointer = availableData
+                                pointsToCopy = availableData
                             End If
-                            If retrieveNumPointer < 0 Then
+                            If pointsToCopy < 0 Then
                                 'this is a validation for parameters checks 
                             End If
 
@@ -214,18 +210,18 @@ Namespace Channels
                             'copy section of data in our channel's buffer to client's 
 
                             'determine if our cdo will wrap around the buffer
-                            If _tailIndex + retrieveNumPointer > 1000000 Then
+                            If _tailIndex + pointsToCopy > 1000000 Then
                                 'cdo wraps around the buffer, copy in two steps
                                 'copy from the cdo to the end of our buffer
-                                wrapArroundCopySize = 1000000 - _tailIndex
+                                wrapAroundCopySize = 1000000 - _tailIndex
                                 ' Wrap example: with the tail at 999,000 and 1,500 to read, this
                                 ' copies 1,000 to the end, then 500 from index 0, leaving the tail
                                 ' at 500.
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, wrapArroundCopySize)
-                                bufferOffset += wrapArroundCopySize
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, wrapAroundCopySize)
+                                bufferOffset += wrapAroundCopySize
 
                                 'copy from beginning of buffer to client
-                                remainingPoints = retrieveNumPointer - wrapArroundCopySize
+                                remainingPoints = pointsToCopy - wrapAroundCopySize
 
                                 If remainingPoints <= 0 Then
                                 End If
@@ -233,23 +229,23 @@ Namespace Channels
                                 Array.Copy(_channelBuffer, 0, buffer, bufferOffset, remainingPoints)
                                 bufferOffset += remainingPoints
 
-                                _tailIndex = retrieveNumPointer - wrapArroundCopySize
+                                _tailIndex = pointsToCopy - wrapAroundCopySize
                                 ' Having crossed the end, the tail is back in the head's wrap.
                                 System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-                            ElseIf _tailIndex + retrieveNumPointer = 1000000 Then
+                            ElseIf _tailIndex + pointsToCopy = 1000000 Then
                                 'buffer just fits
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, retrieveNumPointer)
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, pointsToCopy)
 
-                                bufferOffset += retrieveNumPointer
+                                bufferOffset += pointsToCopy
 
                                 _tailIndex = 0
                                 System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
                             Else
                                 'buffer will not wrapafound
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, retrieveNumPointer)
-                                bufferOffset += retrieveNumPointer
-                                _tailIndex = _tailIndex + retrieveNumPointer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, pointsToCopy)
+                                bufferOffset += pointsToCopy
+                                _tailIndex = _tailIndex + pointsToCopy
 
                                 ' Two or more wraps behind: the reader takes the writer's lap if the
                                 ' head is past the tail, else the lap before it.
@@ -265,8 +261,8 @@ Namespace Channels
                             End If
 
                             ' A size of zero or below skips the loop and returns size at once.
-                            unprocessedPoints -= retrieveNumPointer
-                            retrieveNumPointer = 0
+                            unprocessedPoints -= pointsToCopy
+                            pointsToCopy = 0
                         End SyncLock
                     End If
                 Loop
@@ -365,7 +361,6 @@ Namespace Channels
                     availableData = -1
                 End If
             Catch ex As Exception
-                Dim msg As String = ex.Message
 
                 'avaliable data is no good so we set it to error (negative number)
                 availableData = -1

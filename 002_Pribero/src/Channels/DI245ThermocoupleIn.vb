@@ -1,6 +1,4 @@
 Imports System.Collections.Generic
-Imports Pribero.Common
-Imports Pribero.Core
 Imports Microsoft.VisualBasic.DateAndTime
 Imports System.Threading
 Imports Pribero.Devices
@@ -32,8 +30,8 @@ Namespace Channels
         Friend _previousWrapCount As Integer = 0
         Friend _Available As Integer = 0
         ''' <summary>
-        ''' Filled in the constructor in the order J, K, Ebar1, L, Ebar2, T, Ebar3, with no entry
-        ''' for R. A position in this list is not a _gainIndex.
+        ''' Filled in the constructor in the order J, K, T, B, R, E, N, with no entry
+        ''' for S. A position in this list is not a _gainIndex.
         ''' </summary>
         Friend _inputRangeList As New List(Of Range(Of Double))
         Friend _gainIndex As Integer
@@ -68,27 +66,27 @@ Namespace Channels
             KRange.Maximum = 1372
             KRange.Minimum = -200
             Me._inputRangeList.Add(KRange)
-            Dim Ebar1Range As New Range(Of Double)
-            Ebar1Range.Maximum = 400
-            Ebar1Range.Minimum = -200
-            Me._inputRangeList.Add(Ebar1Range)
-            Dim LRange As New Range(Of Double)
-            LRange.Maximum = 1820
-            LRange.Minimum = 250
-            Me._inputRangeList.Add(LRange)
-            Dim Ebar2Range As New Range(Of Double)
-            Ebar2Range.Maximum = 1768
-            Ebar2Range.Minimum = -50
-            Me._inputRangeList.Add(Ebar2Range)
             Dim TRange As New Range(Of Double)
-            TRange.Maximum = 1000
+            TRange.Maximum = 400
             TRange.Minimum = -200
             Me._inputRangeList.Add(TRange)
+            Dim BRange As New Range(Of Double)
+            BRange.Maximum = 1820
+            BRange.Minimum = 250
+            Me._inputRangeList.Add(BRange)
+            Dim RRange As New Range(Of Double)
+            RRange.Maximum = 1768
+            RRange.Minimum = -50
+            Me._inputRangeList.Add(RRange)
+            Dim ERange As New Range(Of Double)
+            ERange.Maximum = 1000
+            ERange.Minimum = -200
+            Me._inputRangeList.Add(ERange)
 
-            Dim Ebar3Range As New Range(Of Double)
-            Ebar3Range.Maximum = 1300
-            Ebar3Range.Minimum = -200
-            Me._inputRangeList.Add(Ebar3Range)
+            Dim NRange As New Range(Of Double)
+            NRange.Maximum = 1300
+            NRange.Minimum = -200
+            Me._inputRangeList.Add(NRange)
 
             Me.Type = TCType.J
         End Sub
@@ -109,9 +107,9 @@ Namespace Channels
                                     ByVal size As Integer) As Integer Implements Channels.IIn.GetData
 
             Dim bufferOffset As Integer = offset
-            Dim Available As Integer = 0
+            Dim availableCount As Integer = 0
 
-            Dim pointsAvailable As Integer = 0
+            Dim pointsToCopy As Integer = 0
             Dim FirstPieceRead As Integer
             Dim SecondPieceRead As Integer
 
@@ -125,37 +123,37 @@ Namespace Channels
                 While (pointsToRead > 0)
 
                     SyncLock Me._Device
-                        Available = CalculateAvailablePoints()
+                        availableCount = CalculateAvailablePoints()
                     End SyncLock
 
 
                     ' A negative count comes from an exception or an unmatched lap state. It is
                     ' treated like zero, so the loop polls again.
-                    If Available < 0 Then
+                    If availableCount < 0 Then
                         '' Part of the current block is not complete
-                        pointsAvailable = 0
-                    ElseIf Available = 0 Then
+                        pointsToCopy = 0
+                    ElseIf availableCount = 0 Then
                         '' No point is ready yet - wait for more to be produced...
-                        pointsAvailable = 0
+                        pointsToCopy = 0
                     Else
                         SyncLock Me._Device
 
 
                             ' Copy no more than is still needed, so buffer receives exactly size
                             ' points starting at offset.
-                            If Available > pointsToRead Then
+                            If availableCount > pointsToRead Then
                                 ' If the time line cam be followed read only what is
                                 ' Needed
-                                pointsAvailable = pointsToRead
+                                pointsToCopy = pointsToRead
                             Else
                                 ' If time line not being followed read as much as we can...
-                                pointsAvailable = Available
+                                pointsToCopy = availableCount
                             End If
 
                             ' The read runs past the end of the ring, so it is copied in two
                             ' parts. Example: tail 999,000 and 1,500 points copy 1,000 from the
                             ' end, then 500 from index 0, and tail becomes 500.
-                            If (Me._tailIndex + pointsAvailable) > 1000000 Then
+                            If (Me._tailIndex + pointsToCopy) > 1000000 Then
                                 'Data in internal circular buffer wraps
                                 ' Read first piece upto the end of internal buffer
 
@@ -165,28 +163,28 @@ Namespace Channels
                                 Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, bufferOffset, FirstPieceRead)
                                 bufferOffset += FirstPieceRead
                                 ''Second piece from begining of interanal buffer
-                                SecondPieceRead = pointsAvailable - FirstPieceRead
+                                SecondPieceRead = pointsToCopy - FirstPieceRead
                                 Array.Copy(Me._channelBuffer, 0, buffer, bufferOffset, SecondPieceRead)
                                 bufferOffset += SecondPieceRead
-                                _tailIndex = pointsAvailable - FirstPieceRead
+                                _tailIndex = pointsToCopy - FirstPieceRead
                                 ' After wrapping, the reader is on the writer's lap.
                                 Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
 
                             Else
                                 ' A read that ends exactly at the ring's end resets tail to 0 and
                                 ' counts as a lap, the same as a split read.
-                                If (Me._tailIndex + pointsAvailable) = 1000000 Then
+                                If (Me._tailIndex + pointsToCopy) = 1000000 Then
                                     '' Data in internal buffer does not wrap
-                                    Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, bufferOffset, pointsAvailable)
-                                    bufferOffset += pointsAvailable
+                                    Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, bufferOffset, pointsToCopy)
+                                    bufferOffset += pointsToCopy
                                     '' tailindex wraps to the begining.
                                     Me._tailIndex = 0
                                     Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                                 Else
                                     '' Data in internal buffer does not wrap
-                                    Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, bufferOffset, pointsAvailable)
-                                    bufferOffset += pointsAvailable
-                                    Me._tailIndex += pointsAvailable
+                                    Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, bufferOffset, pointsToCopy)
+                                    bufferOffset += pointsToCopy
+                                    Me._tailIndex += pointsToCopy
                                     If (_previousWrapCount + 1) < _currentWrapCount Then
                                         If (Me._headIndex > Me._tailIndex) Then
                                             Me._previousWrapCount = Me._currentWrapCount
@@ -196,8 +194,8 @@ Namespace Channels
                                     End If
                                 End If
                             End If
-                            pointsToRead -= pointsAvailable
-                            pointsAvailable = 0
+                            pointsToRead -= pointsToCopy
+                            pointsToCopy = 0
                         End SyncLock
                     End If
 
@@ -271,25 +269,25 @@ Namespace Channels
 
         Public Property SampleRate() As Double Implements Channels.IChannel.SampleRate
             Get
-                Dim VoltageChannelCount As Integer = 0
-                Dim temp_outAChannels As Integer = 0
-                Dim temp_outBChannels As Integer = 0
-                Dim temp_usedChannels As Integer = 0
-                Dim sch As IChannel
+                Dim enabledChannelCount As Integer = 0
+                Dim sf As Integer = 0
+                Dim af As Integer = 0
+                Dim sinc4 As Integer = 0
+                Dim channel As IChannel
 
                 ' Both voltage and thermocouple channels count toward the enabled total that sets
                 ' the rate.
-                For Each sch In Me._Device.Channels
-                    If GetType(IAnalogVoltage).IsAssignableFrom(sch.GetType) Then
-                        If sch.Enabled Then
+                For Each channel In Me._Device.Channels
+                    If GetType(IAnalogVoltage).IsAssignableFrom(channel.GetType) Then
+                        If channel.Enabled Then
                             '' Voltage channel is enabled
-                            VoltageChannelCount += 1
+                            enabledChannelCount += 1
                         End If
                     Else
-                        If GetType(IThermocouple).IsAssignableFrom(sch.GetType) Then
-                            If sch.Enabled Then
+                        If GetType(IThermocouple).IsAssignableFrom(channel.GetType) Then
+                            If channel.Enabled Then
                                 '' Temperature channel is enabled
-                                VoltageChannelCount += 1
+                                enabledChannelCount += 1
                             End If
                         End If
                     End If
@@ -297,15 +295,15 @@ Namespace Channels
 
                 ' With more than one enabled channel, the derived rate is divided by 10 times the
                 ' count. Example: 2 channels divide it by 20.
-                If (VoltageChannelCount > 1) Then
+                If (enabledChannelCount > 1) Then
 
                     Return CType(Me._Device, Pribero.Devices.DI245).DeriveSampleRate(CType(Me._Device,  _
-                       Pribero.Devices.DI245)._SampleRatePerChannel, VoltageChannelCount, temp_outAChannels, _
-                       temp_outBChannels, temp_usedChannels) / (10 * VoltageChannelCount)
-                ElseIf (VoltageChannelCount > 0) Then
+                       Pribero.Devices.DI245)._SampleRatePerChannel, enabledChannelCount, sf, _
+                       af, sinc4) / (10 * enabledChannelCount)
+                ElseIf (enabledChannelCount > 0) Then
                     Return CType(Me._Device, Pribero.Devices.DI245).DeriveSampleRate(CType(Me._Device,  _
-                       Pribero.Devices.DI245)._SampleRatePerChannel, VoltageChannelCount, temp_outAChannels, _
-                       temp_outBChannels, temp_usedChannels)
+                       Pribero.Devices.DI245)._SampleRatePerChannel, enabledChannelCount, sf, _
+                       af, sinc4)
                 Else
                     Return 0
                 End If
@@ -325,11 +323,11 @@ Namespace Channels
                 Return Me._TCType
             End Get
             Set(ByVal value As TCType)
-                ' _TCType is stored before the range lookup, so a type that GetIputRange rejects
+                ' _TCType is stored before the range lookup, so a type that GetInputRange rejects
                 ' is kept even though the setter throws NotSupportedException.
                 Me._TCType = value
-                ' GetIputRange also sets _gainIndex for the chosen type.
-                Me._InputRange = GetIputRange(value)
+                ' GetInputRange also sets _gainIndex for the chosen type.
+                Me._InputRange = GetInputRange(value)
                 ' Example for type J: (1200 - -210) / 32768 = 1410 / 32768, about 0.043 per count.
                 ' The offset is (1200 + -210) / 2 = 495.
                 Me._slope = ((Me._InputRange.Maximum - Me._InputRange.Minimum) / 32768.0)
@@ -377,7 +375,6 @@ Namespace Channels
 
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return -1
             End Try
 
@@ -390,7 +387,7 @@ Namespace Channels
         ''' Each type maps to a fixed range and a gain index from 0 to 7. R and S share one range,
         ''' each with its own gain index.
         ''' </summary>
-        Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
+        Private Function GetInputRange(ByVal value As TCType) As Range(Of Double)
             Dim ipRange As New Range(Of Double)
             Select Case value
                 Case TCType.J

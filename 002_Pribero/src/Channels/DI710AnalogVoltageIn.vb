@@ -89,9 +89,9 @@ Public Class DI710AnalogVoltageIn
         Dim range2p5vBipolar As New Range(Of Double)
         range2p5vBipolar.Maximum = 2.5
         range2p5vBipolar.Minimum = -2.5
-        Dim range1vBipolar As New Range(Of Double)
-        range1vBipolar.Maximum = 1.25
-        range1vBipolar.Minimum = -1.25
+        Dim range1p25vBipolar As New Range(Of Double)
+        range1p25vBipolar.Maximum = 1.25
+        range1p25vBipolar.Minimum = -1.25
         Dim range10v As New Range(Of Double)
         range10v.Maximum = 10.0
         range10v.Minimum = -10.0
@@ -111,7 +111,7 @@ Public Class DI710AnalogVoltageIn
             _InputRangeList.Add(range10vBipolar)
             _InputRangeList.Add(range5vBipolar)
             _InputRangeList.Add(range2p5vBipolar)
-            _InputRangeList.Add(range1vBipolar)
+            _InputRangeList.Add(range1p25vBipolar)
         End If
         If Not _Device._PGHFlag Then
             _InputRangeList.Add(range10v)
@@ -137,7 +137,7 @@ Public Class DI710AnalogVoltageIn
         Set(ByVal value As Range(Of Double))
             ' The value is snapped to the nearest entry of _InputRangeList, so InputRange may read
             ' back different from what was set. _GainIndex is updated as a side effect.
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             ' Volts per count over 16384 counts. For example, ±10 V gives 20 / 16384 ≈ 0.00122 V,
             ' and ±2.5 V gives about 0.000305 V.
             _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
@@ -149,7 +149,7 @@ Public Class DI710AnalogVoltageIn
     ''' </summary>
     Public ReadOnly Property PossibleInputRanges As List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
-            ' This returns the list object itself, so a caller's changes alter what GetIputRange
+            ' This returns the list object itself, so a caller's changes alter what GetInputRange
             ' can pick. An emptied list makes the next InputRange set throw.
             Return _InputRangeList
         End Get
@@ -351,30 +351,30 @@ Public Class DI710AnalogVoltageIn
                         If ((_TailIndex + points) > 1000000) Then
 
                             'Calculate points
-                            Dim runs1 = 1000000 - _TailIndex
+                            Dim firstRunCount = 1000000 - _TailIndex
                             ' Example of a copy that wraps: tail 999,900 and 300 points give 100
                             ' entries from the tail to the end, then 200 from index 0.
-                            Dim runs2 = points - runs1
+                            Dim secondRunCount = points - firstRunCount
 
                             'Just in case...do not remove!!!
-                            If (runs2 <= 0) Then
+                            If (secondRunCount <= 0) Then
                             End If
 
 
                             'Copy Data First Run(Tail to End of Buffer)
-                            Array.Copy(_ChannelBuffer, _TailIndex, buffer, startPoint, runs1)
+                            Array.Copy(_ChannelBuffer, _TailIndex, buffer, startPoint, firstRunCount)
 
                             'Increment pointers
-                            startPoint += runs1
+                            startPoint += firstRunCount
 
                             'Copy Data Second Run(Start of Buffer to Tail+points)
-                            Array.Copy(_ChannelBuffer, 0, buffer, startPoint, runs2)
+                            Array.Copy(_ChannelBuffer, 0, buffer, startPoint, secondRunCount)
 
                             'Increment Pointers
-                            startPoint += runs2
+                            startPoint += secondRunCount
                             ' The new tail is the length of the second run, 200 in the example.
                             ' Crossing the end puts the reader on the writer's lap.
-                            _TailIndex = points - runs1
+                            _TailIndex = points - firstRunCount
 
                             'Increment Wrap Count
                             Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
@@ -497,41 +497,41 @@ Public Class DI710AnalogVoltageIn
     ''' This function gets the gain code for this instance of the channel
     ''' from the specified LogicalChannel array.
     ''' </summary>
-    ''' <param name="_DesiredInputRange">Logical channel array from which to configure device</param>
+    ''' <param name="desiredInputRange">Logical channel array from which to configure device</param>
     ''' <returns>Gain setting for this channel instance</returns>
     ''' <remarks></remarks>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
-        Dim _IputRange As Range(Of Double)
-        Dim _ic As Integer = 0
-        Dim gainDistance As Double
-        Dim gainDiff As Double
+    Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
+        Dim bestFit As Range(Of Double)
+        Dim index As Integer = 0
+        Dim maxDifference As Double
+        Dim minDifference As Double
 
         ' The pick is the entry nearest by distance of maxima, with ties broken by distance of
         ' minima. Strict comparisons keep the earliest entry on a full tie. Example with the
         ' flagged list and ±3 V: maximum distances 7, 2, 0.5 and 1.75 pick ±2.5 V, index 2.
         _GainIndex = 0
         ' This throws when the list is empty.
-        _IputRange = _InputRangeList(0)
-        gainDistance = Math.Abs(_IputRange.Maximum - _DesiredInputRange.Maximum)
-        gainDiff = Math.Abs(_IputRange.Minimum - _DesiredInputRange.Minimum)
+        bestFit = _InputRangeList(0)
+        maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+        minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
 
         For Each r As Range(Of Double) In _InputRangeList
-            If gainDistance > Math.Abs(r.Maximum - _DesiredInputRange.Maximum) Then
-                _IputRange = r
-                _GainIndex = _ic
-                gainDistance = Math.Abs(_IputRange.Maximum - _DesiredInputRange.Maximum)
-                gainDiff = Math.Abs(_IputRange.Minimum - _DesiredInputRange.Minimum)
-            ElseIf gainDistance = Math.Abs(r.Maximum - _DesiredInputRange.Maximum) Then
-                If gainDiff > Math.Abs(r.Minimum - _DesiredInputRange.Minimum) Then
-                    _IputRange = r
-                    _GainIndex = _ic
-                    gainDistance = Math.Abs(_IputRange.Maximum - _DesiredInputRange.Maximum)
-                    gainDiff = Math.Abs(_IputRange.Minimum - _DesiredInputRange.Minimum)
+            If maxDifference > Math.Abs(r.Maximum - desiredInputRange.Maximum) Then
+                bestFit = r
+                _GainIndex = index
+                maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
+            ElseIf maxDifference = Math.Abs(r.Maximum - desiredInputRange.Maximum) Then
+                If minDifference > Math.Abs(r.Minimum - desiredInputRange.Minimum) Then
+                    bestFit = r
+                    _GainIndex = index
+                    maxDifference = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                    minDifference = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
                 End If
             End If
-            _ic += 1
+            index += 1
         Next
-        Return _IputRange
+        Return bestFit
     End Function
 
     ''' <summary>
@@ -551,97 +551,97 @@ Public Class DI710AnalogVoltageIn
                 Return -1
             End If
 
-            Dim _ClockDevider1 As Integer = 0
-            Dim _ClockDevider2 As Integer = 0
-            Dim _SampleError As Double = 0.0
-            Dim _Error As Double = 0.0
-            Dim _ClockError As Double = _Device._BaseClockFrequency
+            Dim clockDivider0 As Integer = 0
+            Dim clockDivider1 As Integer = 0
+            Dim firstDividerEstimate As Double = 0.0
+            Dim rateError As Double = 0.0
+            Dim smallestError As Double = _Device._BaseClockFrequency
             Dim actualSampleRate As Double = 0.0
-            Dim _Cfreq As Double = 0.0
+            Dim achievedRate As Double = 0.0
 
 
 
-            Dim _BestClockDevider1 As Integer = 0
-            Dim _BestClockDevider2 As Integer = 0
+            Dim bestClockDivider0 As Integer = 0
+            Dim bestClockDivider1 As Integer = 0
 
-            'Initialize ClockDevider1
-            'Compute SampleRate with ClockDevider1=0
-            _SampleError = (_Device._BaseClockFrequency / requestedRate) / ((_Device.ChannelsEnabled + _Device._StorageEnabled + _ClockDevider2)) - 1
+            'Initialize clockDivider0
+            'Compute SampleRate with clockDivider1=0
+            firstDividerEstimate = (_Device._BaseClockFrequency / requestedRate) / ((_Device.ChannelsEnabled + _Device._StorageEnabled + clockDivider1)) - 1
 
-            ' _SampleError is the first divider that would give the rate with the second one at 0.
+            ' firstDividerEstimate is the first divider that would give the rate with the second one at 0.
             ' Example: base 1,000,000 Hz, 50,000 Hz, 4 channels and storage 1 give 20 / 5 - 1 = 3,
             ' so the search starts at 0. A value of 13 or more starts it at 13 instead.
-            If _Device._PGHFlag Or _SampleError < 13.0 Then
-                _ClockDevider1 = 0
+            If _Device._PGHFlag Or firstDividerEstimate < 13.0 Then
+                clockDivider0 = 0
                 Do
                     ' Assigning the Double to Integer rounds to nearest. In the example, first
                     ' divider 0 gives 20 - 5 = 15, which makes exactly 50,000 Hz.
-                    _ClockDevider2 = (_Device._BaseClockFrequency / requestedRate) / ((_ClockDevider1 + 1)) - (_Device.ChannelsEnabled + _Device._StorageEnabled)
+                    clockDivider1 = (_Device._BaseClockFrequency / requestedRate) / ((clockDivider0 + 1)) - (_Device.ChannelsEnabled + _Device._StorageEnabled)
                     ' The second divider is held within 0..32767.
-                    If _ClockDevider2 > 32767 Then
-                        _ClockDevider2 = 32767
-                    ElseIf _ClockDevider2 < 0 Then
-                        _ClockDevider2 = 0
+                    If clockDivider1 > 32767 Then
+                        clockDivider1 = 32767
+                    ElseIf clockDivider1 < 0 Then
+                        clockDivider1 = 0
                     End If
 
-                    actualSampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2) * (_ClockDevider1 + 1))
-                    _Error = Math.Abs(actualSampleRate - requestedRate)
+                    actualSampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + clockDivider1) * (clockDivider0 + 1))
+                    rateError = Math.Abs(actualSampleRate - requestedRate)
 
                     ' The strict comparison keeps the lowest first divider among pairs with equal
                     ' error.
-                    If _Error < _ClockError Then
-                        _ClockError = _Error
-                        _BestClockDevider1 = _ClockDevider1
-                        _BestClockDevider2 = _ClockDevider2
+                    If rateError < smallestError Then
+                        smallestError = rateError
+                        bestClockDivider0 = clockDivider0
+                        bestClockDivider1 = clockDivider1
                     End If
 
                     ' An exact match ends the search early.
-                    If _ClockError = 0.0 Then
+                    If smallestError = 0.0 Then
                         Exit Do
                     End If
 
-                    _ClockDevider1 += 1
+                    clockDivider0 += 1
 
-                Loop Until _ClockDevider1 > 255
+                Loop Until clockDivider0 > 255
             Else
-                _ClockDevider1 = 13
+                clockDivider0 = 13
                 Do
-                    _ClockDevider2 = (_Device._BaseClockFrequency / requestedRate) / ((_ClockDevider1 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
-                    If _ClockDevider2 > 32767 Then
-                        _ClockDevider2 = 32767
-                    ElseIf _ClockDevider2 < 0 Then
-                        _ClockDevider2 = 0
+                    clockDivider1 = (_Device._BaseClockFrequency / requestedRate) / ((clockDivider0 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
+                    If clockDivider1 > 32767 Then
+                        clockDivider1 = 32767
+                    ElseIf clockDivider1 < 0 Then
+                        clockDivider1 = 0
                     End If
 
-                    actualSampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2) * (_ClockDevider1 + 1))
-                    _Error = Math.Abs(actualSampleRate - requestedRate)
+                    actualSampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + clockDivider1) * (clockDivider0 + 1))
+                    rateError = Math.Abs(actualSampleRate - requestedRate)
 
-                    If _Error < _ClockError Then
-                        _ClockError = _Error
-                        _BestClockDevider1 = _ClockDevider1
-                        _BestClockDevider2 = _ClockDevider2
+                    If rateError < smallestError Then
+                        smallestError = rateError
+                        bestClockDivider0 = clockDivider0
+                        bestClockDivider1 = clockDivider1
                     End If
 
-                    If _ClockError = 0.0 Then
+                    If smallestError = 0.0 Then
                         Exit Do
                     End If
 
-                    _ClockDevider1 += 1
+                    clockDivider0 += 1
 
-                Loop Until _ClockDevider1 > 255
+                Loop Until clockDivider0 > 255
 
             End If
 
             ' Both dividers live on the device, so they set the rate of every channel on it.
-            _Device._ClockDivider(0) = _BestClockDevider1
-            _Device._ClockDivider(1) = _BestClockDevider2
+            _Device._ClockDivider(0) = bestClockDivider0
+            _Device._ClockDivider(1) = bestClockDivider1
 
-            _Cfreq = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _BestClockDevider2) * (_BestClockDevider1 + 1))
+            achievedRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + bestClockDivider1) * (bestClockDivider0 + 1))
 
-            If _Cfreq > 0 Then
-                requestedRate = _Cfreq
+            If achievedRate > 0 Then
+                requestedRate = achievedRate
                 ' The device keeps the rate actually achieved, not the one requested.
-                _Device._SampleRate = _Cfreq
+                _Device._SampleRate = achievedRate
             Else
                 Return -1
             End If

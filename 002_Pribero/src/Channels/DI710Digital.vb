@@ -277,30 +277,30 @@ Namespace Channels
                         If ((_TailIndex + points) > 1000000) Then
 
                             'Calculate points
-                            Dim runs1 = 1000000 - _TailIndex
+                            Dim firstRunCount = 1000000 - _TailIndex
                             ' Example of a copy that wraps: tail 999,900 and 300 points give 100
                             ' entries to the end and 200 from index 0.
-                            Dim runs2 = points - runs1
+                            Dim secondRunCount = points - firstRunCount
 
                             'Just in case...do not remove!!!
-                            If (runs2 <= 0) Then
+                            If (secondRunCount <= 0) Then
                             End If
 
 
                             'Copy Data First Run(Tail to End of Buffer)
-                            Array.Copy(_ChannelBuffer, _TailIndex, buffer, startPoint, runs1)
+                            Array.Copy(_ChannelBuffer, _TailIndex, buffer, startPoint, firstRunCount)
 
                             'Increment pointers
-                            startPoint += runs1
+                            startPoint += firstRunCount
 
                             'Copy Data Second Run(Start of Buffer to Tail+points)
-                            Array.Copy(_ChannelBuffer, 0, buffer, startPoint, runs2)
+                            Array.Copy(_ChannelBuffer, 0, buffer, startPoint, secondRunCount)
 
                             'Increment Pointers
-                            startPoint += runs2
+                            startPoint += secondRunCount
                             ' The tail lands at the length of the second run, and the reader joins
                             ' the writer's lap.
-                            _TailIndex = points - runs1
+                            _TailIndex = points - firstRunCount
 
                             'Increment Wrap Count
                             Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
@@ -397,88 +397,87 @@ Namespace Channels
                 Return -1
             End If
 
-            Dim _ClockDevider1 As Integer = 0
-            Dim _ClockDevider2 As Integer = 0
-            Dim _SampleError As Double = 0.0
-            Dim _Error As Double = 0.0
-            Dim _ClockError As Double = _Device._BaseClockFrequency
-            Dim actualSampleRate As Double = 0.0
-            Dim _Cfreq As Double = 0.0
+            Dim clockDivider0 As Integer = 0
+            Dim clockDivider1 As Integer = 0
+            Dim firstDividerEstimate As Double = 0.0
+            Dim rateError As Double = 0.0
+            Dim smallestError As Double = _Device._BaseClockFrequency
+            Dim candidateRate As Double = 0.0
 
 
 
-            Dim _BestClockDevider1 As Integer = 0
-            Dim _BestClockDevider2 As Integer = 0
+            Dim bestClockDivider0 As Integer = 0
+            Dim bestClockDivider1 As Integer = 0
 
-            'Initialize ClockDevider1
-            'Compute SampleRate with ClockDevider1=0
-            _SampleError = (_Device._BaseClockFrequency / requestedRate) / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2)) - 1
+            'Initialize clockDivider0
+            'Compute SampleRate with clockDivider1=0
+            firstDividerEstimate = (_Device._BaseClockFrequency / requestedRate) / ((_Device._channelsEnabled + _Device._StorageEnabled + clockDivider1)) - 1
 
             ' The threshold compares against the first divider needed with the second at 0.
             ' Example: base 1,000,000 Hz, 10,000 Hz, 4 channels and storage 1 give 100 / 5 - 1 =
             ' 19, so the search starts at 13.
-            If _Device._PGHFlag Or _SampleError < 13.0 Then
-                _ClockDevider1 = 0
+            If _Device._PGHFlag Or firstDividerEstimate < 13.0 Then
+                clockDivider0 = 0
                 Do
                     ' Assigning the Double to Integer rounds to nearest.
-                    _ClockDevider2 = (_Device._BaseClockFrequency / requestedRate) / ((_ClockDevider1 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
-                    If _ClockDevider2 > 32767 Then
-                        _ClockDevider2 = 32767
-                    ElseIf _ClockDevider2 < 0 Then
-                        _ClockDevider2 = 0
+                    clockDivider1 = (_Device._BaseClockFrequency / requestedRate) / ((clockDivider0 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
+                    If clockDivider1 > 32767 Then
+                        clockDivider1 = 32767
+                    ElseIf clockDivider1 < 0 Then
+                        clockDivider1 = 0
                     End If
 
-                    _Cfreq = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2) * (_ClockDevider1 + 1))
-                    _Error = Math.Abs(_Cfreq - requestedRate)
+                    candidateRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + clockDivider1) * (clockDivider0 + 1))
+                    rateError = Math.Abs(candidateRate - requestedRate)
 
                     ' The strict comparison keeps the lowest first divider among equal errors.
-                    If _Error < _ClockError Then
-                        _ClockError = _Error
-                        _BestClockDevider1 = _ClockDevider1
-                        _BestClockDevider2 = _ClockDevider2
+                    If rateError < smallestError Then
+                        smallestError = rateError
+                        bestClockDivider0 = clockDivider0
+                        bestClockDivider1 = clockDivider1
                     End If
 
                     ' An exact match ends the search.
-                    If _ClockError = 0.0 Then
+                    If smallestError = 0.0 Then
                         Exit Do
                     End If
 
-                    _ClockDevider1 += 1
+                    clockDivider0 += 1
 
-                Loop Until _ClockDevider1 > 255
+                Loop Until clockDivider0 > 255
             Else
-                _ClockDevider1 = 13
+                clockDivider0 = 13
                 Do
-                    _ClockDevider2 = (_Device._BaseClockFrequency / requestedRate) / ((_ClockDevider1 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
-                    If _ClockDevider2 > 32767 Then
-                        _ClockDevider2 = 32767
-                    ElseIf _ClockDevider2 < 0 Then
-                        _ClockDevider2 = 0
+                    clockDivider1 = (_Device._BaseClockFrequency / requestedRate) / ((clockDivider0 + 1)) - (_Device._channelsEnabled + _Device._StorageEnabled)
+                    If clockDivider1 > 32767 Then
+                        clockDivider1 = 32767
+                    ElseIf clockDivider1 < 0 Then
+                        clockDivider1 = 0
                     End If
 
-                    _Cfreq = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _ClockDevider2) * (_ClockDevider1 + 1))
-                    _Error = Math.Abs(_Cfreq - requestedRate)
+                    candidateRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + clockDivider1) * (clockDivider0 + 1))
+                    rateError = Math.Abs(candidateRate - requestedRate)
 
-                    If _Error < _ClockError Then
-                        _ClockError = _Error
-                        _BestClockDevider1 = _ClockDevider1
-                        _BestClockDevider2 = _ClockDevider2
+                    If rateError < smallestError Then
+                        smallestError = rateError
+                        bestClockDivider0 = clockDivider0
+                        bestClockDivider1 = clockDivider1
                     End If
 
-                    If _ClockError = 0.0 Then
+                    If smallestError = 0.0 Then
                         Exit Do
                     End If
 
-                    _ClockDevider1 += 1
+                    clockDivider0 += 1
 
-                Loop Until _ClockDevider1 > 255
+                Loop Until clockDivider0 > 255
 
             End If
 
             ' These dividers are shared by every channel of the device.
-            _Device._ClockDivider(0) = _BestClockDevider1
-            _Device._ClockDivider(1) = _BestClockDevider2
-            _Device._SampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + _BestClockDevider2) * (_BestClockDevider1 + 1))
+            _Device._ClockDivider(0) = bestClockDivider0
+            _Device._ClockDivider(1) = bestClockDivider1
+            _Device._SampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + bestClockDivider1) * (bestClockDivider0 + 1))
 
             Return 0
         Catch ex As Exception

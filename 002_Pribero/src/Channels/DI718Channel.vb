@@ -80,10 +80,10 @@ Public MustInherit Class DI718Channel
                     If points > 0 Then
                         If ((_TailIndex + points) >= 1000000) Then
                             'Copy from the tail to the end of the ring, then from its start
-                            Dim runs1 = 1000000 - _TailIndex
-                            Array.Copy(_ChannelBuffer, _TailIndex, buffer, startPoint, runs1)
-                            Array.Copy(_ChannelBuffer, 0, buffer, startPoint + runs1, points - runs1)
-                            _TailIndex = points - runs1
+                            Dim firstRunCount = 1000000 - _TailIndex
+                            Array.Copy(_ChannelBuffer, _TailIndex, buffer, startPoint, firstRunCount)
+                            Array.Copy(_ChannelBuffer, 0, buffer, startPoint + firstRunCount, points - firstRunCount)
+                            _TailIndex = points - firstRunCount
                             Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                         Else
                             Array.Copy(_ChannelBuffer, _TailIndex, buffer, startPoint, points)

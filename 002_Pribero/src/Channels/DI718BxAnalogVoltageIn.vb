@@ -10,7 +10,7 @@ Namespace Channels
     ''' <summary>
     ''' Analog voltage input channel of a DI718Bx device. It uses the same 1,000,000-sample ring
     ''' buffer and lap counting as the digital channel. It adds a list of gain ranges chosen through
-    ''' GetIputRange and a volts-per-count slope. The clock dividers are stored on the device and
+    ''' GetInputRange and a volts-per-count slope. The clock dividers are stored on the device and
     ''' shared with every other channel.
     ''' </summary>
     Public Class DI718BxAnalogVoltageIn
@@ -220,7 +220,7 @@ Namespace Channels
             If _Device._PGHFlag = True Then
                 ' The four ranges are added only when the device's _PGHFlag is true at
                 ' construction. Otherwise the list stays empty, and assigning InputRange throws
-                ' ArgumentOutOfRangeException in GetIputRange.
+                ' ArgumentOutOfRangeException in GetInputRange.
                 _InputRangeList.Add(InputRangeItem1)
             End If
             If _Device._PGHFlag = True Then
@@ -258,7 +258,7 @@ Namespace Channels
                 ' Snaps the request to the closest listed range and updates _GainIndex as a side
                 ' effect. _Slope then follows the chosen range; for example, ±2.5 V gives 5 /
                 ' 16384 ≈ 0.000305 V per count.
-                _InputRange = GetIputRange(value)
+                _InputRange = GetInputRange(value)
                 _Slope = (_InputRange.Maximum - _InputRange.Minimum) / (2 ^ 14)
             End Set
         End Property
@@ -414,8 +414,8 @@ Namespace Channels
 
             ' Blocks until size samples are copied, polling again straight away whenever the
             ' buffer is empty. Returns size on success and -1 on any exception.
-            Dim samplesToCopy As Integer = size
-            Dim samplesCopied As Integer = 0
+            Dim samplesLeft As Integer = size
+            Dim chunkSize As Integer = 0
             Dim availableCount As Integer = 0
             Dim lengthToWrapAround As Integer
             Dim remainingSamplesToCopy As Integer
@@ -427,7 +427,7 @@ Namespace Channels
             ' If Array.Copy throws (an incompatible T or a destination too small), the catch
             ' returns -1. Any samples copied in earlier passes have already moved _TailIndex.
             Try
-                While (samplesToCopy > 0)
+                While (samplesLeft > 0)
 
                     'Grab the device lock so no one steps on the data when trying to fetch it            
                     SyncLock _Device
@@ -446,41 +446,41 @@ Namespace Channels
 
                     'Copy data under device safety         
                     SyncLock _Device
-                        If (availableCount > samplesToCopy) Then
+                        If (availableCount > samplesLeft) Then
 
                             'We have more data on the channel than we need, So get as much as needed
-                            samplesCopied = samplesToCopy
+                            chunkSize = samplesLeft
 
                         Else
 
                             'We have less data than we need, So get whatever data that's there right now
-                            samplesCopied = availableCount
+                            chunkSize = availableCount
                         End If
 
                         'Get out of the loop because no data left to be copied
-                        If (samplesCopied < 0) Then Exit While
+                        If (chunkSize < 0) Then Exit While
 
 
                         ' The read crosses the end of the buffer. Example: _TailIndex 999,995 and
                         ' 12 samples copy 5 from the end and 7 from index 0, leaving _TailIndex at
                         ' 7.
-                        If (_TailIndex + samplesCopied > 1000000) Then
+                        If (_TailIndex + chunkSize > 1000000) Then
 
                             lengthToWrapAround = 1000000 - _TailIndex
 
                             System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, lengthToWrapAround)
                             newOffset += lengthToWrapAround
 
-                            remainingSamplesToCopy = samplesCopied - lengthToWrapAround
+                            remainingSamplesToCopy = chunkSize - lengthToWrapAround
                             If (remainingSamplesToCopy <= 0) Then Exit While
                             System.Array.Copy(_ChannelBuffer, 0, buffer, newOffset, remainingSamplesToCopy)
                             newOffset += remainingSamplesToCopy
-                            _TailIndex = samplesCopied - lengthToWrapAround
+                            _TailIndex = chunkSize - lengthToWrapAround
                             Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
 
-                        ElseIf (_TailIndex + samplesCopied = 1000000) Then
-                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, samplesCopied)
-                            newOffset += samplesCopied
+                        ElseIf (_TailIndex + chunkSize = 1000000) Then
+                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, chunkSize)
+                            newOffset += chunkSize
                             ' The read ends on the last element, so the tail restarts at 0 and its
                             ' lap count is set equal to the head's.
                             _TailIndex = 0
@@ -488,9 +488,9 @@ Namespace Channels
 
                         Else
 
-                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, samplesCopied)
-                            newOffset += samplesCopied
-                            _TailIndex += samplesCopied
+                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, chunkSize)
+                            newOffset += chunkSize
+                            _TailIndex += chunkSize
 
                             If (_PreviousWrapCount + 1 < _CurrentWrapCount) Then
                                 If (_HeadIndex > _TailIndex) Then
@@ -504,8 +504,8 @@ Namespace Channels
 
                         End If
 
-                        samplesToCopy -= samplesCopied
-                        samplesCopied = 0
+                        samplesLeft -= chunkSize
+                        chunkSize = 0
 
                     End SyncLock
 
@@ -563,31 +563,31 @@ Namespace Channels
         ''' Returns the listed range whose Maximum is nearest the request. A tie on Maximum goes to
         ''' the nearer Minimum, and a full tie keeps the earlier entry. Example: a request of ±3 V
         ''' gives Maximum distances of 2, 0.5, 1.75 and 2.375, so ±2.5 V is chosen and _GainIndex
-        ''' becomes 1. The parameter shadows the _DesiredInputRange field.
+        ''' becomes 1.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
             Dim counter As Integer = 0
             _GainIndex = 0
             ' Item 0 seeds the search, so the list must not be empty. The first loop pass compares
             ' it with itself and changes nothing.
-            Dim InputRange As Range(Of Double) = _InputRangeList(0)
-            Dim diffM As Double = Math.Abs(InputRange.Maximum - _DesiredInputRange.Maximum)
-            Dim diffMin As Double = Math.Abs(InputRange.Minimum - _DesiredInputRange.Minimum)
+            Dim bestFit As Range(Of Double) = _InputRangeList(0)
+            Dim diffMax As Double = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+            Dim diffMin As Double = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
 
 
-            For Each _Range As Range(Of Double) In _InputRangeList
+            For Each range As Range(Of Double) In _InputRangeList
 
-                If (diffM > Math.Abs(_Range.Maximum - _DesiredInputRange.Maximum)) Then
-                    InputRange = _Range
+                If (diffMax > Math.Abs(range.Maximum - desiredInputRange.Maximum)) Then
+                    bestFit = range
                     _GainIndex = counter
-                    diffM = Math.Abs(InputRange.Maximum - _DesiredInputRange.Maximum)
-                    diffMin = Math.Abs(InputRange.Minimum - _DesiredInputRange.Minimum)
-                ElseIf (diffM = Math.Abs(_Range.Maximum - _DesiredInputRange.Maximum)) Then
-                    If (diffMin > Math.Abs(_Range.Minimum - _DesiredInputRange.Minimum)) Then
-                        InputRange = _Range
+                    diffMax = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                    diffMin = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
+                ElseIf (diffMax = Math.Abs(range.Maximum - desiredInputRange.Maximum)) Then
+                    If (diffMin > Math.Abs(range.Minimum - desiredInputRange.Minimum)) Then
+                        bestFit = range
                         _GainIndex = counter
-                        diffM = Math.Abs(InputRange.Maximum - _DesiredInputRange.Maximum)
-                        diffMin = Math.Abs(InputRange.Minimum - _DesiredInputRange.Minimum)
+                        diffMax = Math.Abs(bestFit.Maximum - desiredInputRange.Maximum)
+                        diffMin = Math.Abs(bestFit.Minimum - desiredInputRange.Minimum)
 
                     End If
                 End If
@@ -596,7 +596,7 @@ Namespace Channels
                 ' range in _InputRangeList.
                 counter += 1
             Next
-            Return InputRange
+            Return bestFit
         End Function
 
         ''' <summary>
@@ -619,16 +619,15 @@ Namespace Channels
                 ' Initialize the
                 '------------------
 
-                Dim clkDiv As Integer = 0
-                Dim decFctr As Integer = 0
-                Dim delta As Double = 0
+                Dim clockDivider As Integer = 0
+                Dim scalar As Integer = 0
+                Dim firstDividerEstimate As Double = 0
                 Dim diff As Double = 0
                 Dim minDiff As Double = _Device._BaseClockFrequency
-                Dim desiredRate As Double = 0
+                Dim candidateRate As Double = 0
 
-                Dim decFrctr As Integer = 0
-                Dim clkDivider As Integer = 0
-                Dim deltaClk As Double = 0
+                Dim bestScalar As Integer = 0
+                Dim bestClockDivider As Integer = 0
                 Dim actualRate As Double = 0
 
                 '-----------------------------------------------------------------------
@@ -636,13 +635,13 @@ Namespace Channels
                 ' ScanRate = BaseClock / ((ClockDivider + 1) * (ChannelCount + Scalar))
                 '-----------------------------------------------------------------------
 
-                delta = (_Device._BaseClockFrequency / requestedSampleRate / (_Device.ChannelsEnabled + _Device._StorageEnabled + decFctr)) - 1.0
+                firstDividerEstimate = (_Device._BaseClockFrequency / requestedSampleRate / (_Device.ChannelsEnabled + _Device._StorageEnabled + scalar)) - 1.0
 
                 '-----------------------------------------------------------------------------------------------------------------
                 ' Scalar must be >= 13 if ClockDivider != 0 for Base Clock of 150MHz (P/GH Series Only)
                 '-----------------------------------------------------------------------------------------------------------------
 
-                If (_Device._PGHFlag = True Or delta < 13) Then
+                If (_Device._PGHFlag = True Or firstDividerEstimate < 13) Then
 
                     '==============================================================================================================
                     ' diff is used as the measure of accuracy when determining the clock divider.
@@ -652,32 +651,32 @@ Namespace Channels
                     ' minimum diff accurate sampling rate that can be attained
                     '==============================================================================================================
 
-                    For clkDiv = 0 To 255
+                    For clockDivider = 0 To 255
 
                         ' CInt rounds to nearest with halves to even. With base 19,200,000, rate
-                        ' 1000, 4 channels and no storage, clkDiv 14 gives 1276 and an exact 1000
+                        ' 1000, 4 channels and no storage, clockDivider 14 gives 1276 and an exact 1000
                         ' Hz.
-                        decFctr = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clkDiv + 1) - (_Device.ChannelsEnabled + _Device._StorageEnabled))
+                        scalar = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clockDivider + 1) - (_Device.ChannelsEnabled + _Device._StorageEnabled))
 
                         'scalar is a 16 bit unsigned number by default. So max value is 32767
 
-                        If (decFctr > 32767) Then
+                        If (scalar > 32767) Then
 
-                            decFctr = 32767
+                            scalar = 32767
 
-                        ElseIf (decFctr < 0) Then
+                        ElseIf (scalar < 0) Then
 
                             ' A rate high enough to make the rounded scalar negative would shrink
                             ' the divisor below channels + storage. Clamping to 0 keeps it there.
                             ' Example: 10,000,000 Hz with 4 channels gives CInt(1.92 - 4) = -2,
                             ' clamped to 0, for 19,200,000 / 4 = 4,800,000 Hz.
-                            decFctr = 0
+                            scalar = 0
 
                         End If
 
-                        desiredRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + decFctr) * (clkDiv + 1))
+                        candidateRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + scalar) * (clockDivider + 1))
 
-                        diff = Math.Abs(desiredRate - requestedSampleRate)
+                        diff = Math.Abs(candidateRate - requestedSampleRate)
 
                         'If the difference found in this iteration is less than the one existing, Let's make that our new standard
 
@@ -686,8 +685,8 @@ Namespace Channels
                             ' Strict less-than keeps the first, smallest divider among equally
                             ' close results.
                             minDiff = diff
-                            decFrctr = decFctr
-                            clkDivider = clkDiv
+                            bestScalar = scalar
+                            bestClockDivider = clockDivider
 
                         End If
 
@@ -699,7 +698,7 @@ Namespace Channels
 
                         End If
 
-                    Next clkDiv
+                    Next clockDivider
 
                     '=========================================================================================================================
                     ' ClockDivider >= 13 if ClockDivider = 0.  This will give base clock of 1.2MHz for a Base Clock Frequency of 19.2MHz 
@@ -707,28 +706,28 @@ Namespace Channels
 
                 Else
 
-                    ' Runs only when delta is 13 or more; dividers below 13 are then never tried.
-                    For clkDiv = 13 To 255
+                    ' Runs only when firstDividerEstimate is 13 or more; dividers below 13 are then never tried.
+                    For clockDivider = 13 To 255
 
-                        decFctr = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clkDiv + 1) - (_Device._channelsEnabled + _Device._StorageEnabled))
+                        scalar = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clockDivider + 1) - (_Device._channelsEnabled + _Device._StorageEnabled))
 
-                        If (decFctr > 32767) Then
+                        If (scalar > 32767) Then
 
-                            decFctr = 32767
+                            scalar = 32767
 
                         End If
 
-                        desiredRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + decFctr) * (clkDiv + 1))
+                        candidateRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + scalar) * (clockDivider + 1))
 
-                        diff = Math.Abs(desiredRate - requestedSampleRate)
+                        diff = Math.Abs(candidateRate - requestedSampleRate)
 
                         'If the difference found in this iteration is less than the one existing, Let's make that our new standard
 
                         If (diff < minDiff) Then
 
                             minDiff = diff
-                            decFrctr = decFctr
-                            clkDivider = clkDiv
+                            bestScalar = scalar
+                            bestClockDivider = clockDivider
 
                         End If
 
@@ -739,21 +738,21 @@ Namespace Channels
 
                         End If
 
-                    Next clkDiv
+                    Next clockDivider
 
                 End If
 
                 ' Store the values found in the loop above to the device 
 
-                _Device._ClockDivider(0) = clkDivider
-                _Device._ClockDivider(1) = decFrctr
+                _Device._ClockDivider(0) = bestClockDivider
+                _Device._ClockDivider(1) = bestScalar
 
                 '-------------------------------------
                 ' Calculate the effective sample rate
                 '-------------------------------------
 
                 ' Return a -1 if there is an error 
-                actualRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + decFrctr) * (clkDivider + 1))
+                actualRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + bestScalar) * (bestClockDivider + 1))
                 ' The rate is recomputed from the stored dividers. Only a positive value reaches
                 ' _Device._SampleRate; otherwise -1 is returned after the dividers have already
                 ' been written.

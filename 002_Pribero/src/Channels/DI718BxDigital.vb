@@ -360,11 +360,11 @@ Namespace Channels
             ' An input buffer of type T
             ' T can be only a primitive type
 
-            Dim samplesToCopy As Integer = size
+            Dim samplesLeft As Integer = size
             ' The call blocks until size samples are copied. An empty buffer is polled again
             ' straight away with no wait, so the call returns only when enough data has arrived or
             ' an exception occurs. On success it returns size, not the count from one pass.
-            Dim samplesCopied As Integer = 0
+            Dim chunkSize As Integer = 0
             Dim availableCount As Integer = 0
             Dim lengthToWrapAround As Integer
             Dim remainingSamplesToCopy As Integer
@@ -377,7 +377,7 @@ Namespace Channels
             ' short for offset plus size. Samples copied in earlier passes have already advanced
             ' _TailIndex and are not put back.
             Try
-                While (samplesToCopy > 0)
+                While (samplesLeft > 0)
 
                     'Grab the device lock so no one steps on the data when trying to fetch it            
                     SyncLock _Device
@@ -398,53 +398,53 @@ Namespace Channels
 
                     'Copy data under device safety         
                     SyncLock _Device
-                        If (availableCount > samplesToCopy) Then
+                        If (availableCount > samplesLeft) Then
 
                             'We have more data on the channel than we need, So get as much as needed
-                            samplesCopied = samplesToCopy
+                            chunkSize = samplesLeft
 
                         Else
 
                             'We have less data than we need, So get whatever data that's there right now
-                            samplesCopied = availableCount
+                            chunkSize = availableCount
                         End If
 
                         'Get out of the loop because no data left to be copied
-                        If (samplesCopied < 0) Then Exit While
+                        If (chunkSize < 0) Then Exit While
 
 
                         ' This read crosses the end of the buffer, so it copies up to the end and
                         ' then the rest from index 0. Example: _TailIndex 999,990 and 25 samples
                         ' copy 10 from the end and 15 from the start, leaving _TailIndex at 15.
-                        If (_TailIndex + samplesCopied > 1000000) Then
+                        If (_TailIndex + chunkSize > 1000000) Then
 
                             lengthToWrapAround = 1000000 - _TailIndex
 
                             System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, lengthToWrapAround)
                             newOffset += lengthToWrapAround
 
-                            remainingSamplesToCopy = samplesCopied - lengthToWrapAround
+                            remainingSamplesToCopy = chunkSize - lengthToWrapAround
                             If (remainingSamplesToCopy <= 0) Then Exit While
                             System.Array.Copy(_ChannelBuffer, 0, buffer, newOffset, remainingSamplesToCopy)
                             newOffset += remainingSamplesToCopy
-                            _TailIndex = samplesCopied - lengthToWrapAround
+                            _TailIndex = chunkSize - lengthToWrapAround
                             ' After wrapping, the tail is on the same lap as the head, so the lap
                             ' counts are made equal.
                             Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
 
-                        ElseIf (_TailIndex + samplesCopied = 1000000) Then
+                        ElseIf (_TailIndex + chunkSize = 1000000) Then
                             ' The read ends exactly on the last element, so the tail restarts at 0
                             ' and joins the head's lap.
-                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, samplesCopied)
-                            newOffset += samplesCopied
+                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, chunkSize)
+                            newOffset += chunkSize
                             _TailIndex = 0
                             Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
 
                         Else
 
-                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, samplesCopied)
-                            newOffset += samplesCopied
-                            _TailIndex += samplesCopied
+                            System.Array.Copy(_ChannelBuffer, _TailIndex, buffer, newOffset, chunkSize)
+                            newOffset += chunkSize
+                            _TailIndex += chunkSize
 
                             If (_PreviousWrapCount + 1 < _CurrentWrapCount) Then
                                 If (_HeadIndex > _TailIndex) Then
@@ -458,8 +458,8 @@ Namespace Channels
 
                         End If
 
-                        samplesToCopy -= samplesCopied
-                        samplesCopied = 0
+                        samplesLeft -= chunkSize
+                        chunkSize = 0
 
                     End SyncLock
 
@@ -518,31 +518,30 @@ Namespace Channels
                 '------------------
 
 
-                Dim clkDiv As Integer = 0
-                Dim decFctr As Integer = 0
-                Dim delta As Double = 0
+                Dim clockDivider As Integer = 0
+                Dim scalar As Integer = 0
+                Dim firstDividerEstimate As Double = 0
                 Dim diff As Double = 0
                 ' minDiff starts at the base clock frequency, so a candidate is kept only if it
                 ' lands closer than that. If none does, both dividers are written as 0.
                 Dim minDiff As Double = _Device._BaseClockFrequency
-                Dim desiredRate As Double = 0
+                Dim candidateRate As Double = 0
 
-                Dim decFrctr As Integer = 0
-                Dim clkDivider As Integer = 0
-                Dim deltaClk As Double = 0
+                Dim bestScalar As Integer = 0
+                Dim bestClockDivider As Integer = 0
 
                 '-----------------------------------------------------------------------
                 ' Value of the scalar is derived by the following formula:
                 ' ScanRate = BaseClock / ((ClockDivider + 1) * (ChannelCount + Scalar))
                 '-----------------------------------------------------------------------
 
-                delta = (_Device._BaseClockFrequency / requestedSampleRate / (_Device._channelsEnabled + _Device._StorageEnabled + decFctr)) - 1.0
+                firstDividerEstimate = (_Device._BaseClockFrequency / requestedSampleRate / (_Device._channelsEnabled + _Device._StorageEnabled + scalar)) - 1.0
 
                 '-----------------------------------------------------------------------------------------------------------------
                 ' Scalar must be >= 13 if ClockDivider != 0 for Base Clock of 150MHz (P/GH Series Only)
                 '-----------------------------------------------------------------------------------------------------------------
 
-                If (_Device._PGHFlag Or delta < 13) Then
+                If (_Device._PGHFlag Or firstDividerEstimate < 13) Then
 
                     '=============================================================================================================
                     ' diff is used as the measure of accuracy when determining the clock divider.
@@ -552,25 +551,25 @@ Namespace Channels
                     ' minimum diff accurate sampling rate that can be attained
                     '=============================================================================================================
 
-                    For clkDiv = 0 To 255
+                    For clockDivider = 0 To 255
 
                         ' For this divider, this is the scalar that lands nearest the requested
                         ' rate; CInt rounds to nearest with halves to even. With base 19,200,000,
-                        ' rate 1000, 4 channels and no storage, clkDiv 14 gives CInt(1280 - 4) =
+                        ' rate 1000, 4 channels and no storage, clockDivider 14 gives CInt(1280 - 4) =
                         ' 1276.
-                        decFctr = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clkDiv + 1) - (_Device._channelsEnabled + _Device._StorageEnabled))
+                        scalar = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clockDivider + 1) - (_Device._channelsEnabled + _Device._StorageEnabled))
 
                         'scalar is a 16 bit unsigned number by default. So max value is 32767
 
-                        If (decFctr > 32767) Then
+                        If (scalar > 32767) Then
                             ' A scalar above 32767 is capped. This divider then cannot reach the
                             ' rate, and the diff test decides whether a larger divider does
                             ' better.
-                            decFctr = 32767
+                            scalar = 32767
                         End If
 
-                        desiredRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + decFctr) * (clkDiv + 1))
-                        diff = Math.Abs(desiredRate - requestedSampleRate)
+                        candidateRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + scalar) * (clockDivider + 1))
+                        diff = Math.Abs(candidateRate - requestedSampleRate)
 
                         'If the difference found in this iteration is less than the one existing, Let's make that our new standard
 
@@ -578,18 +577,18 @@ Namespace Channels
                             ' Strict less-than keeps the first, smallest divider among equally
                             ' close results.
                             minDiff = diff
-                            decFrctr = decFctr
-                            clkDivider = clkDiv
+                            bestScalar = scalar
+                            bestClockDivider = clockDivider
 
                         End If
 
                         'Hmm...Do we have the exact rate? It's not possible to get a lesser diff
                         If (minDiff = 0) Then
-                            ' An exact match ends the search early. In the example, clkDiv 14
+                            ' An exact match ends the search early. In the example, clockDivider 14
                             ' gives 19,200,000 / (1280 × 15) = 1000 exactly.
                             Exit For
                         End If
-                    Next clkDiv
+                    Next clockDivider
 
                     '====================================================================================================================
                     ' ClockDivider >= 13 if ClockDivider = 0.  This will give base clock of 1.2MHz for a Base Clock Frequency of 19.2MHz 
@@ -597,30 +596,30 @@ Namespace Channels
 
                 Else
 
-                    ' This branch runs only when _PGHFlag is false and delta is at least 13. Delta
+                    ' This branch runs only when _PGHFlag is false and firstDividerEstimate is at least 13. firstDividerEstimate
                     ' is base / rate / (channels + storage) - 1, so 19,200,000 / 1000 / 4 - 1 =
                     ' 4799 starts the search at 13.
-                    For clkDiv = 13 To 255
+                    For clockDivider = 13 To 255
 
-                        decFctr = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clkDiv + 1) - (_Device._channelsEnabled + _Device._StorageEnabled))
+                        scalar = CInt(_Device._BaseClockFrequency / requestedSampleRate / (clockDivider + 1) - (_Device._channelsEnabled + _Device._StorageEnabled))
 
-                        If (decFctr > 32767) Then
+                        If (scalar > 32767) Then
 
-                            decFctr = 32767
+                            scalar = 32767
 
                         End If
 
-                        desiredRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + decFctr) * (clkDiv + 1))
+                        candidateRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + scalar) * (clockDivider + 1))
 
-                        diff = Math.Abs(desiredRate - requestedSampleRate)
+                        diff = Math.Abs(candidateRate - requestedSampleRate)
 
                         'If the difference found in this iteration is less than the one existing, Let's make that our new standard
 
                         If (diff < minDiff) Then
 
                             minDiff = diff
-                            decFrctr = decFctr
-                            clkDivider = clkDiv
+                            bestScalar = scalar
+                            bestClockDivider = clockDivider
 
                         End If
 
@@ -631,14 +630,14 @@ Namespace Channels
 
                         End If
 
-                    Next clkDiv
+                    Next clockDivider
 
                 End If
 
                 ' Store the values found in the loop above to the device 
 
-                _Device._ClockDivider(0) = clkDivider
-                _Device._ClockDivider(1) = decFrctr
+                _Device._ClockDivider(0) = bestClockDivider
+                _Device._ClockDivider(1) = bestScalar
 
                 Return 0
 

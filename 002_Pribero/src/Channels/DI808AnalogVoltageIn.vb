@@ -47,7 +47,7 @@ Public Class DI808AnalogVoltageIn
         _DataRange.Maximum = 32768
         _gainIndex = 0
 
-        ' Twelve ranges from ±50 down to ±0.01. GetIputRange depends on this order: entries 0–5
+        ' Twelve ranges from ±50 down to ±0.01. GetInputRange depends on this order: entries 0–5
         ' map to gain indices 8–13 and entries 6–11 to gain indices 0–5.
         Dim inputrangenumberone As New Range(Of Double)
         inputrangenumberone.Maximum = 50
@@ -200,7 +200,7 @@ Public Class DI808AnalogVoltageIn
         Dim bufferIndex As Integer = offset
 
         Try
-            Dim length As Integer
+            Dim firstCopyCount As Integer
             Do While remaining > 0
                 SyncLock _Device
                     ' The count is taken under one lock and the copy done under another. The copy
@@ -219,13 +219,13 @@ Public Class DI808AnalogVoltageIn
                     ' 25 copies 10 points from the end and 15 from index 0, leaving the tail at
                     ' 15.
                     If _tailIndex + toCopy > 1000000 Then
-                        length = 1000000 - _tailIndex
-                        System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, length)
-                        bufferIndex += length
-                        Dim length2 As Integer = toCopy - length
-                        System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, length2)
-                        bufferIndex += length2
-                        _tailIndex = toCopy - length
+                        firstCopyCount = 1000000 - _tailIndex
+                        System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstCopyCount)
+                        bufferIndex += firstCopyCount
+                        Dim secondCopyCount As Integer = toCopy - firstCopyCount
+                        System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, secondCopyCount)
+                        bufferIndex += secondCopyCount
+                        _tailIndex = toCopy - firstCopyCount
                         ' Once the reader has passed the end, it is on the same lap as the writer
                         ' again.
                         Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
@@ -265,7 +265,7 @@ Public Class DI808AnalogVoltageIn
             Return _InputRange
         End Get
         Set(ByVal value As Range(Of Double))
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             ' One count is span/65536, so ±10 V gives 20/65536 ≈ 0.000305 V. The offset is the
             ' range midpoint, which is 0 for every range in the list.
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / (65536)
@@ -288,28 +288,27 @@ Public Class DI808AnalogVoltageIn
     Private Function CalculateAvailablePoints() As Integer
         Try
             If _previousWrapCount = _currentWrapCount Then
-                Dim available2 As Integer = _headIndex - _tailIndex
-                If available2 < 0 Then
-                    available2 = 0
+                Dim availableCount As Integer = _headIndex - _tailIndex
+                If availableCount < 0 Then
+                    availableCount = 0
                 End If
-                Return available2
+                Return availableCount
             ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                 Return 1000000
             ElseIf _previousWrapCount < _currentWrapCount Then
                 If _headIndex >= _tailIndex Then
                     Return 1000000
                 Else
-                    Dim available2 As Integer = 1000000 - (_tailIndex - _headIndex)
-                    If available2 < 0 Then
-                        available2 = 0
+                    Dim availableCount As Integer = 1000000 - (_tailIndex - _headIndex)
+                    If availableCount < 0 Then
+                        availableCount = 0
                     End If
-                    Return available2
+                    Return availableCount
                 End If
             Else
                 Return -1
             End If
         Catch ex As Exception
-            Dim ie As String = ex.Message
             Return -1
         End Try
 
@@ -318,9 +317,9 @@ Public Class DI808AnalogVoltageIn
     ''' <summary>
     ''' Returns the correct gain and input voltage range based on input gain range.
     ''' </summary>
-    ''' <param name="_DesiredInputRange">The desired input range for the gain</param>
+    ''' <param name="desiredInputRange">The desired input range for the gain</param>
     ''' <returns>The proper gain and input voltage range.</returns>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+    Private Function GetInputRange(ByVal desiredInputRange As Range(Of Double)) As Range(Of Double)
         ' Picks the list entry whose Maximum is closest to the requested Maximum, breaking ties on
         ' Minimum. Strict comparisons keep the earliest entry on a full tie. The nearest range may
         ' be narrower than requested: ±3 selects ±2.5 (gain index 12), and ±0.3 selects ±0.25
@@ -333,24 +332,23 @@ Public Class DI808AnalogVoltageIn
 
         Dim bestSoFar As Range(Of Double)
         bestSoFar = _inputRangeList.Item(0)
-        ' The parameter hides the field of the same name; the field is not touched here.
-        Dim minimumMax As Double = Math.Abs(bestSoFar.Maximum - (_DesiredInputRange.Maximum))
-        Dim minimumMin As Double = Math.Abs(bestSoFar.Minimum - (_DesiredInputRange.Minimum))
-        Dim thisRange As New Range(Of Double)
+        Dim minimumMax As Double = Math.Abs(bestSoFar.Maximum - (desiredInputRange.Maximum))
+        Dim minimumMin As Double = Math.Abs(bestSoFar.Minimum - (desiredInputRange.Minimum))
+        Dim thisRange As Range(Of Double)
         For i = 0 To 5
             thisRange = _inputRangeList.Item(i)
 
-            If (minimumMax > Math.Abs((thisRange.Maximum) - (_DesiredInputRange.Maximum))) Then
+            If (minimumMax > Math.Abs((thisRange.Maximum) - (desiredInputRange.Maximum))) Then
                 bestSoFar = thisRange
                 _gainIndex = i + 8
-                minimumMax = Math.Abs(bestSoFar.Maximum - (_DesiredInputRange.Maximum))
-                minimumMin = Math.Abs(bestSoFar.Minimum - (_DesiredInputRange.Minimum))
-            ElseIf minimumMax = (Math.Abs((thisRange.Maximum) - (_DesiredInputRange.Maximum))) Then
-                If minimumMin > (Math.Abs((thisRange.Minimum) - (_DesiredInputRange.Minimum))) Then
+                minimumMax = Math.Abs(bestSoFar.Maximum - (desiredInputRange.Maximum))
+                minimumMin = Math.Abs(bestSoFar.Minimum - (desiredInputRange.Minimum))
+            ElseIf minimumMax = (Math.Abs((thisRange.Maximum) - (desiredInputRange.Maximum))) Then
+                If minimumMin > (Math.Abs((thisRange.Minimum) - (desiredInputRange.Minimum))) Then
                     bestSoFar = thisRange
                     _gainIndex = i + 8
-                    minimumMax = Math.Abs(bestSoFar.Maximum - (_DesiredInputRange.Maximum))
-                    minimumMin = Math.Abs(bestSoFar.Minimum - (_DesiredInputRange.Minimum))
+                    minimumMax = Math.Abs(bestSoFar.Maximum - (desiredInputRange.Maximum))
+                    minimumMin = Math.Abs(bestSoFar.Minimum - (desiredInputRange.Minimum))
                 End If
             End If
         Next
@@ -358,17 +356,17 @@ Public Class DI808AnalogVoltageIn
         For i = 6 To 11
             thisRange = _inputRangeList.Item(i)
 
-            If (minimumMax > Math.Abs((thisRange.Maximum) - (_DesiredInputRange.Maximum))) Then
+            If (minimumMax > Math.Abs((thisRange.Maximum) - (desiredInputRange.Maximum))) Then
                 bestSoFar = thisRange
                 _gainIndex = i - 6
-                minimumMax = Math.Abs(bestSoFar.Maximum - (_DesiredInputRange.Maximum))
-                minimumMin = Math.Abs(bestSoFar.Minimum - (_DesiredInputRange.Minimum))
-            ElseIf minimumMax = (Math.Abs((thisRange.Maximum) - (_DesiredInputRange.Maximum))) Then
-                If minimumMin > (Math.Abs((thisRange.Minimum) - (_DesiredInputRange.Minimum))) Then
+                minimumMax = Math.Abs(bestSoFar.Maximum - (desiredInputRange.Maximum))
+                minimumMin = Math.Abs(bestSoFar.Minimum - (desiredInputRange.Minimum))
+            ElseIf minimumMax = (Math.Abs((thisRange.Maximum) - (desiredInputRange.Maximum))) Then
+                If minimumMin > (Math.Abs((thisRange.Minimum) - (desiredInputRange.Minimum))) Then
                     bestSoFar = thisRange
                     _gainIndex = i - 6
-                    minimumMax = Math.Abs(bestSoFar.Maximum - (_DesiredInputRange.Maximum))
-                    minimumMin = Math.Abs(bestSoFar.Minimum - (_DesiredInputRange.Minimum))
+                    minimumMax = Math.Abs(bestSoFar.Maximum - (desiredInputRange.Maximum))
+                    minimumMin = Math.Abs(bestSoFar.Minimum - (desiredInputRange.Minimum))
                 End If
             End If
 

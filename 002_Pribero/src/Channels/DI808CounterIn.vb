@@ -130,9 +130,9 @@ Namespace Channels
 
         Public Sub Reset() Implements ICounter.Reset
             If _Device.Connection.IsConnected Then
-                Dim command1 As String = "R1" + vbCr
+                Dim command As String = "R1" + vbCr
                 ' ASCII uses one byte per character, so Len gives the byte count.
-                CType(_Device.Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command1), 0, Len(command1))
+                CType(_Device.Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             Else
                 Throw New NotImplementedException
             End If
@@ -156,8 +156,8 @@ Namespace Channels
         ''' </summary>
         Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
 
-            Dim tempData As Integer = 0
-            Dim part1, toBeCopied As Integer
+            Dim result As Integer = 0
+            Dim firstPartCount, toBeCopied As Integer
             toBeCopied = size
             Dim actualCopied As Integer = 0
             Dim availablePoints As Integer = 0
@@ -193,12 +193,12 @@ Namespace Channels
                             ' example, tail 999900 and 300 points copies 100, then copies 200 from
                             ' index 0, leaving tail at 200 and the reader on the writer's lap.
                             If _tailIndex + actualCopied > 1000000 Then
-                                part1 = 1000000 - _tailIndex
-                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, copiedTillNow, part1)
-                                copiedTillNow += part1
-                                Array.Copy(Me._channelBuffer, 0, buffer, copiedTillNow, actualCopied - part1)
-                                copiedTillNow += actualCopied - part1
-                                _tailIndex = actualCopied - part1
+                                firstPartCount = 1000000 - _tailIndex
+                                Array.Copy(Me._channelBuffer, _tailIndex, buffer, copiedTillNow, firstPartCount)
+                                copiedTillNow += firstPartCount
+                                Array.Copy(Me._channelBuffer, 0, buffer, copiedTillNow, actualCopied - firstPartCount)
+                                copiedTillNow += actualCopied - firstPartCount
+                                _tailIndex = actualCopied - firstPartCount
                                 _previousWrapCount = _currentWrapCount
                             ElseIf _tailIndex + actualCopied = 1000000 Then
                                 Array.Copy(Me._channelBuffer, _tailIndex, buffer, copiedTillNow, actualCopied)
@@ -228,13 +228,12 @@ Namespace Channels
                 ' Tells the device where reading stopped in its interleaved stream. For example,
                 ' tail 500 with 4 channels enabled gives 2000.
                 CType(_Device, Pribero.Devices.DI808)._interleavedTailIndex = _tailIndex * CType(_Device, Pribero.Devices.DI808)._channelsEnabled
-                part1 = size
-                tempData = part1
+                result = size
 
             Catch ex As Exception
-                tempData = -1
+                result = -1
             End Try
-            Return tempData
+            Return result
         End Function
 
         ''' <summary>
@@ -248,21 +247,21 @@ Namespace Channels
             Try
 
                 If _previousWrapCount = _currentWrapCount Then
-                    Dim temp124 = _headIndex - _tailIndex
-                    If temp124 < 0 Then temp124 = 0
-                    Return temp124
+                    Dim availableCount = _headIndex - _tailIndex
+                    If availableCount < 0 Then availableCount = 0
+                    Return availableCount
 
                 ElseIf _previousWrapCount < _currentWrapCount - 1 Then
-                    Return &HF4240
+                    Return 1000000
                 ElseIf _previousWrapCount < _currentWrapCount Then
                     If _headIndex >= _tailIndex Then
-                        Return &HF4240
+                        Return 1000000
 
                     Else
                         ' For example, tail 999000 and head 500 gives 1000000 - 998500 = 1500.
-                        Dim temp1234 = 1000000 - (_tailIndex - _headIndex)
-                        If temp1234 < 0 Then temp1234 = 0
-                        Return temp1234
+                        Dim availableCount = 1000000 - (_tailIndex - _headIndex)
+                        If availableCount < 0 Then availableCount = 0
+                        Return availableCount
 
                     End If
                 Else
@@ -271,7 +270,6 @@ Namespace Channels
 
 
             Catch ex As Exception
-                Dim m As String = ex.Message
                 Return -1
             End Try
 
@@ -295,14 +293,14 @@ Namespace Channels
         ''' 188, giving 750000 / 752 ≈ 997.3. A rate of zero or less throws, and no enabled channels
         ''' gives 0.
         ''' </summary>
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
 
             Dim interval As Integer
-            If _desiredSampleRate > 0 Then
+            If desiredSampleRate > 0 Then
                 Dim scansize As Integer = GetScanListSize()
 
                 If scansize > 0 Then
-                    interval = CInt(Math.Round(750000 / (scansize * _desiredSampleRate)))
+                    interval = CInt(Math.Round(750000 / (scansize * desiredSampleRate)))
                     If interval < 75 Then
                         interval = 75
 

@@ -142,7 +142,7 @@ Public Class DI808DigitalIn
         Dim bufferIndex As Integer = offset
 
         Try
-            Dim length As Integer
+            Dim firstCopyCount As Integer
             Do While remaining > 0
                 SyncLock _Device
                     availablePoints = CalculateAvailablePoints()
@@ -158,13 +158,13 @@ Public Class DI808DigitalIn
                         ' Wrapping copy: tail 999,990 with 25 points copies 10 from the end and 15
                         ' from index 0, leaving the tail at 15.
                         If _tailIndex + toCopy > 1000000 Then
-                            length = 1000000 - _tailIndex
-                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, length)
-                            bufferIndex += length
-                            Dim length2 As Integer = toCopy - length
-                            System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, length2)
-                            bufferIndex += length2
-                            _tailIndex = toCopy - length
+                            firstCopyCount = 1000000 - _tailIndex
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstCopyCount)
+                            bufferIndex += firstCopyCount
+                            Dim secondCopyCount As Integer = toCopy - firstCopyCount
+                            System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, secondCopyCount)
+                            bufferIndex += secondCopyCount
+                            _tailIndex = toCopy - firstCopyCount
                             Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                         ElseIf _tailIndex + toCopy = 1000000 Then
                             System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, toCopy)
@@ -230,28 +230,27 @@ Public Class DI808DigitalIn
     Private Function CalculateAvailablePoints() As Integer
         Try
             If _previousWrapCount = _currentWrapCount Then
-                Dim available2 As Integer = _headIndex - _tailIndex
-                If available2 < 0 Then
-                    available2 = 0
+                Dim availableCount As Integer = _headIndex - _tailIndex
+                If availableCount < 0 Then
+                    availableCount = 0
                 End If
-                Return available2
+                Return availableCount
             ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                 Return 1000000
             ElseIf _previousWrapCount < _currentWrapCount Then
                 If _headIndex >= _tailIndex Then
                     Return 1000000
                 Else
-                    Dim available2 As Integer = 1000000 - (_tailIndex - _headIndex)
-                    If available2 < 0 Then
-                        available2 = 0
+                    Dim availableCount As Integer = 1000000 - (_tailIndex - _headIndex)
+                    If availableCount < 0 Then
+                        availableCount = 0
                     End If
-                    Return available2
+                    Return availableCount
                 End If
             Else
                 Return -1
             End If
         Catch ex As Exception
-            Dim ie As String = ex.Message
             Return -1
         End Try
 

@@ -102,11 +102,11 @@ Namespace Channels
 
                 ' The value passes through its string form and CInt, so "3.6" becomes 4. Text that
                 ' is not numeric throws, and the call returns -1.
-                Dim mode As String = CInt(buffer(0).ToString()).ToString()
+                Dim value As String = CInt(buffer(0).ToString()).ToString()
 
                 Dim command As String
 
-                command = "dout -1 " + mode + vbCr
+                command = "dout -1 " + value + vbCr
                 ' The connection must implement IConnectionIO, or the cast throws. ASCII makes Len
                 ' equal the byte count.
                 CType(_Device.Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
@@ -132,14 +132,14 @@ Namespace Channels
         ''' Same conversion as the counter channel: the interval is clamped to 75..65535 ticks of a
         ''' 750000 base. A rate of zero or less throws, and no enabled channels gives 0.
         ''' </summary>
-        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
 
             Dim interval As Integer
-            If _desiredSampleRate > 0 Then
+            If desiredSampleRate > 0 Then
                 Dim scansize As Integer = GetScanListSize()
 
                 If scansize > 0 Then
-                    interval = CInt(Math.Round(750000 / (scansize * _desiredSampleRate)))
+                    interval = CInt(Math.Round(750000 / (scansize * desiredSampleRate)))
                     If interval < 75 Then
                         interval = 75
 

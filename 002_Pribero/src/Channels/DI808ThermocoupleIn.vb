@@ -52,7 +52,7 @@ Public Class DI808ThermocoupleIn
         _gainIndex = 0
         _TCType = TCType.K
 
-        ' These are the same ranges, in the same order, as GetIputRange's cases J, K, T, B, R, E,
+        ' These are the same ranges, in the same order, as GetInputRange's cases J, K, T, B, R, E,
         ' N. S reuses R's range and so has no entry of its own.
         Dim inputrangenumberone As New Range(Of Double)
         inputrangenumberone.Maximum = 1200
@@ -115,7 +115,7 @@ Public Class DI808ThermocoupleIn
         Dim bufferIndex As Integer = offset
 
         Try
-            Dim length As Integer
+            Dim firstCopyCount As Integer
             Do While remaining > 0
                 SyncLock _Device
                     availablePoints = CalculateAvailablePoints()
@@ -131,13 +131,13 @@ Public Class DI808ThermocoupleIn
                         ' Wrapping copy: tail 999,990 with 25 points copies 10 from the end and 15
                         ' from index 0, leaving the tail at 15.
                         If _tailIndex + toCopy > 1000000 Then
-                            length = 1000000 - _tailIndex
-                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, length)
-                            bufferIndex += length
-                            Dim length2 As Integer = toCopy - length
-                            System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, length2)
-                            bufferIndex += length2
-                            _tailIndex = toCopy - length
+                            firstCopyCount = 1000000 - _tailIndex
+                            System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstCopyCount)
+                            bufferIndex += firstCopyCount
+                            Dim secondCopyCount As Integer = toCopy - firstCopyCount
+                            System.Array.Copy(_channelBuffer, 0, buffer, bufferIndex, secondCopyCount)
+                            bufferIndex += secondCopyCount
+                            _tailIndex = toCopy - firstCopyCount
                             Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                         ElseIf _tailIndex + toCopy = 1000000 Then
                             System.Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, toCopy)
@@ -248,10 +248,10 @@ Public Class DI808ThermocoupleIn
             ' _TCType is stored before the lookup. An unsupported type therefore leaves the new
             ' type in place while the range, slope and gain index keep their old values.
             _TCType = value
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             ' A count of 32768 maps to the range Maximum; for K, 1372/32768 ≈ 0.0419 per count.
             ' The offset is 0 whatever the range's Minimum.
-            _slope = (CDbl(_InputRange.Maximum)) / 32768
+            _slope = _InputRange.Maximum / 32768
             _offset = 0
         End Set
     End Property
@@ -264,28 +264,27 @@ Public Class DI808ThermocoupleIn
     Private Function CalculateAvailablePoints() As Integer
         Try
             If _previousWrapCount = _currentWrapCount Then
-                Dim available2 As Integer = _headIndex - _tailIndex
-                If available2 < 0 Then
-                    available2 = 0
+                Dim availableCount As Integer = _headIndex - _tailIndex
+                If availableCount < 0 Then
+                    availableCount = 0
                 End If
-                Return available2
+                Return availableCount
             ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                 Return 1000000
             ElseIf _previousWrapCount < _currentWrapCount Then
                 If _headIndex >= _tailIndex Then
                     Return 1000000
                 Else
-                    Dim available2 As Integer = 1000000 - (_tailIndex - _headIndex)
-                    If available2 < 0 Then
-                        available2 = 0
+                    Dim availableCount As Integer = 1000000 - (_tailIndex - _headIndex)
+                    If availableCount < 0 Then
+                        availableCount = 0
                     End If
-                    Return available2
+                    Return availableCount
                 End If
             Else
                 Return -1
             End If
         Catch ex As Exception
-            Dim ie As String = ex.Message
             Return -1
         End Try
 
@@ -295,7 +294,7 @@ Public Class DI808ThermocoupleIn
     ''' A fixed table per type that also sets _gainIndex as a side effect. Any type not listed
     ''' throws NotSupportedException. R and S share the 1768/-50 range but get gain indices 5 and 6.
     ''' </summary>
-    Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
+    Private Function GetInputRange(ByVal value As TCType) As Range(Of Double)
         Dim returnRange As New Range(Of Double)
         Select Case value
             Case TCType.J

@@ -59,9 +59,9 @@ Public Class DI161
 
     Friend _currentWrapCount As Integer = 0                     ' the number of times the head index has wrapped around the data buffer
 
-    Private _asciData As String = ""                            ' Buffer to collect ascii data
+    Private _asciiData As String = ""                            ' Buffer to collect ascii data
 
-    Private _avaialableScans As Integer = 0                     ' the total scans available across all enabled channels 
+    Private _availableScans As Integer = 0                     ' the total scans available across all enabled channels 
 
     ''' <summary>
     ''' Indexed by a channel's _GainIndex, so gain indexes must be 0 to 3. Scales each decoded
@@ -145,7 +145,7 @@ Public Class DI161
     ''' characters; "00" clears _PGHFlag and anything else sets it. Blocks until 6 bytes are
     ''' waiting, then needs 12 characters in all or returns "".
     ''' </summary>
-    Private Function GetSerialNumber1() As String
+    Private Function GetSerialNumberOld() As String
         'clear out the input buffer
 
         CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
@@ -197,7 +197,7 @@ Public Class DI161
     ''' Drains pending input, sends NUL "N0" and waits up to 10 seconds until 12 bytes are
     ''' waiting, then returns the 8 ASCII characters after the first "N0". A reply too short to hold
     ''' 8 bytes after the match, or none, makes GetBytesAfterSignature return Nothing and GetString
-    ''' throw; the exception is rethrown. Unlike GetSerialNumber1, this does not touch _PGHFlag.
+    ''' throw; the exception is rethrown. Unlike GetSerialNumberOld, this does not touch _PGHFlag.
     ''' </summary>
     Private Function GetSerialNumber() As String
         Try
@@ -624,7 +624,7 @@ Public Class DI161
     ''' <param name="_SampleRate"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function SetCounterOnDevice1old(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividersOld(ByVal _SampleRate As Double) As Integer
         Try
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
             CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "E05F2")
@@ -715,7 +715,7 @@ Public Class DI161
     ''' and 5 bytes, each command's length without its NUL. Replies are read and discarded. The
     ''' parameter shadows the _SampleRate field and is not read.
     ''' </summary>
-    Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividers(ByVal _SampleRate As Double) As Integer
         Try
             'clear out the input buffer
             Dim availableBytes As Integer = CType(_Connection, IConnectionIO).Available
@@ -1041,13 +1041,13 @@ Public Class DI161
                 End SyncLock
 
                 SyncLock Me
-                    _avaialableScans = CalculateAvailableScans()
+                    _availableScans = CalculateAvailableScans()
                 End SyncLock
                 ' With the default minimum of 0 this fires after every batch that held a whole
                 ' scan, unless the count came back -1. It is raised after the lock is released.
-                If _avaialableScans >= _newDataMinimum Then
+                If _availableScans >= _newDataMinimum Then
                     newDataArgs.ChannelsEnabled = _channelsEnabled
-                    newDataArgs.Scans = _avaialableScans
+                    newDataArgs.Scans = _availableScans
                     RaiseEvent NewData(Me, newDataArgs)
 
                 End If
@@ -1531,16 +1531,16 @@ Public Class DI161
             Dim bInterleaved As Boolean = False
             _headIndex = 0
             _interleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
-            _asciData = ""
+            _asciiData = ""
 
             ResetChannels()
 
             ' The enabled channels are counted first: the dividers are derived for them and the
             ' "C" command sends the count. This call also replaces _SampleRate with the achievable
-            ' rate that SetCounterOnDevice1 receives.
+            ' rate that SendClockDividers receives.
             _channelsEnabled = ChannelsEnabled
             Dim actualSampleRate As Double = DeriveSampleRate(_SampleRate)
             '======================================================================================
@@ -1575,7 +1575,7 @@ Public Class DI161
                 Return StartResultCode.GeneralFailure
             End If
 
-            returnValue = SetCounterOnDevice1(_SampleRate)
+            returnValue = SendClockDividers(_SampleRate)
             If returnValue >= 0 Then
                 ' do not do anything. go ahead and start the device
             Else
@@ -1597,7 +1597,7 @@ Public Class DI161
             _headIndex = 0
             _interleavedTailIndex = 0
             _currentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
 
             ' start data acquisition on the device
             Dim startcmd As String = ControlChars.NullChar & "S1"
@@ -1758,7 +1758,7 @@ Public Class DI161
             _Description = ""
             _Running = False
             _acquiring = False
-            _avaialableScans = 0
+            _availableScans = 0
             _newDataMinimum = 0
 
             _BaseClockFrequency = 14400

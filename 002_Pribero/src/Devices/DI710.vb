@@ -56,9 +56,9 @@ Namespace Devices
         Private _DataBuffer As Short()
         ' The ring wrap count of the head; _previousWrapCount is the tail's.
         Friend _currentWrapCount As Integer = 0
-        Private _asciData As String = ""
-        ' _avaialbleScans is a count of interleaved non-overridden scans in the ring buffer
-        Private _avaialableScans As Integer = 0
+        Private _asciiData As String = ""
+        ' _availableScans is a count of interleaved non-overridden scans in the ring buffer
+        Private _availableScans As Integer = 0
         ''' <summary>
         ''' Indexed by channel gain index.
         ''' </summary>
@@ -163,7 +163,7 @@ Namespace Devices
             _Description = ""
             _Running = False
             _acquiring = False
-            _avaialableScans = 0
+            _availableScans = 0
             _newDataMinimum = 0
             _BaseClockFrequency = 14400
             ' This second initialization wins: the sample divider starts at 144 and the burst
@@ -379,10 +379,10 @@ Namespace Devices
                 ' reset may be dropped on its own.
                 _headIndex = 0
                 _interleavedTailIndex = 0
-                _avaialableScans = 0
+                _availableScans = 0
                 _currentWrapCount = 0
                 _previousWrapCount = 0
-                _asciData = ""
+                _asciiData = ""
                 ' setup channel members
                 ResetChannels()
 
@@ -421,7 +421,7 @@ Namespace Devices
                     Return StartResultCode.GeneralFailure
                 End If
                 ' end of setup scan list
-                SetupResults = SetCounterOnDevice1(_SampleRate)
+                SetupResults = SendClockDividers(_SampleRate)
                 If SetupResults >= 0 Then
                 Else
                     Return StartResultCode.GeneralFailure
@@ -437,7 +437,7 @@ Namespace Devices
                 _headIndex = 0
                 _interleavedTailIndex = 0
                 _currentWrapCount = 0
-                _avaialableScans = 0
+                _availableScans = 0
                 messageString = ChrW(0) & "S1"
 
                 ' Sends the start command, then waits for "S1" to come back. From then on, bytes
@@ -561,7 +561,7 @@ Namespace Devices
             End Try
         End Function
 
-        Private Function GetSerialNumber1() As String
+        Private Function GetSerialNumberOld() As String
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
             CType(_Connection, UsbConnection)._SerialPort.Write(ChrW(0) & "N0")
             Dim sw As New Stopwatch
@@ -976,7 +976,7 @@ Namespace Devices
             End Try
 
         End Function
-        Private Function SetCounterOnDevice1old(ByVal _SampleRate As Double) As Integer
+        Private Function SendClockDividersOld(ByVal _SampleRate As Double) As Integer
             Try
                 Dim returnString As String
                 Dim sw As Stopwatch
@@ -1039,7 +1039,7 @@ Namespace Devices
         ''' divider as four, discarding each reply. Example: dividers 15 and 8 give "X0F" and then
         ''' "M0008". Returns 0 even if a wait times out.
         ''' </summary>
-        Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
+        Private Function SendClockDividers(ByVal _SampleRate As Double) As Integer
             Try
                 Dim returnString As String
                 Dim sw As Stopwatch
@@ -1318,15 +1318,15 @@ Namespace Devices
                     ' The available count is computed under the same lock NumberOfScansAvailable
                     ' takes, so readers never see a half-updated head and wrap count.
                     SyncLock Me
-                        _avaialableScans = CalculateAvailableScans()
+                        _availableScans = CalculateAvailableScans()
                     End SyncLock
 
                     ' With the default _newDataMinimum of 0, every batch that contains at least
                     ' one scan raises NewData.
-                    If _avaialableScans >= _newDataMinimum Then
+                    If _availableScans >= _newDataMinimum Then
 
                         newDataArgs.ChannelsEnabled = _channelsEnabled
-                        newDataArgs.Scans = _avaialableScans
+                        newDataArgs.Scans = _availableScans
 
                         ' NewData is raised outside the lock, on whatever thread delivered the
                         ' connection's NewData event.

@@ -27,8 +27,8 @@ Public Class DI718
     Friend _channelsEnabled As Integer = 0
     Friend _currentWrapCount As Integer = 0
     Friend _previousWrapCount As Integer = 0
-    Private _asciData As String = ""
-    Private _avaialableScans As Integer = 0
+    Private _asciiData As String = ""
+    Private _availableScans As Integer = 0
     Friend _StorageEnabled As Integer = 0
     Friend _PGHFlag As Boolean = False
     Private _CalConstant(7) As Double   'array to store calibration constants.
@@ -101,7 +101,7 @@ Public Class DI718
         _Description = ""
         _Running = False
         _acquiring = False
-        _avaialableScans = 0
+        _availableScans = 0
         _newDataMinimum = 0
         _BaseClockFrequency = 14400
         _ClockDivider = New List(Of Double)
@@ -299,10 +299,10 @@ Public Class DI718
 
             _headIndex = 0
             _interleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
-            _asciData = ""
+            _asciiData = ""
             Me.ResetChannels()
             Dim expectedSampleRate As Double
             _channelsEnabled = ChannelsEnabled
@@ -332,7 +332,7 @@ Public Class DI718
                 Return StartResultCode.GeneralFailure
             End If
 
-            rcode = SetCounterOnDevice1(_SampleRate)
+            rcode = SendClockDividers(_SampleRate)
             If rcode < 0 Then
                 Return StartResultCode.GeneralFailure
             End If
@@ -347,7 +347,7 @@ Public Class DI718
             _interleavedTailIndex = 0
 
             _currentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
             Dim command As String
             ' Every command sent to the unit starts with a zero byte.
             command = Chr(0) & "S1"  'start acquisition with packet mode enabled
@@ -460,7 +460,7 @@ Public Class DI718
     ''' crystal-divider search in DeriveClockDividers. This needs a UsbConnection and waits with no
     ''' time limit for 6 bytes.
     ''' </summary>
-    Private Function GetSerialNumber1() As String
+    Private Function GetSerialNumberOld() As String
 
         DirectCast(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
         DirectCast(_Connection, UsbConnection)._SerialPort.Write("" & Chr(0) & "N0")
@@ -761,7 +761,7 @@ Public Class DI718
     ''' variant.
     ''' Returns -1 on error.
     ''' </summary>
-    Private Function SetCounterOnDevice1(_SampleRate As Double) As Integer
+    Private Function SendClockDividers(_SampleRate As Double) As Integer
         Try
 
             Dim count As Integer = CType(_Connection, IConnectionIO).Available
@@ -804,7 +804,7 @@ Public Class DI718
         End Try
     End Function
     ''' <summary>
-    ''' Same commands as SetCounterOnDevice1, but M goes straight to the serial port. The connection
+    ''' Same commands as SendClockDividers, but M goes straight to the serial port. The connection
     ''' must therefore be a UsbConnection; any other type throws InvalidCastException and this
     ''' returns -1.
     ''' </summary>
@@ -1023,14 +1023,14 @@ Public Class DI718
                 End SyncLock
                 'calculate the number of scans available and notify the app if > _newDataMinimum
                 SyncLock Me
-                    _avaialableScans = CalculateAvailableScans()
+                    _availableScans = CalculateAvailableScans()
                 End SyncLock
                 ' NewData is raised outside the lock, and only when the available count reaches
                 ' _newDataMinimum. With the default of 0, every pass that decodes a scan raises
                 ' it.
-                If _avaialableScans >= _newDataMinimum Then
+                If _availableScans >= _newDataMinimum Then
                     dataArgs.ChannelsEnabled = _channelsEnabled
-                    dataArgs.Scans = _avaialableScans
+                    dataArgs.Scans = _availableScans
                     RaiseEvent NewData(Me, dataArgs)
                 End If
                 ' The return value counts samples, not bytes.
@@ -1224,7 +1224,7 @@ Public Class DI718
             End If
             'Assigment of OldClockdivider
             _ClockDivider(0) = Best_CrystalDiv
-            ' SetCounterOnDevice1 sends these values. If the search throws first, they keep their
+            ' SendClockDividers sends these values. If the search throws first, they keep their
             ' previous values.
             _ClockDivider(1) = Best_IRateDiv
 

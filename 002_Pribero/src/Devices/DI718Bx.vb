@@ -29,8 +29,8 @@ Public Class DI718Bx
     Friend _channelsEnabled As Integer
     Friend _currentWrapCount As Integer
     Friend _previousWrapCount As Integer
-    Private _asciData As String
-    Private _avaialableScans As Integer
+    Private _asciiData As String
+    Private _availableScans As Integer
     Friend _StorageEnabled As Integer
     Friend _PGHFlag As Boolean '=true, PGH is OFF
     ''' <summary>
@@ -77,8 +77,8 @@ Public Class DI718Bx
         _channelsEnabled = 0
         _currentWrapCount = 0
         _previousWrapCount = 0
-        _asciData = ""
-        _avaialableScans = 0
+        _asciiData = ""
+        _availableScans = 0
         _StorageEnabled = 0
         _PGHFlag = True
         _scanList = New List(Of IChannel)
@@ -152,7 +152,7 @@ Public Class DI718Bx
         _Description = ""
         _Running = False
         _acquiring = False
-        _avaialableScans = 0
+        _availableScans = 0
         _newDataMinimum = 0
         _BaseClockFrequency = 14400
         ' These are the final defaults, clock divider 144 and burst divider 0, and they replace
@@ -456,10 +456,10 @@ Public Class DI718Bx
             serverReplyCollected = False
             _headIndex = 0
             _interleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
-            _asciData = ""
+            _asciiData = ""
             ResetChannels()
             _channelsEnabled = ChannelsEnabled
             interScanDelay = DeriveSampleRate(_SampleRate)
@@ -491,7 +491,7 @@ Public Class DI718Bx
                 Return StartResultCode.GeneralFailure
             End If
 
-            result = SetCounterOnDevice1(_SampleRate)
+            result = SendClockDividers(_SampleRate)
             If result >= 0 Then
             Else
                 Return StartResultCode.GeneralFailure
@@ -507,7 +507,7 @@ Public Class DI718Bx
             _headIndex = 0
             _interleavedTailIndex = 0
             _currentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
             endofCommand = ControlChars.NullChar & "S1"
             CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(endofCommand), 0, Len(endofCommand))
 
@@ -649,7 +649,7 @@ Public Class DI718Bx
     ''' Uses UsbConnection._SerialPort directly, so it works only when the connection is a
     ''' UsbConnection.
     ''' </summary>
-    Private Function GetSerialNumber1() As String
+    Private Function GetSerialNumberOld() As String
 
         CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
         CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "N0")
@@ -1079,7 +1079,7 @@ Public Class DI718Bx
     ''' <summary>
     ''' Uses UsbConnection._SerialPort directly, so it works only with a UsbConnection.
     ''' </summary>
-    Private Function SetCounterOnDevice1old(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividersOld(ByVal _SampleRate As Double) As Integer
         Try
 
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
@@ -1142,13 +1142,13 @@ Public Class DI718Bx
     End Function
 
     '' <summary>
-    '' SetCounterOnDevice1
+    '' SendClockDividers
     '' sets the DI718B counter/timer, divider first
     '' </summary>
     '' <param name="_SampleRate"></param>
     '' <returns></returns>
     '' <remarks></remarks>
-    Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividers(ByVal _SampleRate As Double) As Integer
         ' Sends the sample divider as "X" with two hex digits and then the burst divider as "M"
         ' with four, waiting for 3 and then 5 reply bytes. Example: 0 and 143 give "X00" and
         ' "M008F".
@@ -1449,15 +1449,15 @@ Public Class DI718Bx
 
                 End SyncLock
                 SyncLock Me
-                    _avaialableScans = CalculateAvailableScans()
+                    _availableScans = CalculateAvailableScans()
                 End SyncLock
                 ' NewData fires only when the backlog reaches NewDataMinimum, and with the default
                 ' of 0 it fires after every batch. Scans in the event arguments count scans, not
                 ' samples. The lock is released first, so other threads draining the buffer are
                 ' not blocked by the handlers.
-                If _avaialableScans >= _newDataMinimum Then
+                If _availableScans >= _newDataMinimum Then
                     newDataArg.ChannelsEnabled = _channelsEnabled
-                    newDataArg.Scans = _avaialableScans
+                    newDataArg.Scans = _availableScans
                     RaiseEvent NewData(Me, newDataArg)
                 End If
 

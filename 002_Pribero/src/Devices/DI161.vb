@@ -621,10 +621,10 @@ Public Class DI161
     ''' 10 mHz, or 100 nsec clock pulses are turned into a pulse output by CFC1 at the clock dividce rate.
     ''' the rate of CFC1 determines the scan rate. Note that the PWM char command above provides THE AMOUNT by which CFC 0 is divided
     ''' </summary>
-    ''' <param name="_SampleRate"></param>
+    ''' <param name="requestedRate"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function SendClockDividersOld(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividersOld(ByVal requestedRate As Double) As Integer
         Try
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
             CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "E05F2")
@@ -713,9 +713,9 @@ Public Class DI161
     ''' <summary>
     ''' Drains input, sends "X" with at least two hex digits and then "M" with four, and waits for 3
     ''' and 5 bytes, each command's length without its NUL. Replies are read and discarded. The
-    ''' parameter shadows the _SampleRate field and is not read.
+    ''' parameter is not read.
     ''' </summary>
-    Private Function SendClockDividers(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividers(ByVal requestedRate As Double) As Integer
         Try
             'clear out the input buffer
             Dim availableBytes As Integer = CType(_Connection, IConnectionIO).Available
@@ -784,7 +784,7 @@ Public Class DI161
     ''' Sends "M" through the serial port of a UsbConnection, so with any other connection type it
     ''' returns -1 after "X" has been sent.
     ''' </summary>
-    Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDevice(ByVal requestedRate As Double) As Integer
         Try
             'clear out the input buffer
             Dim availableBytes As Integer = CType(_Connection, IConnectionIO).Available
@@ -1149,16 +1149,16 @@ Public Class DI161
     ''' <summary>
     ''' Searches for a pair of dividers so that _BaseClockFrequency / ((_channelsEnabled +
     ''' _StorageEnabled + CFC1COUNTER) * (CFC0COUNTER + 1)) comes near the requested rate, and
-    ''' stores the pair in _ClockDivider. The parameter shadows the _SampleRate field, which is not
+    ''' stores the pair in _ClockDivider. The _SampleRate field is not
     ''' changed here. Returns -1 for a negative rate, no enabled channel or an exception.
     ''' </summary>
-    Private Function DeriveClockDividers(ByVal _SampleRate As Double) As Integer
+    Private Function DeriveClockDividers(ByVal requestedRate As Double) As Integer
         Try
 
             '======================================================================================
             ' Validate inputs. If they do not provide sufficient "room" in the paid channels for storage traffic then DO NOT process
             '=======================================================================================
-            If (_SampleRate < 0 Or _channelsEnabled < 1) Then
+            If (requestedRate < 0 Or _channelsEnabled < 1) Then
                 Return -1
             End If
             '======================================================================================
@@ -1188,7 +1188,7 @@ Public Class DI161
             '=======================================================================================
 
 
-            residualerror = ((_BaseClockFrequency / _SampleRate) / (_channelsEnabled + _StorageEnabled + CFC1COUNTER)) - 1
+            residualerror = ((_BaseClockFrequency / requestedRate) / (_channelsEnabled + _StorageEnabled + CFC1COUNTER)) - 1
             'if pgh is true or the "theoretical divide " is less than 13, go thru a more "coarse" resolution
             If _PGHFlag Or (residualerror < 13) Then
 
@@ -1197,7 +1197,7 @@ Public Class DI161
                     ' one channel at 100 Hz: CFC0COUNTER 13 gives 144 / 14 - 1 = 9.29, rounded to
                     ' 9, for a rate of 14400 / (10 * 14) = 102.86. CFC0COUNTER 15 gives 144 / 16 -
                     ' 1 = 8 and exactly 100.
-                    CFC1COUNTER = _BaseClockFrequency / _SampleRate / (CFC0COUNTER + 1) - (_channelsEnabled + _StorageEnabled)
+                    CFC1COUNTER = _BaseClockFrequency / requestedRate / (CFC0COUNTER + 1) - (_channelsEnabled + _StorageEnabled)
 
                     'If the CFC1COUNTER exceeds 32767, reset it to the max value; below 0, to 0
 
@@ -1208,7 +1208,7 @@ Public Class DI161
                     End If
 
                     calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + CFC1COUNTER) * (CFC0COUNTER + 1))
-                    calculatedresidueerror = Math.Abs(calculatedRate - _SampleRate)
+                    calculatedresidueerror = Math.Abs(calculatedRate - requestedRate)
 
                     If calculatedresidueerror < highestResidue Then
                         'save the highest Residue object and its value
@@ -1226,7 +1226,7 @@ Public Class DI161
                 Next
             Else
                 For CFC0COUNTER = 13 To 255
-                    CFC1COUNTER = _BaseClockFrequency / _SampleRate / (CFC0COUNTER + 1) - (_channelsEnabled + _StorageEnabled)
+                    CFC1COUNTER = _BaseClockFrequency / requestedRate / (CFC0COUNTER + 1) - (_channelsEnabled + _StorageEnabled)
 
                     'If the CFC1COUNTER exceeds 32767, reset it to the max value; below 0, to 0
 
@@ -1237,7 +1237,7 @@ Public Class DI161
                     End If
 
                     calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + CFC1COUNTER) * (CFC0COUNTER + 1))
-                    calculatedresidueerror = Math.Abs(calculatedRate - _SampleRate)
+                    calculatedresidueerror = Math.Abs(calculatedRate - requestedRate)
 
                     If calculatedresidueerror < highestResidue Then
                         'save the highest Residue object and its value

@@ -976,7 +976,7 @@ Namespace Devices
             End Try
 
         End Function
-        Private Function SendClockDividersOld(ByVal _SampleRate As Double) As Integer
+        Private Function SendClockDividersOld(ByVal requestedRate As Double) As Integer
             Try
                 Dim returnString As String
                 Dim sw As Stopwatch
@@ -1039,7 +1039,7 @@ Namespace Devices
         ''' divider as four, discarding each reply. Example: dividers 15 and 8 give "X0F" and then
         ''' "M0008". Returns 0 even if a wait times out.
         ''' </summary>
-        Private Function SendClockDividers(ByVal _SampleRate As Double) As Integer
+        Private Function SendClockDividers(ByVal requestedRate As Double) As Integer
             Try
                 Dim returnString As String
                 Dim sw As Stopwatch
@@ -1085,7 +1085,7 @@ Namespace Devices
                 Return -1
             End Try
         End Function
-        Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
+        Private Function SetCounterOnDevice(ByVal requestedRate As Double) As Integer
             Try
                 Dim returnString As String
                 Dim sw As Stopwatch
@@ -1415,7 +1415,7 @@ Namespace Devices
         ''' storage + burst divider)) is as close as possible to the requested scan rate. It returns
         ''' -1 and leaves _ClockDivider unchanged on a negative rate or when no channel is enabled.
         ''' </summary>
-        Private Function DeriveClockDividers(ByVal _SampleRate As Double) As Integer
+        Private Function DeriveClockDividers(ByVal requestedRate As Double) As Integer
             Dim rawBurstIndex As Integer
             Dim sampleRateIndex As Integer
             Dim sampleRate As Double = 0
@@ -1428,7 +1428,7 @@ Namespace Devices
             Dim potentialDelta As Double
 
             Try
-                If _SampleRate < 0 Or _channelsEnabled < 1 Then
+                If requestedRate < 0 Or _channelsEnabled < 1 Then
                     Return -1
                 End If
                 sampleRateIndex = 0
@@ -1442,7 +1442,7 @@ Namespace Devices
                 bestIntervalIndexRate = _BaseClockFrequency
 
                 ' First estimate, with a burst divider of 0. Example: 14400 / 100 / 1 - 1 = 143.
-                sampleRate = _BaseClockFrequency / _SampleRate / (_channelsEnabled + _StorageEnabled + rawBurstIndex) - 1
+                sampleRate = _BaseClockFrequency / requestedRate / (_channelsEnabled + _StorageEnabled + rawBurstIndex) - 1
                 ' When _PGHFlag is set, or the estimate is below 13, the sample divider search
                 ' starts at 0. Otherwise it starts at 13.
                 If _PGHFlag Or sampleRate < 13 Then
@@ -1455,13 +1455,13 @@ Namespace Devices
                         ' 14400 Hz, 100 Hz and 1 channel, starting at 13: divider 13 gives burst 9
                         ' and 102.857 Hz; 14 gives burst 9 and 96 Hz; 15 gives burst 8 and exactly
                         ' 100 Hz, which ends the loop.
-                        rawBurstIndex = Math.Round((_BaseClockFrequency / _SampleRate / (sampleRateIndex + 1)) - (_channelsEnabled + _StorageEnabled))
+                        rawBurstIndex = Math.Round((_BaseClockFrequency / requestedRate / (sampleRateIndex + 1)) - (_channelsEnabled + _StorageEnabled))
                         ' The burst divider is held within 0..32767. With very low rates the cap
                         ' can leave a large error for small sample dividers.
                         If rawBurstIndex > 32767 Then rawBurstIndex = 32767
                         If rawBurstIndex < 0 Then rawBurstIndex = 0
                         rawBurstClockRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
-                        potentialDelta = Math.Abs(rawBurstClockRate - _SampleRate)
+                        potentialDelta = Math.Abs(rawBurstClockRate - requestedRate)
                         If potentialDelta < bestIntervalIndexRate Then
                             bestIntervalIndexRate = potentialDelta
                             bestBurstClockRate = rawBurstIndex
@@ -1474,11 +1474,11 @@ Namespace Devices
                 Else
                     sampleRateIndex = 13
                     For sampleRateIndex = 13 To 255
-                        rawBurstIndex = Math.Round((_BaseClockFrequency / _SampleRate / (sampleRateIndex + 1)) - (_channelsEnabled + _StorageEnabled))
+                        rawBurstIndex = Math.Round((_BaseClockFrequency / requestedRate / (sampleRateIndex + 1)) - (_channelsEnabled + _StorageEnabled))
                         If rawBurstIndex > 32767 Then rawBurstIndex = 32767
                         If rawBurstIndex < 0 Then rawBurstIndex = 0
                         rawBurstClockRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
-                        potentialDelta = Math.Abs(rawBurstClockRate - _SampleRate)
+                        potentialDelta = Math.Abs(rawBurstClockRate - requestedRate)
                         If potentialDelta < bestIntervalIndexRate Then
                             bestIntervalIndexRate = potentialDelta
                             bestBurstClockRate = rawBurstIndex

@@ -761,7 +761,7 @@ Public Class DI718
     ''' variant.
     ''' Returns -1 on error.
     ''' </summary>
-    Private Function SendClockDividers(_SampleRate As Double) As Integer
+    Private Function SendClockDividers(requestedRate As Double) As Integer
         Try
 
             Dim count As Integer = CType(_Connection, IConnectionIO).Available
@@ -808,7 +808,7 @@ Public Class DI718
     ''' must therefore be a UsbConnection; any other type throws InvalidCastException and this
     ''' returns -1.
     ''' </summary>
-    Private Function SetCounterOnDevice(_SampleRate As Double) As Integer
+    Private Function SetCounterOnDevice(requestedRate As Double) As Integer
 
         Try
             Dim count As Integer = CType(_Connection, IConnectionIO).Available
@@ -1125,10 +1125,10 @@ Public Class DI718
     ''' when no channels are enabled. A rate of 0 makes the quotient infinite, the Integer
     ''' assignment throws, and the result is also -1.
     ''' </summary>
-    Private Function DeriveClockDividers(_SampleRate As Double) As Integer
+    Private Function DeriveClockDividers(requestedRate As Double) As Integer
         Try
             'Exceptional cases first
-            If _SampleRate < 0 Or _channelsEnabled < 1 Then Return -1
+            If requestedRate < 0 Or _channelsEnabled < 1 Then Return -1
             Dim CrystalDiv As Integer
             Dim IRateDiv As Integer
             Dim FirstCalculatedSampleRate As Double
@@ -1154,7 +1154,7 @@ Public Class DI718
             ' This is an initial calculation of Instruction rate divider. I think, that it is
             ' essentially, calculating the maximum possible instruction rate divider, with
             ' the assumption that the crystal divider is at its best value, zero
-            FirstCalculatedSampleRate = _BaseClockFrequency / _SampleRate / (_channelsEnabled + _StorageEnabled + IRateDiv) - 1
+            FirstCalculatedSampleRate = _BaseClockFrequency / requestedRate / (_channelsEnabled + _StorageEnabled + IRateDiv) - 1
 
             ' The search starts at crystal divider 0 when _PGHFlag is set or the first estimate is
             ' below 13; otherwise it starts at 13.
@@ -1169,7 +1169,7 @@ Public Class DI718
                     'as well as the limitations of the instruction rate divider(0-32,767)
                     'So, this below statement, is for if you desire a very low sample rate, the value of the divider does not
                     'end up exceeding 32767.
-                    IRateDiv = _BaseClockFrequency / _SampleRate / (CrystalDiv + 1) - (_channelsEnabled + _StorageEnabled)
+                    IRateDiv = _BaseClockFrequency / requestedRate / (CrystalDiv + 1) - (_channelsEnabled + _StorageEnabled)
                     'In the event you have a maximum limitation of 32,767
                     If IRateDiv > 32767 Then
                         ' Assigning the Double to Integer rounds to the nearest whole number
@@ -1178,7 +1178,7 @@ Public Class DI718
                     End If
                     ' This time, the IRate + 1 divider is finally used to calculate the expected sampling rate
                     SecondCalculated = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + IRateDiv) * (CrystalDiv + 1))
-                    SampleRateDifference = Math.Abs(SecondCalculated - _SampleRate)
+                    SampleRateDifference = Math.Abs(SecondCalculated - requestedRate)
 
                     ' The strict comparison keeps the smallest crystal divider among equal
                     ' differences.
@@ -1201,7 +1201,7 @@ Public Class DI718
                     'in the very next step
                     ' By the calculation you see here, you incorporate both the complement((channelsEnabled + CrystalDiv)),
                     'as well as the limitations of the instruction rate divider(0-32,767)
-                    IRateDiv = _BaseClockFrequency / _SampleRate / (CrystalDiv + 1) - (_channelsEnabled + _StorageEnabled)
+                    IRateDiv = _BaseClockFrequency / requestedRate / (CrystalDiv + 1) - (_channelsEnabled + _StorageEnabled)
                     'In the event you have a maximum limitation of 32,767
                     If IRateDiv > 32767 Then
                         IRateDiv = 32767
@@ -1209,7 +1209,7 @@ Public Class DI718
                     ' This time, the IRate + 1 divider is finally used to calculate the expected sampling rate
                     SecondCalculated = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + IRateDiv) * (CrystalDiv + 1))
                     'We want to minimize the difference between the actual expected and the calculated sample rate.
-                    SampleRateDifference = Math.Abs(SecondCalculated - _SampleRate)
+                    SampleRateDifference = Math.Abs(SecondCalculated - requestedRate)
 
                     If SampleRateDifference < MinDiff Then
                         MinDiff = SampleRateDifference

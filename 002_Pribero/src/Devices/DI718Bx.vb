@@ -1079,7 +1079,7 @@ Public Class DI718Bx
     ''' <summary>
     ''' Uses UsbConnection._SerialPort directly, so it works only with a UsbConnection.
     ''' </summary>
-    Private Function SendClockDividersOld(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividersOld(ByVal requestedRate As Double) As Integer
         Try
 
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
@@ -1145,10 +1145,10 @@ Public Class DI718Bx
     '' SendClockDividers
     '' sets the DI718B counter/timer, divider first
     '' </summary>
-    '' <param name="_SampleRate"></param>
+    '' <param name="requestedRate"></param>
     '' <returns></returns>
     '' <remarks></remarks>
-    Private Function SendClockDividers(ByVal _SampleRate As Double) As Integer
+    Private Function SendClockDividers(ByVal requestedRate As Double) As Integer
         ' Sends the sample divider as "X" with two hex digits and then the burst divider as "M"
         ' with four, waiting for 3 and then 5 reply bytes. Example: 0 and 143 give "X00" and
         ' "M008F".
@@ -1205,10 +1205,10 @@ Public Class DI718Bx
     '' SetCounterOnDevice
     '' sets the DI718B counter/timer, divider first
     '' </summary>
-    '' <param name="_SampleRate"></param>
+    '' <param name="requestedRate"></param>
     '' <returns></returns>
     '' <remarks></remarks>
-    Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDevice(ByVal requestedRate As Double) As Integer
         ' The first exchange goes through IConnectionIO and the second through
         ' UsbConnection._SerialPort, so the connection must be a UsbConnection.
         Try
@@ -1540,7 +1540,7 @@ Public Class DI718Bx
     ''' storage give d = 143 at k = 0, which is exactly 100. Returns -1 without touching the
     ''' dividers for a negative rate or no enabled channels.
     ''' </summary>
-    Private Function DeriveClockDividers(ByVal _SampleRate As Double) As Integer
+    Private Function DeriveClockDividers(ByVal requestedRate As Double) As Integer
         Try
             Dim modeTwoDivider As Integer
             Dim modeOneDivider As Integer
@@ -1553,7 +1553,7 @@ Public Class DI718Bx
             Dim minError As Double
             Dim asyncFixedPeriod As Double
 
-            If (_SampleRate < 0) Or (_channelsEnabled < 1) Then
+            If (requestedRate < 0) Or (_channelsEnabled < 1) Then
                 Return -1
             End If
 
@@ -1568,19 +1568,19 @@ Public Class DI718Bx
             modeZeroError = 0.0
             modeZeroClockRateResult = 0.0 '-1 = error
             ' Example: 14400 / 100 / 1 - 1 = 143.
-            asyncFixedPeriod = (_BaseClockFrequency / _SampleRate) / (_channelsEnabled + _StorageEnabled + modeOneDivider) - 1
+            asyncFixedPeriod = (_BaseClockFrequency / requestedRate) / (_channelsEnabled + _StorageEnabled + modeOneDivider) - 1
             'this is for the CLK divider (T0) For only 31 or less channels
             If (_PGHFlag = True) Or (asyncFixedPeriod < 13) Then
                 For modeSelection = 0 To 255
                     'first try mode 0 timer calculations
                     'calculate for the WRITE divider(T1)
-                    modeOneDivider = Math.Round((_BaseClockFrequency / _SampleRate) / (modeSelection + 1) - (_channelsEnabled + _StorageEnabled))
+                    modeOneDivider = Math.Round((_BaseClockFrequency / requestedRate) / (modeSelection + 1) - (_channelsEnabled + _StorageEnabled))
                     If modeOneDivider > 32767 Then 'maximum 15 bits
                         modeOneDivider = 32767
                     End If
 
                     modeZeroClockRateResult = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + modeOneDivider) * (modeSelection + 1)) 'if 0 then break
-                    modeZeroError = Math.Abs(modeZeroClockRateResult - _SampleRate)
+                    modeZeroError = Math.Abs(modeZeroClockRateResult - requestedRate)
                     If modeZeroError < minError Then
                         'save this mode if there is less error
                         minError = modeZeroError
@@ -1599,13 +1599,13 @@ Public Class DI718Bx
                 'next try mode 1 first 4 bits of CLK divider
                 For modeSelection = 13 To 255
                     'calculate for the WRITE divider(T1)
-                    modeOneDivider = Math.Round((_BaseClockFrequency / _SampleRate) / (modeSelection + 1) - (_channelsEnabled + _StorageEnabled))
+                    modeOneDivider = Math.Round((_BaseClockFrequency / requestedRate) / (modeSelection + 1) - (_channelsEnabled + _StorageEnabled))
                     If modeOneDivider > 32767 Then 'maximum 15 bits
                         modeOneDivider = 32767
                     End If
 
                     modeZeroClockRateResult = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + modeOneDivider) * (modeSelection + 1)) 'if 0 then break
-                    modeZeroError = Math.Abs(modeZeroClockRateResult - _SampleRate)
+                    modeZeroError = Math.Abs(modeZeroClockRateResult - requestedRate)
                     If modeZeroError < minError Then
                         'save this mode if there is less error
                         minError = modeZeroError

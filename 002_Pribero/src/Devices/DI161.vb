@@ -170,8 +170,8 @@ Public Class DI161
 
                 'Look for the PGH info
 
-                Dim _PGH As String = returnstring.Substring(pos + 10, 2)
-                If _PGH = "00" Then
+                Dim pghString As String = returnstring.Substring(pos + 10, 2)
+                If pghString = "00" Then
                     _PGHFlag = False
                 Else
                     _PGHFlag = True
@@ -380,19 +380,19 @@ Public Class DI161
 
                 'Now get the binary eprom data from the response; the low byte is first
                 'extract the CAL bytes from the response string
-                Dim returnstring As String = command.Substring(pos + 6, 23)
+                Dim calString As String = command.Substring(pos + 6, 23)
 
-                Dim returnstringA() As String = Split(returnstring)
+                Dim calTokens() As String = Split(calString)
                 ' Each pair arrives low byte first, so the second field goes in front. Example:
                 ' "00 40" becomes "&H4000" = 16384, and 16384 / 32768 = 0.5; "FF FF" gives about
                 ' 2.0.
-                command = "&H" & returnstringA(1) & returnstringA(0)
+                command = "&H" & calTokens(1) & calTokens(0)
                 _CalConstant(0) = CDbl(CInt(command)) / 32768
-                command = "&H" & returnstringA(3) & returnstringA(2)
+                command = "&H" & calTokens(3) & calTokens(2)
                 _CalConstant(1) = CDbl(CInt(command)) / 32768
-                command = "&H" & returnstringA(5) & returnstringA(4)
+                command = "&H" & calTokens(5) & calTokens(4)
                 _CalConstant(2) = CDbl(CInt(command)) / 32768
-                command = "&H" & returnstringA(7) & returnstringA(6)
+                command = "&H" & calTokens(7) & calTokens(6)
                 _CalConstant(3) = CDbl(CInt(command)) / 32768
 
 
@@ -446,16 +446,16 @@ Public Class DI161
 
                 'Now get the binary eprom data from the response; the low byte is first
                 'extract the CAL bytes from the response string
-                Dim returnstring1 As String = returnstring.Substring(pos + 6, 23)
+                Dim calString As String = returnstring.Substring(pos + 6, 23)
 
-                Dim returnstringA() As String = Split(returnstring1)
-                returnstring = "&H" & returnstringA(1) & returnstringA(0)
+                Dim calTokens() As String = Split(calString)
+                returnstring = "&H" & calTokens(1) & calTokens(0)
                 _CalConstant(0) = CDbl(CInt(returnstring)) / 32768
-                returnstring = "&H" & returnstringA(3) & returnstringA(2)
+                returnstring = "&H" & calTokens(3) & calTokens(2)
                 _CalConstant(1) = CDbl(CInt(returnstring)) / 32768
-                returnstring = "&H" & returnstringA(5) & returnstringA(4)
+                returnstring = "&H" & calTokens(5) & calTokens(4)
                 _CalConstant(2) = CDbl(CInt(returnstring)) / 32768
-                returnstring = "&H" & returnstringA(7) & returnstringA(6)
+                returnstring = "&H" & calTokens(7) & calTokens(6)
                 _CalConstant(2) = CDbl(CInt(returnstring)) / 32768
 
 
@@ -852,13 +852,13 @@ Public Class DI161
 
 
         Try
-            Dim elementCount As Integer = 0
+            Dim channelNumber As Integer = 0
             Dim dataIndex As Integer = 0
-            Dim orgHead As Integer = _headIndex
+            Dim localHead As Integer = _headIndex
             Dim newDataArgs As New NewDataEventArgs()
             Dim gapArgs As New GapEventArgs()
-            Dim temporaryBuffer As Integer
-            Dim _Available As Integer
+            Dim channelHead As Integer
+            Dim scanCount As Integer
 
             '======================================================================================
             'Check if are not acquiring.if we are not, do not waste any more time here, just return
@@ -868,9 +868,9 @@ Public Class DI161
             End If
 
             ' the number of complete scans in the incoming stream; each data word is TWO bytes
-            _Available = CType(_Connection, IConnectionIO).Available \ (2 * _channelsEnabled)
+            scanCount = CType(_Connection, IConnectionIO).Available \ (2 * _channelsEnabled)
 
-            Dim wordCount As Integer = _Available * _channelsEnabled
+            Dim wordCount As Integer = scanCount * _channelsEnabled
 
 
             '=======================================================================================
@@ -879,8 +879,8 @@ Public Class DI161
             ' the scancount really should be the number of words. Each data word is TWO bytes
             'since the data consist of one word per enabled channel
             '=======================================================================================
-            temporaryBuffer = _DataBuffer.Count - _headIndex
-            If _Available >= 1 Then
+            channelHead = _DataBuffer.Count - _headIndex
+            If scanCount >= 1 Then
 
                 'read into a byte buffer whose length is twice the number of incoming words
                 ' because each word comes in as LB,HB 
@@ -896,14 +896,14 @@ Public Class DI161
                         'thge gap detection mechanism makes sure that the first HB of the incoming word 
                         'does have an LSB = 1, and that subsequent HBs have the LSB= 0
                         '=======================================================================================
-                        If orgHead Mod _channelsEnabled = 0 Then
+                        If localHead Mod _channelsEnabled = 0 Then
                             If (inBuffer(index) Mod 2) = 1 Then
-                                gapArgs.Position = orgHead
+                                gapArgs.Position = localHead
                                 RaiseEvent Gap(Me, gapArgs)
                             End If
                         Else
                             If (inBuffer(index) Mod 2) = 0 Then
-                                gapArgs.Position = orgHead
+                                gapArgs.Position = localHead
                                 RaiseEvent Gap(Me, gapArgs)
                             End If
                         End If
@@ -911,30 +911,30 @@ Public Class DI161
 
                         ' Index of channel object in the stream.
 
-                        elementCount = _scanList.Item(orgHead Mod _channelsEnabled).Number
+                        channelNumber = _scanList.Item(localHead Mod _channelsEnabled).Number
 
-                        If TypeOf _Channels.Item(elementCount) Is DI710AnalogVoltageIn Then
-                            Dim channel As DI710AnalogVoltageIn = _Channels.Item(elementCount)
+                        If TypeOf _Channels.Item(channelNumber) Is DI710AnalogVoltageIn Then
+                            Dim channel As DI710AnalogVoltageIn = _Channels.Item(channelNumber)
 
                             ' Bit 0 of both bytes is dropped. Bits 1-7 of the second byte become
                             ' bits 7-13 and bits 1-7 of the first byte become bits 0-6, giving
                             ' 0..16383, which is subtracted from 8192. Example: bytes 00 00 give
                             ' 8192 and FE FE give -8191, before scaling by the constant for the
                             ' channel's gain index.
-                            _DataBuffer(orgHead) = CShort(CSng(CShort(8192 - (CShort((inBuffer(index + 1) And 254) << 6) Or CShort((inBuffer(index) And 254) >> 1))) * _CalConstant(channel._GainIndex)))
+                            _DataBuffer(localHead) = CShort(CSng(CShort(8192 - (CShort((inBuffer(index + 1) And 254) << 6) Or CShort((inBuffer(index) And 254) >> 1))) * _CalConstant(channel._GainIndex)))
                             ' The per-channel index is the scan number. Because _DataBuffer holds
                             ' _channelsEnabled * 1,000,000 words, this index stays below
                             ' 1,000,000, so each _ChannelBuffer needs at least 1,000,000 entries.
-                            channel._ChannelBuffer(orgHead \ _channelsEnabled) = _DataBuffer(orgHead)
-                            temporaryBuffer = (orgHead \ _channelsEnabled) + 1
-                            If temporaryBuffer >= 1000000 Then
-                                temporaryBuffer = 0
+                            channel._ChannelBuffer(localHead \ _channelsEnabled) = _DataBuffer(localHead)
+                            channelHead = (localHead \ _channelsEnabled) + 1
+                            If channelHead >= 1000000 Then
+                                channelHead = 0
                             End If
                             ' The per-channel head wraps at 1,000,000 scans, the same point at
                             ' which the interleaved head wraps. When it lands on the tail, the
                             ' tail moves one ahead so the oldest sample is dropped instead of the
                             ' buffer reading as empty.
-                            channel._HeadIndex = temporaryBuffer
+                            channel._HeadIndex = channelHead
                             If channel._TailIndex = channel._HeadIndex Then
                                 channel._TailIndex += 1
                                 If channel._TailIndex >= channel._ChannelBuffer.Length Then
@@ -943,13 +943,13 @@ Public Class DI161
                                 End If
                             End If
 
-                            orgHead = Interlocked.Increment(orgHead)
+                            localHead = Interlocked.Increment(localHead)
                             ' On a wrap the new count is copied to ch0 through ch16, so all
                             ' seventeen must be assigned before the first wrap, which comes after
                             ' _channelsEnabled * 1,000,000 words.
-                            If orgHead >= _DataBuffer.Count Then
+                            If localHead >= _DataBuffer.Count Then
 
-                                orgHead = 0
+                                localHead = 0
                                 _currentWrapCount = Interlocked.Increment(_currentWrapCount)
 
                                 ' write to all channels the new wrap count
@@ -973,19 +973,19 @@ Public Class DI161
 
                             End If
 
-                        ElseIf TypeOf _Channels.Item(elementCount) Is DI710Digital Then
-                            Dim channel As DI710Digital = _Channels.Item(elementCount)
+                        ElseIf TypeOf _Channels.Item(channelNumber) Is DI710Digital Then
+                            Dim channel As DI710Digital = _Channels.Item(channelNumber)
 
                             ' A digital word keeps bits 1-7 of the second byte in place and moves
                             ' bit 7 of the first byte to bit 0, giving an 8-bit value. Example:
                             ' bytes 80 FE give FF (255).
-                            _DataBuffer(orgHead) = CShort((inBuffer(index + 1) And 254) Or CShort((inBuffer(index) And 128) >> 7))
-                            channel._ChannelBuffer(orgHead \ _channelsEnabled) = _DataBuffer(orgHead)
-                            temporaryBuffer = (orgHead \ _channelsEnabled) + 1
-                            If temporaryBuffer >= 1000000 Then
-                                temporaryBuffer = 0
+                            _DataBuffer(localHead) = CShort((inBuffer(index + 1) And 254) Or CShort((inBuffer(index) And 128) >> 7))
+                            channel._ChannelBuffer(localHead \ _channelsEnabled) = _DataBuffer(localHead)
+                            channelHead = (localHead \ _channelsEnabled) + 1
+                            If channelHead >= 1000000 Then
+                                channelHead = 0
                             End If
-                            channel._HeadIndex = temporaryBuffer
+                            channel._HeadIndex = channelHead
                             If channel._TailIndex = channel._HeadIndex Then
                                 channel._TailIndex += 1
                                 If channel._TailIndex >= channel._ChannelBuffer.Length Then
@@ -993,9 +993,9 @@ Public Class DI161
                                 End If
                             End If
 
-                            orgHead = Interlocked.Increment(orgHead)
-                            If orgHead >= _DataBuffer.Count Then
-                                orgHead = 0
+                            localHead = Interlocked.Increment(localHead)
+                            If localHead >= _DataBuffer.Count Then
+                                localHead = 0
                                 _currentWrapCount = Interlocked.Increment(_currentWrapCount)
 
                                 ' write to all channels the new wrap count
@@ -1030,7 +1030,7 @@ Public Class DI161
                     ' The local head is published only once the whole batch is stored. With equal
                     ' wrap counts a head that meets the interleaved tail would read as zero scans,
                     ' so the tail is pushed one word ahead.
-                    _headIndex = orgHead
+                    _headIndex = localHead
 
                     If _headIndex = _interleavedTailIndex Then
                         _interleavedTailIndex += 1
@@ -1168,15 +1168,15 @@ Public Class DI161
             Dim CFC0COUNTER As Integer = 0
 
             Dim CFC1COUNTER As Integer = 0
-            Dim residualerror As Double = 0
-            Dim calculatedresidueerror As Double = 0
+            Dim firstEstimate As Double = 0
+            Dim rateError As Double = 0
 
-            Dim highestResidue As Double = _BaseClockFrequency
+            Dim lowestResidue As Double = _BaseClockFrequency
 
             Dim calculatedRate As Double = 0
 
-            Dim higestResidueCFC0 As Integer = 0
-            Dim highestResidueCFC1 As Integer = 0
+            Dim bestCFC1Counter As Integer = 0
+            Dim bestCFC0Counter As Integer = 0
 
             Dim tempDivider As Double = 0
             Dim storageClockRate As Double = 0
@@ -1188,9 +1188,9 @@ Public Class DI161
             '=======================================================================================
 
 
-            residualerror = ((_BaseClockFrequency / requestedRate) / (_channelsEnabled + _StorageEnabled + CFC1COUNTER)) - 1
+            firstEstimate = ((_BaseClockFrequency / requestedRate) / (_channelsEnabled + _StorageEnabled + CFC1COUNTER)) - 1
             'if pgh is true or the "theoretical divide " is less than 13, go thru a more "coarse" resolution
-            If _PGHFlag Or (residualerror < 13) Then
+            If _PGHFlag Or (firstEstimate < 13) Then
 
                 For CFC0COUNTER = 0 To 255
                     ' Assigning to an Integer rounds to nearest, with halves to even. Example for
@@ -1208,17 +1208,17 @@ Public Class DI161
                     End If
 
                     calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + CFC1COUNTER) * (CFC0COUNTER + 1))
-                    calculatedresidueerror = Math.Abs(calculatedRate - requestedRate)
+                    rateError = Math.Abs(calculatedRate - requestedRate)
 
-                    If calculatedresidueerror < highestResidue Then
+                    If rateError < lowestResidue Then
                         'save the highest Residue object and its value
-                        highestResidue = calculatedresidueerror
-                        higestResidueCFC0 = CFC1COUNTER
-                        highestResidueCFC1 = CFC0COUNTER
+                        lowestResidue = rateError
+                        bestCFC1Counter = CFC1COUNTER
+                        bestCFC0Counter = CFC0COUNTER
                     End If
 
                     ' An exact match ends the search: 15 and 8 in the example above.
-                    If highestResidue = 0 Then
+                    If lowestResidue = 0 Then
                         'We are done; no need to proceed thrugh the loop
                         Exit For
                     End If
@@ -1237,16 +1237,16 @@ Public Class DI161
                     End If
 
                     calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + CFC1COUNTER) * (CFC0COUNTER + 1))
-                    calculatedresidueerror = Math.Abs(calculatedRate - requestedRate)
+                    rateError = Math.Abs(calculatedRate - requestedRate)
 
-                    If calculatedresidueerror < highestResidue Then
+                    If rateError < lowestResidue Then
                         'save the highest Residue object and its value
-                        highestResidue = calculatedresidueerror
-                        higestResidueCFC0 = CFC1COUNTER
-                        highestResidueCFC1 = CFC0COUNTER
+                        lowestResidue = rateError
+                        bestCFC1Counter = CFC1COUNTER
+                        bestCFC0Counter = CFC0COUNTER
                     End If
 
-                    If highestResidue = 0 Then
+                    If lowestResidue = 0 Then
                         'We are done; no need to proceed thrugh the loop
                         Exit For
                     End If
@@ -1255,8 +1255,8 @@ Public Class DI161
             End If
 
 
-            _ClockDivider(0) = highestResidueCFC1
-            _ClockDivider(1) = higestResidueCFC0
+            _ClockDivider(0) = bestCFC0Counter
+            _ClockDivider(1) = bestCFC1Counter
 
 
             Return 0
@@ -1376,7 +1376,7 @@ Public Class DI161
         Try
 
             Dim returnCount As Integer = 0
-            Dim count1 As Integer = offset
+            Dim bufferIndex As Integer = offset
             Dim count As Integer = scans
             Dim iteration As Integer = 0
             Dim scansAvailable As Integer = 0
@@ -1384,12 +1384,11 @@ Public Class DI161
             Dim targetScanIndex As Integer = 0
             Dim targetScanPosition As Integer = 0
             Dim channelNumber As Integer = 0
-            Dim lastScan As Integer
 
-            Dim chArray As List(Of Queue(Of Int16)) = New List(Of Queue(Of Int16))
+            Dim queues As List(Of Queue(Of Int16)) = New List(Of Queue(Of Int16))
             For Each element As IIn In Channels
 
-                If CType(element, IChannel).Enabled Then
+                If element.Enabled Then
                     ' Spins without sleeping until the channel reports at least scans samples.
                     Do While scansAvailable < scans
                         scansAvailable = element.Available
@@ -1400,7 +1399,7 @@ Public Class DI161
                     element.GetData(tempData, 0, scans)
 
                     Dim q As New Queue(Of Int16)(tempData)
-                    chArray.Add(q)
+                    queues.Add(q)
 
                 End If
 
@@ -1411,14 +1410,13 @@ Public Class DI161
             Dim counter As Integer
             For counter = 0 To cc
 
-                For count0 As Integer = 0 To _channelsEnabled - 1
-                    buffer.SetValue(chArray(count0).Dequeue, count1)
-                    count1 = count1 + 1
+                For channelIndex As Integer = 0 To _channelsEnabled - 1
+                    buffer.SetValue(queues(channelIndex).Dequeue, bufferIndex)
+                    bufferIndex = bufferIndex + 1
 
                 Next
             Next
-            lastScan = counter
-            Return lastScan
+            Return counter
         Catch ex As Exception
             Return -1
 
@@ -1528,7 +1526,7 @@ Public Class DI161
     ''' </summary>
     Public Function Start() As StartResultCode Implements IDevice.Start
         Try
-            Dim bInterleaved As Boolean = False
+            Dim echoFound As Boolean = False
             _headIndex = 0
             _interleavedTailIndex = 0
             _availableScans = 0
@@ -1553,10 +1551,10 @@ Public Class DI161
             ' Bytes left from earlier traffic are dropped so they are not taken for replies to the
             ' commands below.
             If CType(_Connection, IConnectionIO).Available > 0 Then
-                Dim burstread As Integer = CType(_Connection, IConnectionIO).Available
-                Dim burstbuffer(burstread - 1) As Byte
-                Dim burstcount As Integer = CType(_Connection, IConnectionIO).Read(burstbuffer, 0, burstread)
-                Dim burststring As String = System.Text.Encoding.ASCII.GetString(burstbuffer)
+                Dim staleCount As Integer = CType(_Connection, IConnectionIO).Available
+                Dim staleBuffer(staleCount - 1) As Byte
+                Dim burstcount As Integer = CType(_Connection, IConnectionIO).Read(staleBuffer, 0, staleCount)
+                Dim burststring As String = System.Text.Encoding.ASCII.GetString(staleBuffer)
             End If
 
             Dim returnValue As Integer
@@ -1603,13 +1601,13 @@ Public Class DI161
             Dim startcmd As String = ControlChars.NullChar & "S1"
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(startcmd), 0, Len(startcmd))
 
-            Dim chk_start As String = "S1"
+            Dim expectedEcho As String = "S1"
 
             ' There should be a better way to do this
             ' Testing es characer by character is infeasible because it would unnecessarily loadin the main process
 
             Dim startReply(0) As Byte
-            Dim Sb As String = ""
+            Dim response As String = ""
             Dim _timer As New Stopwatch()
             _timer.Start()
 
@@ -1617,18 +1615,18 @@ Public Class DI161
             ' first bytes collected until the rest is a prefix again. The loop ends when "S1" is seen, or after 10 seconds, which fails
             ' the start. _acquiring is still False here, so OnNewData leaves these bytes for this
             ' loop instead of decoding them as samples.
-            While bInterleaved = False And _timer.ElapsedMilliseconds < 10000
+            While echoFound = False And _timer.ElapsedMilliseconds < 10000
                 Thread.Sleep(5)
                 If CType(_Connection, IConnectionIO).Available > 0 Then
                     Dim check As Integer = CType(_Connection, IConnectionIO).Read(startReply, 0, 1)
-                    Sb = Sb & System.Text.Encoding.ASCII.GetString(startReply)
-                    If Sb = chk_start Then
-                        bInterleaved = True
+                    response = response & System.Text.Encoding.ASCII.GetString(startReply)
+                    If response = expectedEcho Then
+                        echoFound = True
 
                     End If
-                    For index As Integer = 0 To Len(Sb) - 1
-                        If Sb.Substring(0) <> chk_start.Substring(0, Len(Sb)) Then
-                            Sb = Sb.Substring(1)
+                    For index As Integer = 0 To Len(response) - 1
+                        If response.Substring(0) <> expectedEcho.Substring(0, Len(response)) Then
+                            response = response.Substring(1)
                         End If
 
                     Next
@@ -1637,7 +1635,7 @@ Public Class DI161
             End While
 
             _timer.Stop()
-            If Not bInterleaved Then
+            If Not echoFound Then
                 Return StartResultCode.GeneralFailure
             End If
 

@@ -235,7 +235,6 @@ Namespace Devices
         Public Function GetInterleavedData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal scans As Integer) As Integer Implements IDevice.GetInterleavedData
             Dim i As Integer   ' scan
             Dim j As Integer
-            Dim k As Integer   ' chan
             Dim ch As IIn
             Dim currentSample As Integer = 0
             Dim available As Integer = 0
@@ -273,8 +272,7 @@ Namespace Devices
                         offset += 1
                     Next
                 Next
-                k = i
-                Return k
+                Return i
             Catch ex As Exception
                 Return -1
             End Try
@@ -626,9 +624,9 @@ Namespace Devices
                 bufferSize = CType(_Connection, IConnectionIO).Available
                 buffer = New Byte(bufferSize - 1) {}
                 CType(_Connection, IConnectionIO).Read(buffer, 0, bufferSize)
-                Dim localbuffer2() As Byte
-                localbuffer2 = GetBytesAfterSignature(buffer, Encoding.ASCII.GetBytes("N0"), 0, 8)
-                outbufferstring = Encoding.ASCII.GetString(localbuffer2)
+                Dim serialBytes() As Byte
+                serialBytes = GetBytesAfterSignature(buffer, Encoding.ASCII.GetBytes("N0"), 0, 8)
+                outbufferstring = Encoding.ASCII.GetString(serialBytes)
 
                 Return outbufferstring
             Catch ex As Exception
@@ -645,26 +643,26 @@ Namespace Devices
         Private Shared Function GetBytesAfterSignature(inBuffer() As Byte, signature() As Byte, offset As Integer, length As Integer) As Byte()
             Try
                 Dim i As Integer = 0
-                Dim j As Byte = signature(0)
-                Dim buildString As Boolean = False
+                Dim compareByte As Byte = signature(0)
+                Dim signatureFound As Boolean = False
                 Dim outBuffer() As Byte
                 Dim k As Integer
                 outBuffer = New Byte(length - 1) {}
                 For k = 0 To inBuffer.Count - 1
 
-                    If j = inBuffer(k) Then
-                        buildString = True
+                    If compareByte = inBuffer(k) Then
+                        signatureFound = True
                         i += 1
                         If i = signature.Length Then
                             i = k
                             Exit For
                         End If
-                        j = signature(i)
+                        compareByte = signature(i)
                     Else
-                        If buildString Then
+                        If signatureFound Then
                             ' A mismatch restarts the match, and this byte may begin it.
-                            buildString = False
-                            j = signature(0)
+                            signatureFound = False
+                            compareByte = signature(0)
                             i = 0
                             k -= 1
                         End If
@@ -711,7 +709,7 @@ Namespace Devices
             Dim bufferString As String
             Dim start As Integer
             Dim outStrings() As String
-            Dim operString As String
+            Dim calString As String
 
             numberOfBytes = CType(_Connection, IConnectionIO).Available
             If numberOfBytes > 0 Then
@@ -756,8 +754,8 @@ Namespace Devices
             If Len(bufferString) >= 29 Then
                 Try
                     start = bufferString.IndexOf("Y0008")
-                    operString = bufferString.Substring(start + 6, 23)
-                    outStrings = Split(operString, " ")
+                    calString = bufferString.Substring(start + 6, 23)
+                    outStrings = Split(calString, " ")
                     bufferString = "&H" & outStrings(1) & outStrings(0)
                     ' The bytes are little-endian pairs. Tokens "00" and "40" become "&H4000" =
                     ' 16384, and 16384 / 32768 gives 0.5.
@@ -781,7 +779,7 @@ Namespace Devices
             Dim bufferString As String
             Dim start As Integer
             Dim outStrings() As String
-            Dim operString As String
+            Dim calString As String
 
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
 
@@ -806,8 +804,8 @@ Namespace Devices
             If Len(bufferString) >= 29 Then
                 Try
                     start = bufferString.IndexOf("Y0008")
-                    operString = bufferString.Substring(start + 6, 23)
-                    outStrings = Split(operString, " ")
+                    calString = bufferString.Substring(start + 6, 23)
+                    outStrings = Split(calString, " ")
                     bufferString = "&H" & outStrings(1) & outStrings(0)
                     _CalConstant(0) = CType(bufferString, Int32) / 32768.0
                     bufferString = "&H" & outStrings(3) & outStrings(2)
@@ -833,12 +831,12 @@ Namespace Devices
         Private Function SetUpScanList() As Integer
             Try
                 Dim messageString As String
-                Dim i As Integer
+                Dim availableBytes As Integer
                 Dim scanListString As String
                 Dim ret As String
                 Dim sw As Stopwatch
                 Dim outBuffer() As Byte
-                i = 0
+                availableBytes = 0
                 ret = ""
                 scanListString = ""
                 _scanList.Clear()
@@ -863,11 +861,11 @@ Namespace Devices
 
                 messageString = messageString & ChrW(0)
                 ' first flush incoming buffer from stale data
-                i = CType(_Connection, IConnectionIO).Available
+                availableBytes = CType(_Connection, IConnectionIO).Available
 
-                If i > 0 Then
-                    outBuffer = New Byte(i - 1) {}
-                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, i)
+                If availableBytes > 0 Then
+                    outBuffer = New Byte(availableBytes - 1) {}
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, availableBytes)
                 End If
                 ' then issue command to zero out stale scanlist
                 ret = ChrW(0) & messageString
@@ -883,12 +881,12 @@ Namespace Devices
                 Loop
                 sw.Stop()
 
-                i = CType(_Connection, IConnectionIO).Available()
+                availableBytes = CType(_Connection, IConnectionIO).Available()
 
 
-                If i >= 0 Then
-                    outBuffer = New Byte(i - 1) {}
-                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, i)
+                If availableBytes >= 0 Then
+                    outBuffer = New Byte(availableBytes - 1) {}
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, availableBytes)
                 End If
                 ' next command sets the number of channels in the scan list to the number enabled
 
@@ -901,10 +899,10 @@ Namespace Devices
                     Thread.Sleep(10)
                 Loop
                 sw.Stop()
-                i = CType(_Connection, IConnectionIO).Available
-                If i >= 0 Then
-                    outBuffer = New Byte(i - 1) {}
-                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, i)
+                availableBytes = CType(_Connection, IConnectionIO).Available
+                If availableBytes >= 0 Then
+                    outBuffer = New Byte(availableBytes - 1) {}
+                    CType(_Connection, IConnectionIO).Read(outBuffer, 0, availableBytes)
                 End If
 
                 Return _scanList.Count
@@ -1133,15 +1131,15 @@ Namespace Devices
 
                 Dim numberOfScans As Integer
                 Dim i As Integer
-                Dim numberOfBytes As Integer
+                Dim sampleCount As Integer
                 Dim inBuffer() As Byte
                 Dim j As Integer
                 Dim bufferString As String
                 Dim ch As Integer = 0
                 Dim counter As Integer
                 Dim delta As Integer = 0
-                Dim chan As Integer
-                Dim channelByteCount As Integer = 0
+                Dim channelNumber As Integer
+                Dim channelHead As Integer = 0
                 Dim channelBuffer() As Short
                 Dim scanPosition As Integer = 0
                 Dim storageIndex As Integer = 0
@@ -1162,7 +1160,7 @@ Namespace Devices
                 numberOfScans = CType(_Connection, IConnectionIO).Available \ (2 * _channelsEnabled)
                 ' _channelsEnabled time 2 bytes each (two's complement)
 
-                numberOfBytes = numberOfScans * _channelsEnabled
+                sampleCount = numberOfScans * _channelsEnabled
                 delta = _DataBuffer.Count - _headIndex
 
                 ' now we're reading binary data only.
@@ -1170,11 +1168,11 @@ Namespace Devices
                 'finally interleave the new readings with the current data in the buffer
                 If (numberOfScans >= 1) Then
                     SyncLock Me
-                        inBuffer = New Byte(2 * numberOfBytes - 1) {}   ' _channelsEnabled time 2 bytes each (two's complement)
-                        CType(_Connection, IConnectionIO).Read(inBuffer, 0, 2 * (numberOfBytes))
+                        inBuffer = New Byte(2 * sampleCount - 1) {}   ' _channelsEnabled time 2 bytes each (two's complement)
+                        CType(_Connection, IConnectionIO).Read(inBuffer, 0, 2 * (sampleCount))
                         ' i is the index of the low byte of the last sample. Stepping by 2 visits
                         ' every sample's low byte: 9 samples give j = 0, 2, ..., 16.
-                        i = 2 * (numberOfBytes - 1)
+                        i = 2 * (sampleCount - 1)
 
                         For j = 0 To i Step 2
                             ' Bit 0 of each sample's low byte marks scan position. It must be 0 on
@@ -1194,10 +1192,10 @@ Namespace Devices
                             End If
                             ' _Channels is indexed by channel Number. This relies on the
                             ' constructor giving each channel a number equal to its list index.
-                            chan = _scanList(nextScanPosition Mod _channelsEnabled).Number
+                            channelNumber = _scanList(nextScanPosition Mod _channelsEnabled).Number
 
-                            If TypeOf (_Channels(chan)) Is DI710AnalogVoltageIn Then
-                                With CType(_Channels(chan), DI710AnalogVoltageIn)
+                            If TypeOf (_Channels(channelNumber)) Is DI710AnalogVoltageIn Then
+                                With CType(_Channels(channelNumber), DI710AnalogVoltageIn)
                                     ' Analog decode. Each sample is two bytes, low byte first, and
                                     ' bit 0 of each byte is not data. Bits 1-7 of the high byte
                                     ' become result bits 7-13, and bits 1-7 of the low byte become
@@ -1213,11 +1211,11 @@ Namespace Devices
                                     ' _channelsEnabled. The per-channel head wraps at 1000000,
                                     ' matching the 1000000 scans the ring buffer holds.
                                     ._ChannelBuffer(nextScanPosition \ _channelsEnabled) = _DataBuffer(nextScanPosition)
-                                    channelByteCount = (nextScanPosition \ _channelsEnabled) + 1
-                                    If channelByteCount >= 1000000 Then
-                                        channelByteCount = 0
+                                    channelHead = (nextScanPosition \ _channelsEnabled) + 1
+                                    If channelHead >= 1000000 Then
+                                        channelHead = 0
                                     End If
-                                    ._HeadIndex = channelByteCount
+                                    ._HeadIndex = channelHead
                                     ' When the channel head lands on the channel tail, the tail
                                     ' moves forward one. The oldest sample is dropped instead of
                                     ' the head overrunning it.
@@ -1254,22 +1252,22 @@ Namespace Devices
                                     ch15._CurrentWrapCount = _currentWrapCount
                                     ch16._CurrentWrapCount = _currentWrapCount
                                 End If
-                            ElseIf TypeOf (_Channels(chan)) Is DI710Digital Then
-                                With CType(_Channels(chan), DI710Digital)
+                            ElseIf TypeOf (_Channels(channelNumber)) Is DI710Digital Then
+                                With CType(_Channels(channelNumber), DI710Digital)
                                     ' Digital decode. The result is the high byte with bit 0
                                     ' cleared, plus bit 7 of the low byte moved into bit 0.
                                     ' Example: high &HA4 and low &H80 give &HA4 Or 1 = &HA5.
                                     _DataBuffer(nextScanPosition) = CType(((inBuffer(j + 1) And &HFE)) Or ((inBuffer(j) And &H80) >> 7), Short)
                                     ._ChannelBuffer(nextScanPosition \ _channelsEnabled) = _DataBuffer(nextScanPosition)
-                                    channelByteCount = (nextScanPosition \ _channelsEnabled) + 1
-                                    If channelByteCount >= 1000000 Then
-                                        channelByteCount = 0
+                                    channelHead = (nextScanPosition \ _channelsEnabled) + 1
+                                    If channelHead >= 1000000 Then
+                                        channelHead = 0
                                     End If
-                                    ._HeadIndex = channelByteCount
+                                    ._HeadIndex = channelHead
                                     If ._TailIndex = ._HeadIndex Then
                                         ._TailIndex += 1
-                                        If CType(_Channels(chan), DI710Digital)._TailIndex >= ._ChannelBuffer.Length Then
-                                            CType(_Channels(chan), DI710Digital)._TailIndex = 0
+                                        If ._TailIndex >= ._ChannelBuffer.Length Then
+                                            ._TailIndex = 0
                                         End If
                                     End If
                                 End With
@@ -1332,7 +1330,7 @@ Namespace Devices
                         ' connection's NewData event.
                         RaiseEvent NewData(Me, newDataArgs)
                     End If
-                    Return numberOfBytes ' processed
+                    Return sampleCount ' processed
 
 
                 Else
@@ -1418,13 +1416,13 @@ Namespace Devices
         Private Function DeriveClockDividers(ByVal requestedRate As Double) As Integer
             Dim rawBurstIndex As Integer
             Dim sampleRateIndex As Integer
-            Dim sampleRate As Double = 0
-            Dim rawBurstClockRate As Double = 0
+            Dim firstEstimate As Double = 0
+            Dim calculatedRate As Double = 0
             Dim delta As Double = _BaseClockFrequency
             Dim temp As Double = 0
-            Dim bestBurstClockRate As Integer = 0
-            Dim bestSampleClockRate As Integer = 0
-            Dim bestIntervalIndexRate As Double = 14400
+            Dim bestBurstDivider As Integer = 0
+            Dim bestSampleDivider As Integer = 0
+            Dim smallestError As Double = 14400
             Dim potentialDelta As Double
 
             Try
@@ -1433,19 +1431,19 @@ Namespace Devices
                 End If
                 sampleRateIndex = 0
                 rawBurstIndex = 0
-                sampleRate = 0
-                rawBurstClockRate = 0
+                firstEstimate = 0
+                calculatedRate = 0
                 delta = _BaseClockFrequency
                 temp = 0
-                bestBurstClockRate = 0
-                bestSampleClockRate = 0
-                bestIntervalIndexRate = _BaseClockFrequency
+                bestBurstDivider = 0
+                bestSampleDivider = 0
+                smallestError = _BaseClockFrequency
 
                 ' First estimate, with a burst divider of 0. Example: 14400 / 100 / 1 - 1 = 143.
-                sampleRate = _BaseClockFrequency / requestedRate / (_channelsEnabled + _StorageEnabled + rawBurstIndex) - 1
+                firstEstimate = _BaseClockFrequency / requestedRate / (_channelsEnabled + _StorageEnabled + rawBurstIndex) - 1
                 ' When _PGHFlag is set, or the estimate is below 13, the sample divider search
                 ' starts at 0. Otherwise it starts at 13.
-                If _PGHFlag Or sampleRate < 13 Then
+                If _PGHFlag Or firstEstimate < 13 Then
 
                     sampleRateIndex = 0
 
@@ -1460,15 +1458,15 @@ Namespace Devices
                         ' can leave a large error for small sample dividers.
                         If rawBurstIndex > 32767 Then rawBurstIndex = 32767
                         If rawBurstIndex < 0 Then rawBurstIndex = 0
-                        rawBurstClockRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
-                        potentialDelta = Math.Abs(rawBurstClockRate - requestedRate)
-                        If potentialDelta < bestIntervalIndexRate Then
-                            bestIntervalIndexRate = potentialDelta
-                            bestBurstClockRate = rawBurstIndex
-                            bestSampleClockRate = sampleRateIndex
+                        calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
+                        potentialDelta = Math.Abs(calculatedRate - requestedRate)
+                        If potentialDelta < smallestError Then
+                            smallestError = potentialDelta
+                            bestBurstDivider = rawBurstIndex
+                            bestSampleDivider = sampleRateIndex
                         End If
                         ' An exact match cannot be improved, so the search stops early.
-                        If bestIntervalIndexRate = 0.0 Then Exit For
+                        If smallestError = 0.0 Then Exit For
                     Next
 
                 Else
@@ -1477,21 +1475,21 @@ Namespace Devices
                         rawBurstIndex = Math.Round((_BaseClockFrequency / requestedRate / (sampleRateIndex + 1)) - (_channelsEnabled + _StorageEnabled))
                         If rawBurstIndex > 32767 Then rawBurstIndex = 32767
                         If rawBurstIndex < 0 Then rawBurstIndex = 0
-                        rawBurstClockRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
-                        potentialDelta = Math.Abs(rawBurstClockRate - requestedRate)
-                        If potentialDelta < bestIntervalIndexRate Then
-                            bestIntervalIndexRate = potentialDelta
-                            bestBurstClockRate = rawBurstIndex
-                            bestSampleClockRate = sampleRateIndex
+                        calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + rawBurstIndex) * (sampleRateIndex + 1))
+                        potentialDelta = Math.Abs(calculatedRate - requestedRate)
+                        If potentialDelta < smallestError Then
+                            smallestError = potentialDelta
+                            bestBurstDivider = rawBurstIndex
+                            bestSampleDivider = sampleRateIndex
                         End If
-                        If bestIntervalIndexRate = 0.0 Then Exit For
+                        If smallestError = 0.0 Then Exit For
                     Next
                 End If
 
                 ' Slot 0 holds the sample divider and slot 1 the burst divider. DeriveSampleRate
                 ' and the device commands read them in that order.
-                _ClockDivider(0) = CType(bestSampleClockRate, Double)
-                _ClockDivider(1) = CType(bestBurstClockRate, Double)
+                _ClockDivider(0) = CType(bestSampleDivider, Double)
+                _ClockDivider(1) = CType(bestBurstDivider, Double)
                 Return 0
             Catch ex As Exception
                 Return -1
@@ -1506,36 +1504,36 @@ Namespace Devices
         ''' &amp;H200 Or 5 = "F205". A gain index above 15 would spill into the configuration bits.
         ''' </summary>
         Private Function GetScanlistElement(ByVal _channel As IChannel) As String
-            Dim scanlistPos As Integer
+            Dim channelCode As Integer
             Dim channelNumber As Integer
             Dim rangebits As Integer
             Dim inputbits As Integer
             Dim ch As DI710AnalogVoltageIn
             Dim configBits As Integer
             Try
-                scanlistPos = 0
+                channelCode = 0
                 If TypeOf _channel Is DI710AnalogVoltageIn Then
                     ch = CType(_channel, DI710AnalogVoltageIn)
                     ' Configuration
                     If ch.InputConfiguration = Pribero.Channels.InputConfiguration.Differential Then
-                        scanlistPos = &HF000  'differential 
+                        channelCode = &HF000  'differential 
                     Else
-                        scanlistPos = &HE000  ' sing ended
+                        channelCode = &HE000  ' sing ended
                     End If
                     ' next the gain
-                    scanlistPos = scanlistPos Or (ch._GainIndex << 8)
+                    channelCode = channelCode Or (ch._GainIndex << 8)
                     ' last the channel number 
-                    scanlistPos = scanlistPos Or ch.Number
+                    channelCode = channelCode Or ch.Number
                 ElseIf TypeOf _channel Is DI710Digital Then
                     ' The digital channel always uses this fixed word, whatever its number.
-                    scanlistPos = &HF010
+                    channelCode = &HF010
                 Else
                     Return ""
                 End If
 
                 ' Unknown channel types and exceptions both yield "". SetUpScanList leaves such
                 ' channels out of the command but still counts them in _scanList.
-                Return scanlistPos.ToString("X4")
+                Return channelCode.ToString("X4")
 
             Catch ex As Exception
                 Return ""

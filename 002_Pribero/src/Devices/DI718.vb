@@ -353,7 +353,7 @@ Public Class DI718
             command = Chr(0) & "S1"  'start acquisition with packet mode enabled
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             command = "S1"  'look for the return of the S1 command
-            Dim buffer1(0) As Byte
+            Dim echoByte(0) As Byte
             Dim returnString As String = ""
             Dim watch As New Stopwatch
             watch.Start()
@@ -364,8 +364,8 @@ Public Class DI718
                 Threading.Thread.Sleep(5)
 
                 If CType(_Connection, IConnectionIO).Available > 0 Then
-                    Dim abyte As Integer = CType(_Connection, IConnectionIO).Read(buffer1, 0, 1)
-                    returnString = returnString & System.Text.Encoding.ASCII.GetString(buffer1)
+                    Dim abyte As Integer = CType(_Connection, IConnectionIO).Read(echoByte, 0, 1)
+                    returnString = returnString & System.Text.Encoding.ASCII.GetString(echoByte)
 
                     If returnString = command Then
                         responseFound = True
@@ -517,11 +517,10 @@ Public Class DI718
             End While
             watch.Stop()
             count = CType(_Connection, IConnectionIO).Available
-            Dim discardBuffer(count - 1) As Byte
-            Dim actuallyRead As Integer = CType(_Connection, IConnectionIO).Read(discardBuffer, 0, count)
+            Dim replyBuffer(count - 1) As Byte
+            Dim actuallyRead As Integer = CType(_Connection, IConnectionIO).Read(replyBuffer, 0, count)
 
-            Dim buffer() As Byte = New Byte() {}
-            buffer = GetBytesAfterSignature(discardBuffer, System.Text.Encoding.ASCII.GetBytes("N0"), 0, 8)
+            Dim buffer() As Byte = GetBytesAfterSignature(replyBuffer, System.Text.Encoding.ASCII.GetBytes("N0"), 0, 8)
             s = System.Text.Encoding.ASCII.GetString(buffer)
             Return s
         Catch ex As Exception
@@ -618,7 +617,7 @@ Public Class DI718
         count = CType(_Connection, IConnectionIO).Available
         If count >= 0 Then
             Dim buffer(count - 1) As Byte
-            Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
+            Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
 
         End If
 
@@ -632,7 +631,7 @@ Public Class DI718
         count = CType(_Connection, IConnectionIO).Available
         If count >= 0 Then
             Dim buffer(count - 1) As Byte
-            Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
+            Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             s = System.Text.Encoding.ASCII.GetString(buffer)
         Else
             s = ""
@@ -643,26 +642,26 @@ Public Class DI718
                 Dim Index As Integer = s.IndexOf("Y0010")
                 ' The 47 characters after the echo are 16 two-digit hex bytes separated by single
                 ' spaces: 16 × 2 + 15 = 47.
-                Dim s1 As String = s.Substring(Index + 6, 47)
-                Dim sArray() As String = Split(s1)
+                Dim calString As String = s.Substring(Index + 6, 47)
+                Dim calTokens() As String = Split(calString)
 
                 ' Each factor is a 16-bit little-endian word, with the high byte second, divided
                 ' by 32768. Example: "00 40" gives &H4000 = 16384, a factor of 0.5.
-                s = "&H" & sArray(1) & sArray(0)
+                s = "&H" & calTokens(1) & calTokens(0)
                 _CalConstant(0) = CInt(s) / 32768
-                s = "&H" & sArray(3) & sArray(2)
+                s = "&H" & calTokens(3) & calTokens(2)
                 _CalConstant(1) = CInt(s) / 32768
-                s = "&H" & sArray(5) & sArray(4)
+                s = "&H" & calTokens(5) & calTokens(4)
                 _CalConstant(2) = CInt(s) / 32768
-                s = "&H" & sArray(7) & sArray(6)
+                s = "&H" & calTokens(7) & calTokens(6)
                 _CalConstant(3) = CInt(s) / 32768
-                s = "&H" & sArray(9) & sArray(8)
+                s = "&H" & calTokens(9) & calTokens(8)
                 _CalConstant(4) = CInt(s) / 32768
-                s = "&H" & sArray(11) & sArray(10)
+                s = "&H" & calTokens(11) & calTokens(10)
                 _CalConstant(5) = CInt(s) / 32768
-                s = "&H" & sArray(13) & sArray(12)
+                s = "&H" & calTokens(13) & calTokens(12)
                 _CalConstant(6) = CInt(s) / 32768
-                s = "&H" & sArray(15) & sArray(14)
+                s = "&H" & calTokens(15) & calTokens(14)
                 _CalConstant(7) = CInt(s) / 32768
 
             Catch ex As Exception
@@ -687,20 +686,20 @@ Public Class DI718
 
             _scanList.Clear()
             'create the scanlist command
-            Dim returnValue As String = Chr(0) & "L00"
+            Dim scanListCommand As String = Chr(0) & "L00"
             For Each channel In _Channels
                 If channel.Enabled = True Then
                     _scanList.Add(channel)
                     scanlistElement = GetScanlistElement(channel)
                     If scanlistElement.Length > 0 Then
                         If scanlistElement = "-1" Then Return -1
-                        returnValue = returnValue & scanlistElement
+                        scanListCommand = scanListCommand & scanlistElement
                     End If
 
                 End If
             Next
 
-            returnValue = returnValue & Chr(0)
+            scanListCommand = scanListCommand & Chr(0)
 
             'read all unread data
             available = CType(_Connection, IConnectionIO).Available
@@ -710,7 +709,7 @@ Public Class DI718
             End If
 
             'send the scanlist command to the device
-            Dim s As String = Chr(0) & returnValue
+            Dim s As String = Chr(0) & scanListCommand
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
 
             'wait for the device to return the scanlist.
@@ -718,7 +717,7 @@ Public Class DI718
             watch.Start()
             ' Waits up to 10 seconds for as many bytes as the command has characters, minus two.
             ' Example: two channels give 4 + 8 + 1 = 13 characters, so it waits for 11 bytes.
-            While CType(_Connection, IConnectionIO).Available < returnValue.Count - 2 And watch.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < scanListCommand.Count - 2 And watch.ElapsedMilliseconds < 10000
                 Thread.Sleep(10)
             End While
             watch.Stop()
@@ -727,15 +726,15 @@ Public Class DI718
             If available >= 0 Then
 
                 Dim buffer(available - 1) As Byte
-                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, available)
+                Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, available)
             End If
 
             ' The count is sent as at least two upper-case hex digits, so 9 goes as "09".
             s = Chr(0) & "C" & _channelsEnabled.ToString("X2")
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(s), 0, Len(s))
 
-            Dim roBytes1 As Integer
-            Dim buffer1() As Byte
+            Dim replyBytesRead As Integer
+            Dim replyBuffer() As Byte
             watch.Restart()
             While CType(_Connection, IConnectionIO).Available < 3 And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(10)
@@ -745,8 +744,8 @@ Public Class DI718
 
             available = CType(_Connection, IConnectionIO).Available
             If available >= 0 Then
-                ReDim buffer1(available - 1)
-                roBytes1 = CType(_Connection, IConnectionIO).Read(buffer1, 0, available)
+                ReDim replyBuffer(available - 1)
+                replyBytesRead = CType(_Connection, IConnectionIO).Read(replyBuffer, 0, available)
 
             End If
 
@@ -783,7 +782,7 @@ Public Class DI718
             count = CType(_Connection, IConnectionIO).Available
             If count >= 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
+                Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             End If
 
             s = Chr(0) & "M" & CInt(_ClockDivider(1)).ToString("X4")
@@ -796,7 +795,7 @@ Public Class DI718
             count = CType(_Connection, IConnectionIO).Available
             If count >= 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
+                Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
             End If
             Return 0
         Catch ex As Exception
@@ -828,7 +827,7 @@ Public Class DI718
             count = CType(_Connection, IConnectionIO).Available
             If count >= 0 Then
                 Dim buffer(count - 1) As Byte
-                Dim roBytes As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
+                Dim bytesRead As Integer = CType(_Connection, IConnectionIO).Read(buffer, 0, count)
                 s = System.Text.Encoding.ASCII.GetString(buffer)
             Else
                 s = ""
@@ -864,21 +863,21 @@ Public Class DI718
 
             'retrieve the data from the device's input buffer. Everything available is taken.
             Dim scans As Integer = CType(_Connection, IConnectionIO).Available \ (1 * 2 * _channelsEnabled)
-            Dim BytesRead As Integer = scans * _channelsEnabled
+            Dim sampleCount As Integer = scans * _channelsEnabled
             Dim remainingbufferspace = _DataBuffer.Count - _headIndex
 
             ' Only whole scans are read, and leftover bytes stay in the connection for the next
             ' event. Example: three channels and 20 bytes available give 20 \ 6 = 3 scans, so 18
-            ' bytes are read and 2 are left. BytesRead counts samples, not bytes.
+            ' bytes are read and 2 are left. sampleCount counts samples, not bytes.
             If scans >= 1 Then
                 SyncLock Me
 
                     REM Error goes undetected for N scan calls and then N-1 scan call in a run. The following covers that case 
                     REM Empty the Usb buffer
                     REM 2 bytes per channel in the scan
-                    Dim buffer(2 * BytesRead - 1) As Byte
-                    CType(_Connection, IConnectionIO).Read(buffer, 0, 2 * BytesRead)
-                    index = 2 * (BytesRead - 1)
+                    Dim buffer(2 * sampleCount - 1) As Byte
+                    CType(_Connection, IConnectionIO).Read(buffer, 0, 2 * sampleCount)
+                    index = 2 * (sampleCount - 1)
 
                     ' Each sample is two bytes. For an analog channel, bits 1–7 of the first byte
                     ' become bits 0–6 of the raw value, and bits 1–7 of the second byte become
@@ -893,13 +892,13 @@ Public Class DI718
                         ' allocated as a whole number of scans. Gap handlers run while the
                         ' SyncLock on Me is held.
                         If localHead Mod _channelsEnabled = 0 Then
-                            If CByte(buffer(pos)) Mod 2 = 1 Then
+                            If buffer(pos) Mod 2 = 1 Then
                                 gapArgs.Position = localHead
                                 RaiseEvent Gap(Me, gapArgs)
                             End If
 
                         Else
-                            If CByte(buffer(pos)) Mod 2 = 0 Then
+                            If buffer(pos) Mod 2 = 0 Then
                                 gapArgs.Position = localHead
                                 RaiseEvent Gap(Me, gapArgs)
                             End If
@@ -1034,7 +1033,7 @@ Public Class DI718
                     RaiseEvent NewData(Me, dataArgs)
                 End If
                 ' The return value counts samples, not bytes.
-                Return BytesRead
+                Return sampleCount
 
             Else       'there is no data to convert
                 Return 0
@@ -1131,8 +1130,8 @@ Public Class DI718
             If requestedRate < 0 Or _channelsEnabled < 1 Then Return -1
             Dim CrystalDiv As Integer
             Dim IRateDiv As Integer
-            Dim FirstCalculatedSampleRate As Double
-            Dim SecondCalculated As Double
+            Dim firstEstimate As Double
+            Dim calculatedSampleRate As Double
             Dim SampleRateDifference As Double
             Dim AllowedError As Double
             Dim MinDiff As Double
@@ -1143,8 +1142,8 @@ Public Class DI718
             'Initialisation
             CrystalDiv = 0
             IRateDiv = 0
-            FirstCalculatedSampleRate = 0
-            SecondCalculated = 0
+            firstEstimate = 0
+            calculatedSampleRate = 0
             SampleRateDifference = 0
             MinDiff = _BaseClockFrequency
             AllowedError = 0
@@ -1154,13 +1153,13 @@ Public Class DI718
             ' This is an initial calculation of Instruction rate divider. I think, that it is
             ' essentially, calculating the maximum possible instruction rate divider, with
             ' the assumption that the crystal divider is at its best value, zero
-            FirstCalculatedSampleRate = _BaseClockFrequency / requestedRate / (_channelsEnabled + _StorageEnabled + IRateDiv) - 1
+            firstEstimate = _BaseClockFrequency / requestedRate / (_channelsEnabled + _StorageEnabled + IRateDiv) - 1
 
             ' The search starts at crystal divider 0 when _PGHFlag is set or the first estimate is
             ' below 13; otherwise it starts at 13.
-            If _PGHFlag Or FirstCalculatedSampleRate < 13 Then   'DI 4000 or low end devices PG-HR
+            If _PGHFlag Or firstEstimate < 13 Then   'DI 4000 or low end devices PG-HR
                 'Determine at which crystal divider, is the instruction rate the closest to integer
-                'Basically, you want SecondCalculated to be as close to an integer as possible.
+                'Basically, you want calculatedSampleRate to be as close to an integer as possible.
                 For CrystalDiv = 0 To 255 Step 1
                     ' This IRateDiv is one less than what you really need.
                     'for example if you need a divider of 10, this is 9. It is compensated
@@ -1177,8 +1176,8 @@ Public Class DI718
                         IRateDiv = 32767
                     End If
                     ' This time, the IRate + 1 divider is finally used to calculate the expected sampling rate
-                    SecondCalculated = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + IRateDiv) * (CrystalDiv + 1))
-                    SampleRateDifference = Math.Abs(SecondCalculated - requestedRate)
+                    calculatedSampleRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + IRateDiv) * (CrystalDiv + 1))
+                    SampleRateDifference = Math.Abs(calculatedSampleRate - requestedRate)
 
                     ' The strict comparison keeps the smallest crystal divider among equal
                     ' differences.
@@ -1207,9 +1206,9 @@ Public Class DI718
                         IRateDiv = 32767
                     End If
                     ' This time, the IRate + 1 divider is finally used to calculate the expected sampling rate
-                    SecondCalculated = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + IRateDiv) * (CrystalDiv + 1))
+                    calculatedSampleRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + IRateDiv) * (CrystalDiv + 1))
                     'We want to minimize the difference between the actual expected and the calculated sample rate.
-                    SampleRateDifference = Math.Abs(SecondCalculated - requestedRate)
+                    SampleRateDifference = Math.Abs(calculatedSampleRate - requestedRate)
 
                     If SampleRateDifference < MinDiff Then
                         MinDiff = SampleRateDifference
@@ -1252,8 +1251,8 @@ Public Class DI718
                     channelCode = &HE000
                 End If
                 ' The gain index must be 0–15 to stay inside bits 8–11.
-                channelCode = channelCode Or (CType(diChannel._GainIndex, Integer) << 8)
-                channelCode = channelCode Or CType(diChannel.Number, Integer)
+                channelCode = channelCode Or (diChannel._GainIndex << 8)
+                channelCode = channelCode Or diChannel.Number
             ElseIf TypeOf (_channel) Is DI718Digital Then  ' The concept here is that, if the channel is digital, you return this value. For a digital channel
                 'like CH8, the x and y are different, while others are same.
                 channelCode = &HF000 Or &H10

@@ -346,8 +346,7 @@ Public Class DI718Bx
 
             ' The return value counts samples (scans times enabled channels), not scans. -1 means
             ' an exception, including a destination that is too small or of an incompatible type.
-            Dim numberOfSamplesReturned As Integer = scans * _channelsEnabled
-            Return numberOfSamplesReturned
+            Return scans * _channelsEnabled
 
         Catch ex As Exception
             Return -1
@@ -448,11 +447,11 @@ Public Class DI718Bx
         Try
             Dim result As Integer
             '--Start of section that may not change for the same model/#ofchannels
-            Dim endofCommand As String
+            Dim startCommand As String
             Dim serverReply As String
             Dim serverReplyCollected As Boolean
             Dim serverReplyBytes() As Byte
-            Dim interScanDelay As Double
+            Dim derivedSampleRate As Double
             serverReplyCollected = False
             _headIndex = 0
             _interleavedTailIndex = 0
@@ -462,7 +461,7 @@ Public Class DI718Bx
             _asciiData = ""
             ResetChannels()
             _channelsEnabled = ChannelsEnabled
-            interScanDelay = DeriveSampleRate(_SampleRate)
+            derivedSampleRate = DeriveSampleRate(_SampleRate)
 
             If (_Connection.IsConnected = False) Then
                 _Connection.Connect()
@@ -508,10 +507,10 @@ Public Class DI718Bx
             _interleavedTailIndex = 0
             _currentWrapCount = 0
             _availableScans = 0
-            endofCommand = ControlChars.NullChar & "S1"
-            CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(endofCommand), 0, Len(endofCommand))
+            startCommand = ControlChars.NullChar & "S1"
+            CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(startCommand), 0, Len(startCommand))
 
-            endofCommand = "S1"
+            startCommand = "S1"
             ReDim serverReplyBytes(0 To 0)
             serverReply = ""
             Dim elapsedTimer As Stopwatch = New Stopwatch()
@@ -526,12 +525,12 @@ Public Class DI718Bx
                 If (CType(_Connection, IConnectionIO).Available() > 0) Then
                     readLength = CType(_Connection, IConnectionIO).Read(serverReplyBytes, 0, 1)
                     serverReply = serverReply + Encoding.ASCII.GetString(serverReplyBytes)
-                    If (serverReply = endofCommand) Then
+                    If (serverReply = startCommand) Then
                         serverReplyCollected = True
                     End If
 
                     For ix As Integer = 0 To Len(serverReply) - 1
-                        If (serverReply.Substring(0) <> endofCommand.Substring(0, Len(serverReply))) Then
+                        If (serverReply.Substring(0) <> startCommand.Substring(0, Len(serverReply))) Then
                             serverReply = serverReply.Substring(1)
                         End If
 
@@ -562,11 +561,11 @@ Public Class DI718Bx
     ''' that is not IConnectionIO throws here and leaves both flags set.
     ''' </summary>
     Public Sub [Stop]() Implements IDevice.Stop
-        Dim endofCommand As String = ControlChars.NullChar & "T0"
+        Dim stopCommand As String = ControlChars.NullChar & "T0"
         If GetType(IConnectionIO).IsAssignableFrom(_Connection.GetType) = True Then
 
-            CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(endofCommand), _
-                                                    0, Len(endofCommand))
+            CType(_Connection, IConnectionIO).Write(Encoding.ASCII.GetBytes(stopCommand), _
+                                                    0, Len(stopCommand))
             System.Threading.Thread.Sleep(100)
             If (CType(_Connection, IConnectionIO).Available() > 0) Then
                 Dim available As Integer = CType(_Connection, IConnectionIO).Available
@@ -660,21 +659,21 @@ Public Class DI718Bx
         End While
 
         elapsedTimer.Stop()
-        Dim _BinString As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
-        If Len(_BinString) >= 12 Then
+        Dim response As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
+        If Len(response) >= 12 Then
             Try
-                Dim mylen As Integer = _BinString.IndexOf("N0")
-                _BinString = _BinString.Substring(mylen + 2, 8)
+                Dim echoIndex As Integer = response.IndexOf("N0")
+                response = response.Substring(echoIndex + 2, 8)
             Catch ex As Exception
-                _BinString = ""
+                response = ""
             End Try
 
         Else
 
-            _BinString = ""
+            response = ""
         End If
 
-        Return _BinString
+        Return response
     End Function
 
     ''' <summary>
@@ -859,12 +858,12 @@ Public Class DI718Bx
         ' 29 characters: 5 for the echoed command, 1 separator, then 23 for eight two-digit hex
         ' bytes separated by spaces.
         If (Len(command) >= 29) Then
-            Dim mylen As Integer
+            Dim echoIndex As Integer
             Dim calstring As String
             Dim calTokens() As String
             Try
-                mylen = command.IndexOf("Y0008")
-                calstring = command.Substring(mylen + 6, 23)
+                echoIndex = command.IndexOf("Y0008")
+                calstring = command.Substring(echoIndex + 6, 23)
                 calTokens = Split(calstring)
                 ' Each word is little-endian, with the second token as the high byte. Example:
                 ' tokens "00 80" form &H8000 = 32768, giving a ratio of 1.0.
@@ -901,7 +900,7 @@ Public Class DI718Bx
         End While
 
         elapsedTimer.Stop()
-        Dim _BinString As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
+        Dim response As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
         CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
         CType(_Connection, UsbConnection)._SerialPort.Write(ControlChars.NullChar & "Y0008")
         elapsedTimer.Start()
@@ -910,23 +909,23 @@ Public Class DI718Bx
         End While
 
         elapsedTimer.Stop()
-        _BinString = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
-        If (Len(_BinString) >= 29) Then
-            Dim mylen As Integer
+        response = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
+        If (Len(response) >= 29) Then
+            Dim echoIndex As Integer
             Dim calstring As String
             Dim calTokens() As String
             Try
-                mylen = _BinString.IndexOf("Y0008")
-                calstring = _BinString.Substring(mylen + 6, 23)
+                echoIndex = response.IndexOf("Y0008")
+                calstring = response.Substring(echoIndex + 6, 23)
                 calTokens = Split(calstring)
-                _BinString = "&H" & calTokens(1) & calTokens(0)
-                _CalConstant(0) = CInt(_BinString) / 32768
-                _BinString = "&H" & calTokens(3) & calTokens(2)
-                _CalConstant(1) = CInt(_BinString) / 32768
-                _BinString = "&H" & calTokens(5) & calTokens(4)
-                _CalConstant(2) = CInt(_BinString) / 32768
-                _BinString = "&H" & calTokens(7) & calTokens(6)
-                _CalConstant(2) = CInt(_BinString) / 32768
+                response = "&H" & calTokens(1) & calTokens(0)
+                _CalConstant(0) = CInt(response) / 32768
+                response = "&H" & calTokens(3) & calTokens(2)
+                _CalConstant(1) = CInt(response) / 32768
+                response = "&H" & calTokens(5) & calTokens(4)
+                _CalConstant(2) = CInt(response) / 32768
+                response = "&H" & calTokens(7) & calTokens(6)
+                _CalConstant(2) = CInt(response) / 32768
             Catch ex As Exception
                 Return -1
             End Try
@@ -949,7 +948,7 @@ Public Class DI718Bx
         Try
             Dim chanCount As Integer = 0
             Dim returnval As Integer = 0
-            Dim scanListCommand As String = ""
+            Dim scanListElement As String = ""
             _scanList.Clear()
             Dim scanListstr As String = ControlChars.NullChar & "L00"
 
@@ -957,13 +956,13 @@ Public Class DI718Bx
 
                 If ch.Enabled = True Then
                     _scanList.Add(ch)
-                    scanListCommand = GetScanlistElement(ch)
-                    If scanListCommand.Length > 0 Then
-                        If scanListCommand = "-1" Then
+                    scanListElement = GetScanlistElement(ch)
+                    If scanListElement.Length > 0 Then
+                        If scanListElement = "-1" Then
                             Return -1
                         End If
 
-                        scanListstr = scanListstr + scanListCommand
+                        scanListstr = scanListstr + scanListElement
                     End If
                 End If
 
@@ -1030,19 +1029,19 @@ Public Class DI718Bx
         Try
             Dim chanCount As Integer = 0
             Dim returnval As Integer = 0
-            Dim scanListCommand As String = ""
+            Dim scanListElement As String = ""
             _scanList.Clear()
             Dim scanListstr As String = ControlChars.NullChar & "L00"
             For Each ch As IChannel In _Channels
                 If ch.Enabled = True Then
                     _scanList.Add(ch)
-                    scanListCommand = GetScanlistElement(ch)
-                    If scanListCommand.Length > 0 Then
-                        If scanListCommand = "-1" Then
+                    scanListElement = GetScanlistElement(ch)
+                    If scanListElement.Length > 0 Then
+                        If scanListElement = "-1" Then
                             Return -1
                         End If
 
-                        scanListstr = scanListstr + scanListCommand
+                        scanListstr = scanListstr + scanListElement
                     End If
                 End If
 
@@ -1058,7 +1057,7 @@ Public Class DI718Bx
             End While
 
             elapsedTimer.Stop()
-            Dim _BinString As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
+            Dim response As String = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
             Dim command As String = ControlChars.NullChar & "C" & _channelsEnabled.ToString("X2")
             elapsedTimer.Restart()
             CType(_Connection, UsbConnection)._SerialPort.Write(command)
@@ -1068,7 +1067,7 @@ Public Class DI718Bx
             End While
 
             elapsedTimer.Stop()
-            _BinString = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
+            response = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
             Return _scanList.Count
 
         Catch ex As Exception
@@ -1268,14 +1267,14 @@ Public Class DI718Bx
 
         Try
             Dim workValue As Single
-            Dim tailIndex As Integer
-            Dim numInBytesRead As Integer
-            Dim startingIndex As Integer
+            Dim localHead As Integer
+            Dim scanCount As Integer
+            Dim lastSampleByteIndex As Integer
             Dim myReadBuffer() As Byte
-            Dim myChannelDataBuffer As DI718BxAnalogVoltageIn
+            Dim analogChannel As DI718BxAnalogVoltageIn
             Dim channelNumber As Integer
             Dim channelHeadIndex As Integer
-            Dim digChannelDataBuffer As DI718BxDigital
+            Dim digitalChannel As DI718BxDigital
             Dim maxSamplesToRead As Integer
             Dim indexLeft As Integer
             Dim newDataArg As NewDataEventArgs
@@ -1284,9 +1283,9 @@ Public Class DI718Bx
             gapArg = New GapEventArgs
 
             '--
-            startingIndex = 0
+            lastSampleByteIndex = 0
             channelNumber = 0
-            tailIndex = _headIndex
+            localHead = _headIndex
             If (_channelsEnabled <= 0) Then
                 Return 0
             End If
@@ -1294,39 +1293,39 @@ Public Class DI718Bx
             ' channel. Example: 100 bytes waiting with 3 channels gives 16 scans, so 96 bytes are
             ' read. The 4 leftover bytes stay in the connection for the next event, which keeps
             ' every batch starting on a scan boundary.
-            numInBytesRead = CType(_Connection, IConnectionIO).Available \ (2 * _channelsEnabled)
+            scanCount = CType(_Connection, IConnectionIO).Available \ (2 * _channelsEnabled)
             'no full scans available, jump out
-            maxSamplesToRead = numInBytesRead * _channelsEnabled
+            maxSamplesToRead = scanCount * _channelsEnabled
             indexLeft = _DataBuffer.Count - _headIndex
-            If numInBytesRead >= 1 Then
+            If scanCount >= 1 Then
                 SyncLock Me
                     ReDim myReadBuffer(0 To ((2 * maxSamplesToRead) - 1))
                     CType(_Connection, IConnectionIO).Read(myReadBuffer, 0, 2 * maxSamplesToRead)
-                    startingIndex = (2 * (maxSamplesToRead - 1))
-                    For inputByteIndex = 0 To startingIndex Step 2
+                    lastSampleByteIndex = (2 * (maxSamplesToRead - 1))
+                    For inputByteIndex = 0 To lastSampleByteIndex Step 2
                         ' Bit 0 of the first byte shows the position within a scan. The first
                         ' channel of every scan must have it clear and every later channel must
                         ' have it set. A mismatch means the stream is out of step, and Gap reports
                         ' the interleaved index where this was seen. The sample is stored anyway.
-                        If tailIndex Mod _channelsEnabled = 0 Then
+                        If localHead Mod _channelsEnabled = 0 Then
                             If (myReadBuffer(inputByteIndex) Mod 2 = 1) Then
-                                gapArg.Position = tailIndex
+                                gapArg.Position = localHead
                                 RaiseEvent Gap(Me, gapArg)
                             End If
                         Else
 
                             If (myReadBuffer(inputByteIndex) Mod 2 = 0) Then
-                                gapArg.Position = tailIndex
+                                gapArg.Position = localHead
                                 RaiseEvent Gap(Me, gapArg)
                             End If
                         End If
                         ' The interleaved index modulo the channel count picks the scan-list slot.
                         ' This holds only because batches are whole scans and the ring length is a
                         ' multiple of the channel count, so index 0 after a wrap is always slot 0.
-                        channelNumber = _scanList(tailIndex Mod _channelsEnabled).Number
+                        channelNumber = _scanList(localHead Mod _channelsEnabled).Number
                         'get the data from the buffer, unwrap
                         If (TypeOf (_Channels(channelNumber)) Is DI718BxAnalogVoltageIn) Then
-                            myChannelDataBuffer = CType(_Channels(channelNumber), DI718BxAnalogVoltageIn)
+                            analogChannel = CType(_Channels(channelNumber), DI718BxAnalogVoltageIn)
                             ' Each sample arrives as two bytes, and bit 0 of each byte is a flag.
                             ' Bits 7..1 of the second byte become bits 13..7 and bits 7..1 of the
                             ' first byte become bits 6..0, giving a 14-bit code from 0 to 16383.
@@ -1335,32 +1334,32 @@ Public Class DI718Bx
                             ' applied. Example: bytes &H00, &H80 give code &H2000 and a result of
                             ' 0. Bytes &H02, &H00 give code 1 and a result of 8191 times the
                             ' ratio.
-                            workValue = (&H2000 - (((myReadBuffer(inputByteIndex + 1) And &HFE) << 6) Or ((myReadBuffer(inputByteIndex) And &HFE) >> 1))) * _CalConstant(myChannelDataBuffer._GainIndex)
-                            _DataBuffer(tailIndex) = workValue
+                            workValue = (&H2000 - (((myReadBuffer(inputByteIndex + 1) And &HFE) << 6) Or ((myReadBuffer(inputByteIndex) And &HFE) >> 1))) * _CalConstant(analogChannel._GainIndex)
+                            _DataBuffer(localHead) = workValue
                             ' The per-channel slot is the scan number within the ring, from 0 to
                             ' 999999, so every channel buffer must hold at least 1,000,000 values.
-                            myChannelDataBuffer._ChannelBuffer(tailIndex \ _channelsEnabled) = _DataBuffer(tailIndex) 'store value in channel buffer
-                            channelHeadIndex = (tailIndex \ _channelsEnabled) + 1
+                            analogChannel._ChannelBuffer(localHead \ _channelsEnabled) = _DataBuffer(localHead) 'store value in channel buffer
+                            channelHeadIndex = (localHead \ _channelsEnabled) + 1
                             'setting new channelHeadIndex
                             If channelHeadIndex >= 1000000 Then
                                 channelHeadIndex = 0
                             End If
 
-                            myChannelDataBuffer._HeadIndex = channelHeadIndex
+                            analogChannel._HeadIndex = channelHeadIndex
                             ' When a channel's write position reaches its read position, the read
                             ' position is pushed one step ahead. The oldest value is dropped and
                             ' the ring is not treated as empty.
-                            If myChannelDataBuffer._TailIndex = myChannelDataBuffer._HeadIndex Then
-                                myChannelDataBuffer._TailIndex += 1
-                                If myChannelDataBuffer._TailIndex >= myChannelDataBuffer._ChannelBuffer.Length Then
-                                    myChannelDataBuffer._TailIndex = 0
+                            If analogChannel._TailIndex = analogChannel._HeadIndex Then
+                                analogChannel._TailIndex += 1
+                                If analogChannel._TailIndex >= analogChannel._ChannelBuffer.Length Then
+                                    analogChannel._TailIndex = 0
                                 End If
 
                             End If
 
-                            tailIndex = Threading.Interlocked.Increment(tailIndex)
-                            If tailIndex >= _DataBuffer.Length Then
-                                tailIndex = 0
+                            localHead = Threading.Interlocked.Increment(localHead)
+                            If localHead >= _DataBuffer.Length Then
+                                localHead = 0
                                 ' The wrap count goes up each time writing passes the end of the
                                 ' ring. Copying it into every channel makes per-channel readers
                                 ' compare against the same count that GetInterleavedData uses.
@@ -1385,31 +1384,31 @@ Public Class DI718Bx
                                 Me.ch16._CurrentWrapCount = _currentWrapCount
                             End If
                         ElseIf TypeOf (_Channels(channelNumber)) Is DI718BxDigital Then
-                            digChannelDataBuffer = CType(_Channels(channelNumber), DI718BxDigital)
+                            digitalChannel = CType(_Channels(channelNumber), DI718BxDigital)
                             ' A digital word keeps bits 7..1 of the second byte in place and takes
                             ' bit 7 of the first byte as bit 0, giving 8 input bits. Example:
                             ' bytes &H80, &HFE give &HFF, and bytes &H00, &H02 give &H02.
                             workValue = (myReadBuffer(inputByteIndex + 1) And &HFE) Or ((myReadBuffer(inputByteIndex) And &H80) >> 7)
-                            _DataBuffer(tailIndex) = workValue
-                            digChannelDataBuffer._ChannelBuffer(tailIndex \ _channelsEnabled) = _DataBuffer(tailIndex) 'store value in channel buffer
-                            channelHeadIndex = (tailIndex \ _channelsEnabled) + 1
+                            _DataBuffer(localHead) = workValue
+                            digitalChannel._ChannelBuffer(localHead \ _channelsEnabled) = _DataBuffer(localHead) 'store value in channel buffer
+                            channelHeadIndex = (localHead \ _channelsEnabled) + 1
                             'setting new channelHeadIndex
                             If channelHeadIndex >= 1000000 Then
                                 channelHeadIndex = 0
                             End If
 
-                            digChannelDataBuffer._HeadIndex = channelHeadIndex
-                            If digChannelDataBuffer._TailIndex = digChannelDataBuffer._HeadIndex Then
-                                digChannelDataBuffer._TailIndex += 1
-                                If (digChannelDataBuffer._TailIndex >= digChannelDataBuffer._ChannelBuffer.Length) Then
-                                    digChannelDataBuffer._TailIndex = 0
+                            digitalChannel._HeadIndex = channelHeadIndex
+                            If digitalChannel._TailIndex = digitalChannel._HeadIndex Then
+                                digitalChannel._TailIndex += 1
+                                If (digitalChannel._TailIndex >= digitalChannel._ChannelBuffer.Length) Then
+                                    digitalChannel._TailIndex = 0
                                 End If
 
                             End If
 
-                            tailIndex = Threading.Interlocked.Increment(tailIndex)
-                            If tailIndex >= _DataBuffer.Length Then
-                                tailIndex = 0
+                            localHead = Threading.Interlocked.Increment(localHead)
+                            If localHead >= _DataBuffer.Length Then
+                                localHead = 0
                                 _currentWrapCount = Threading.Interlocked.Increment(_currentWrapCount)
                                 Me.ch0._CurrentWrapCount = _currentWrapCount
                                 Me.ch1._CurrentWrapCount = _currentWrapCount
@@ -1438,7 +1437,7 @@ Public Class DI718Bx
                     ' In the same wrap, head equal to tail reads as no data in
                     ' CalculateAvailableScans. So when writing catches the reader, the tail is
                     ' moved on one scan.
-                    _headIndex = tailIndex
+                    _headIndex = localHead
                     If _headIndex = _interleavedTailIndex Then
                         _interleavedTailIndex += _channelsEnabled
                         If _interleavedTailIndex >= _DataBuffer.Length Then
@@ -1542,50 +1541,50 @@ Public Class DI718Bx
     ''' </summary>
     Private Function DeriveClockDividers(ByVal requestedRate As Double) As Integer
         Try
-            Dim modeTwoDivider As Integer
-            Dim modeOneDivider As Integer
-            Dim modeZeroDivider As Integer
+            Dim bestClockDiv As Integer
+            Dim burstDiv As Integer
+            Dim bestBurstDiv As Integer
             Dim modeOneClockRateResult As Double
-            Dim modeZeroClockRateResult As Double
-            Dim modeSelection As Integer
+            Dim calculatedRate As Double
+            Dim clockDiv As Integer
             Dim modeOneError As Double
-            Dim modeZeroError As Double
+            Dim rateError As Double
             Dim minError As Double
-            Dim asyncFixedPeriod As Double
+            Dim firstEstimate As Double
 
             If (requestedRate < 0) Or (_channelsEnabled < 1) Then
                 Return -1
             End If
 
-            modeSelection = 0
-            modeOneDivider = 0
-            asyncFixedPeriod = 0.0
+            clockDiv = 0
+            burstDiv = 0
+            firstEstimate = 0.0
             modeOneClockRateResult = 0.0  '-1 = error
             minError = _BaseClockFrequency
             modeOneError = 0.0
-            modeZeroDivider = 0
-            modeTwoDivider = 0
-            modeZeroError = 0.0
-            modeZeroClockRateResult = 0.0 '-1 = error
+            bestBurstDiv = 0
+            bestClockDiv = 0
+            rateError = 0.0
+            calculatedRate = 0.0 '-1 = error
             ' Example: 14400 / 100 / 1 - 1 = 143.
-            asyncFixedPeriod = (_BaseClockFrequency / requestedRate) / (_channelsEnabled + _StorageEnabled + modeOneDivider) - 1
+            firstEstimate = (_BaseClockFrequency / requestedRate) / (_channelsEnabled + _StorageEnabled + burstDiv) - 1
             'this is for the CLK divider (T0) For only 31 or less channels
-            If (_PGHFlag = True) Or (asyncFixedPeriod < 13) Then
-                For modeSelection = 0 To 255
+            If (_PGHFlag = True) Or (firstEstimate < 13) Then
+                For clockDiv = 0 To 255
                     'first try mode 0 timer calculations
                     'calculate for the WRITE divider(T1)
-                    modeOneDivider = Math.Round((_BaseClockFrequency / requestedRate) / (modeSelection + 1) - (_channelsEnabled + _StorageEnabled))
-                    If modeOneDivider > 32767 Then 'maximum 15 bits
-                        modeOneDivider = 32767
+                    burstDiv = Math.Round((_BaseClockFrequency / requestedRate) / (clockDiv + 1) - (_channelsEnabled + _StorageEnabled))
+                    If burstDiv > 32767 Then 'maximum 15 bits
+                        burstDiv = 32767
                     End If
 
-                    modeZeroClockRateResult = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + modeOneDivider) * (modeSelection + 1)) 'if 0 then break
-                    modeZeroError = Math.Abs(modeZeroClockRateResult - requestedRate)
-                    If modeZeroError < minError Then
+                    calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + burstDiv) * (clockDiv + 1)) 'if 0 then break
+                    rateError = Math.Abs(calculatedRate - requestedRate)
+                    If rateError < minError Then
                         'save this mode if there is less error
-                        minError = modeZeroError
-                        modeZeroDivider = modeOneDivider
-                        modeTwoDivider = modeSelection
+                        minError = rateError
+                        bestBurstDiv = burstDiv
+                        bestClockDiv = clockDiv
                     End If
 
                     If minError = 0 Then
@@ -1597,20 +1596,20 @@ Public Class DI718Bx
             Else
 
                 'next try mode 1 first 4 bits of CLK divider
-                For modeSelection = 13 To 255
+                For clockDiv = 13 To 255
                     'calculate for the WRITE divider(T1)
-                    modeOneDivider = Math.Round((_BaseClockFrequency / requestedRate) / (modeSelection + 1) - (_channelsEnabled + _StorageEnabled))
-                    If modeOneDivider > 32767 Then 'maximum 15 bits
-                        modeOneDivider = 32767
+                    burstDiv = Math.Round((_BaseClockFrequency / requestedRate) / (clockDiv + 1) - (_channelsEnabled + _StorageEnabled))
+                    If burstDiv > 32767 Then 'maximum 15 bits
+                        burstDiv = 32767
                     End If
 
-                    modeZeroClockRateResult = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + modeOneDivider) * (modeSelection + 1)) 'if 0 then break
-                    modeZeroError = Math.Abs(modeZeroClockRateResult - requestedRate)
-                    If modeZeroError < minError Then
+                    calculatedRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + burstDiv) * (clockDiv + 1)) 'if 0 then break
+                    rateError = Math.Abs(calculatedRate - requestedRate)
+                    If rateError < minError Then
                         'save this mode if there is less error
-                        minError = modeZeroError
-                        modeZeroDivider = modeOneDivider
-                        modeTwoDivider = modeSelection
+                        minError = rateError
+                        bestBurstDiv = burstDiv
+                        bestClockDiv = clockDiv
                     End If
 
                     If minError = 0 Then
@@ -1621,8 +1620,8 @@ Public Class DI718Bx
 
             End If
 
-            _ClockDivider(0) = modeTwoDivider 'return the clockDivider and the burstDivider
-            _ClockDivider(1) = modeZeroDivider
+            _ClockDivider(0) = bestClockDiv 'return the clockDivider and the burstDivider
+            _ClockDivider(1) = bestBurstDiv
             Return 0
 
         Catch ex As Exception

@@ -383,9 +383,9 @@ Public class DI145AnalogVoltageIn
     ''' channels get 80 each. With none enabled, the rate is 0. A stored rate of zero or less
     ''' throws ArgumentException.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
 
-        If desiredSampleRate > 0.0 Then
+        If _desiredSampleRate > 0.0 Then
 
             Dim _count As Integer = GetScanListSize()
 

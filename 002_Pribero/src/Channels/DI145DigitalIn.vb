@@ -352,10 +352,10 @@ Public Class DI145DigitalIn
     ''' The enabled channels share 240 samples per second; for example, two analog channels plus
     ''' Item(4) give 80 each. A stored rate of zero or less throws ArgumentException.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
 
 
-        If desiredSampleRate > 0.0 Then
+        If _desiredSampleRate > 0.0 Then
             Dim _count As Integer = GetScanListSize()
             If _count > 0 Then
 

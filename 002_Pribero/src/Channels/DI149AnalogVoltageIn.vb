@@ -474,13 +474,13 @@ Namespace Channels
         '=========================================================================================
         '   Name        : DI149AnalogVoltageIn.GetActualSampleRate
         ' ----------------------------------------------------------------------------------------
-        '   Parameters  : desiredSampleRate - desired sample rate
+        '   Parameters  : _desiredSampleRate - desired sample rate
         '   Returns     : Double
         ' ----------------------------------------------------------------------------------------
         '   Description : Gets the sample rate at which data can be collected for the enabled channels.
         '=========================================================================================
-        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
-            If (desiredSampleRate > 0) Then
+        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+            If (_desiredSampleRate > 0) Then
 
                 Dim currentEnabledChannels As Integer = GetScanListSize()
                 If (currentEnabledChannels > 0) Then
@@ -489,7 +489,7 @@ Namespace Channels
                     ' The achievable rate is 750000 divided by a whole-number divisor. Math.Round
                     ' rounds halves to even. The cast throws OverflowException when the quotient
                     ' exceeds the Integer range, that is, for a desired rate below about 0.00035.
-                    Dim currentDivisor As Integer = CType(Math.Round(750000 / desiredSampleRate), Integer)
+                    Dim currentDivisor As Integer = CType(Math.Round(750000 / _desiredSampleRate), Integer)
 
                     'boundary checking, setting minimum supported sample rate
                     If (currentDivisor < (75 * currentEnabledChannels)) Then

@@ -326,13 +326,13 @@ Public Class DI149DigitalIn
         Next i
         Return scanListSize
     End Function
-    Private Function GetActualSampleRate(desiredSampleRate As Double) As Double
-        If (desiredSampleRate > 0) Then
+    Private Function GetActualSampleRate(_desiredSampleRate As Double) As Double
+        If (_desiredSampleRate > 0) Then
             Dim scanListSize As Integer = GetScanListSize()
             If (scanListSize > 0) Then
                 ' Divisor of a 750,000 base clock. For example, 100 samples/s gives 7,500 and
                 ' exactly 100 back.
-                Dim currentDivisor As Integer = CType(Math.Round(750000 / desiredSampleRate), Integer)
+                Dim currentDivisor As Integer = CType(Math.Round(750000 / _desiredSampleRate), Integer)
                 ' The divisor is at least 75 per enabled channel, so 3 channels cap the rate at
                 ' 750000/225, about 3,333 samples/s. At most 65535, so the floor is about 11.44
                 ' samples/s.

@@ -565,8 +565,8 @@ Namespace Channels
             Return enabledChannelCount
         End Function
 
-        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
-            If (desiredSampleRate > 0) Then
+        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+            If (_desiredSampleRate > 0) Then
 
                 Dim currentEnabledChannels As Integer = GetScanListSize()
                 If (currentEnabledChannels > 0) Then
@@ -575,7 +575,7 @@ Namespace Channels
                     ' The achievable rate is 750000 divided by a whole-number divisor. Math.Round
                     ' rounds halves to even. The cast throws OverflowException for a desired rate
                     ' below about 0.00035.
-                    Dim currentDivisor As Integer = CType(Math.Round(750000 / desiredSampleRate), Integer)
+                    Dim currentDivisor As Integer = CType(Math.Round(750000 / _desiredSampleRate), Integer)
 
                     'boundary checking, setting minimum supported sample rate
                     If (currentDivisor < (75 * currentEnabledChannels)) Then

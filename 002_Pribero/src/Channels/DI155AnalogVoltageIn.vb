@@ -368,12 +368,12 @@ Public Class DI155AnalogVoltageIn
     ''' (channels × divisor). Example: 3 channels at 7000 give 35.7, rounded to 36, so about 6944.
     ''' With one channel the range is 10,000 down to about 11.44.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
-        If desiredSampleRate > 0 Then
+    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        If _desiredSampleRate > 0 Then
             Dim scanListSize As Integer = GetScanListSize()
             If scanListSize > 0 Then
                 ' CInt rounds halves to even, so 37.5 becomes 38.
-                Dim decimationFactor As Int32 = CInt(750000 / (scanListSize * desiredSampleRate))
+                Dim decimationFactor As Int32 = CInt(750000 / (scanListSize * _desiredSampleRate))
                 If decimationFactor < 75 Then
                     decimationFactor = 75
                 ElseIf decimationFactor > 65535 Then

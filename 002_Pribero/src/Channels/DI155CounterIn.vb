@@ -112,11 +112,11 @@ Public Class DI155CounterIn
     ''' Same formula as the analog channels. Example: 2 enabled channels at 100 give divisor 3750
     ''' and exactly 100. A zero or negative request throws ArgumentException.
     ''' </summary>
-    Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
-        If desiredSampleRate > 0 Then
+    Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+        If _desiredSampleRate > 0 Then
             Dim scanListSize As Integer = GetScanListSize()
             If scanListSize > 0 Then
-                Dim decimationFactor As Int32 = CInt(750000 / (scanListSize * desiredSampleRate))
+                Dim decimationFactor As Int32 = CInt(750000 / (scanListSize * _desiredSampleRate))
                 If decimationFactor < 75 Then
                     decimationFactor = 75
                 ElseIf decimationFactor > 65535 Then

@@ -295,14 +295,14 @@ Namespace Channels
         ''' clamped to 75..65535. For example, 7 channels at 2,000 round to 54, clamp to 75 and
         ''' give 1,428.57.
         ''' </summary>
-        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
             Dim rc As Double
-            If (desiredSampleRate > 0) Then
+            If (_desiredSampleRate > 0) Then
                 Dim scanlistSize As Integer = Me.GetScanListSize
                 'Mimimum decimation factor is 75
                 'Max decimation factor is 65535
                 If (scanlistSize > 0) Then
-                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * desiredSampleRate)))
+                    Dim decimationFactor As Integer = CInt(Math.Round(750000.0 / (scanlistSize * _desiredSampleRate)))
                     If (decimationFactor < 75) Then
                         decimationFactor = 75
                     ElseIf (decimationFactor > 65535) Then

@@ -381,7 +381,7 @@ Namespace Channels
         '-----------------------------------------------------------
         ' DI2008CounterInputChannel(GetActualSampleRate) : Private Definition
         '-----------------------------------------------------------
-        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
 
             '-----------------------------------------------------------
             ' DI2008CounterInputChannel(GetActualSampleRate) : Private Declarations
@@ -391,13 +391,13 @@ Namespace Channels
 
             ' A zero or negative desired rate throws ArgumentException. No enabled channels gives
             ' 0.
-            If desiredSampleRate > 0 Then
+            If _desiredSampleRate > 0 Then
                 nScanListSize = GetScanListSize()
                 If nScanListSize > 0 Then
                     ' The 750,000 base is divided by channels times desired rate, then clamped to
                     ' 75..65,535. Very small desired rates push the quotient past Int32 and CInt
                     ' throws OverflowException before the clamp.
-                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * desiredSampleRate)))
+                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * _desiredSampleRate)))
                     If nPreScale < 75 Then
                         nPreScale = 75
                     ElseIf nPreScale > 65535 Then
@@ -570,7 +570,7 @@ Namespace Channels
         '-----------------------------------------------------------
         ' DI2008DigitalOutChannel(GetActualSampleRate) : Private Definition
         '-----------------------------------------------------------
-        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
 
             '-----------------------------------------------------------
             ' DI2008DigitalOutChannel(GetActualSampleRate) : Private Declarations
@@ -578,12 +578,12 @@ Namespace Channels
             Dim nScanListSize As Int32
             Dim nPreScale As Int32
 
-            If desiredSampleRate > 0 Then
+            If _desiredSampleRate > 0 Then
                 nScanListSize = GetScanListSize()
                 If nScanListSize > 0 Then
                     ' Same prescale rule as the counter input: 750,000 divided by channels times
                     ' rate, clamped to 75..65,535.
-                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * desiredSampleRate)))
+                    nPreScale = CInt(Math.Round(750000 / (nScanListSize * _desiredSampleRate)))
                     If nPreScale < 75 Then
                         nPreScale = 75
                     ElseIf nPreScale > 65535 Then

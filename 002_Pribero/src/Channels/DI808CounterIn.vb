@@ -293,14 +293,14 @@ Namespace Channels
         ''' 188, giving 750000 / 752 ≈ 997.3. A rate of zero or less throws, and no enabled channels
         ''' gives 0.
         ''' </summary>
-        Private Function GetActualSampleRate(ByVal desiredSampleRate As Double) As Double
+        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
 
             Dim interval As Integer
-            If desiredSampleRate > 0 Then
+            If _desiredSampleRate > 0 Then
                 Dim scansize As Integer = GetScanListSize()
 
                 If scansize > 0 Then
-                    interval = CInt(Math.Round(750000 / (scansize * desiredSampleRate)))
+                    interval = CInt(Math.Round(750000 / (scansize * _desiredSampleRate)))
                     If interval < 75 Then
                         interval = 75
 

@@ -29,7 +29,7 @@ Public Class DI145
     Friend _scanList As List(Of Channels.IChannel)
     Private _gainList() As Double
     Private _offsetList() As Double
-    Private _asciiData As String = ""
+    Private _asciData As String = ""
     Private _digitalChannelEnabled As Boolean = False
     Private _BaseClockFrequency As Double = 750000
     Private _ClockDivider As List(Of Double)
@@ -203,7 +203,7 @@ Public Class DI145
         _availableScans = 0
         _currentWrapCount = 0
         _previousWrapCount = 0
-        _asciiData = ""
+        _asciData = ""
         ResetChannels()
 
         'open connection if not already opened

@@ -36,7 +36,7 @@ Namespace Devices
         Private _gainList() As Double
         Private _offsetList() As Double
         Private _Dataqueue As Queue
-        Private _asciiData As String = ""
+        Private _asciData As String = ""
         Private _BaseClockFrequency As Double
         Private _ClockDivider As List(Of Double)
         Private ch0 As DI149AnalogVoltageIn
@@ -236,7 +236,7 @@ Namespace Devices
             _availableScans = 0
             _previousWrapCount = 0
             _currentWrapCount = 0
-            _asciiData = ""
+            _asciData = ""
 
             ResetChannels()
             Dim cmdString As String
@@ -660,10 +660,10 @@ Namespace Devices
             ReDim daqStreamByte(totalBytes - 1)
             _Connection.Read(daqStreamByte, 0, totalBytes)
 
-            _asciiData = _asciiData & System.Text.Encoding.ASCII.GetString(daqStreamByte)
+            _asciData = _asciData & System.Text.Encoding.ASCII.GetString(daqStreamByte)
 
             ' Readings end in CR, so the last split element is the text after the final CR.
-            daqReadings = Split(_asciiData, Chr(13))
+            daqReadings = Split(_asciData, Chr(13))
             lastIndex = daqReadings.Count - 1
 
             If lastIndex >= 0 Then
@@ -686,7 +686,7 @@ Namespace Devices
                         ascString = ascString.Substring(3, Len(ascString) - 3)
                         _Dataqueue.Enqueue(ascString)
                     Else
-                        _asciiData = ascString ' not complete so save for the next read
+                        _asciData = ascString ' not complete so save for the next read
                     End If
                 Else
                 End If

@@ -214,7 +214,7 @@ Namespace Devices
             _previousWrapCount = 0
 
             'initialize local buffers
-            _asciiData = ""
+            _asciData = ""
 
             'reset channels
             ResetChannels()
@@ -1168,7 +1168,7 @@ Namespace Devices
         'list of device offsets stored as individual variables
         Private _offsetList() As Double
         'ascii data buffer
-        Private _asciiData As String = ""
+        Private _asciData As String = ""
         'tracks the index of the next gain/range to be evaluated
         Private _gainIndex As Integer = 0
         'tracks the current base clock rate

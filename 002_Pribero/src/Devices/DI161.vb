@@ -59,7 +59,7 @@ Public Class DI161
 
     Friend _currentWrapCount As Integer = 0                     ' the number of times the head index has wrapped around the data buffer
 
-    Private _asciiData As String = ""                            ' Buffer to collect ascii data
+    Private _asciData As String = ""                            ' Buffer to collect ascii data
 
     Private _availableScans As Integer = 0                     ' the total scans available across all enabled channels 
 
@@ -1532,7 +1532,7 @@ Public Class DI161
             _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
-            _asciiData = ""
+            _asciData = ""
 
             ResetChannels()
 

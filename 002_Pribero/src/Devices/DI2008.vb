@@ -33,7 +33,7 @@ Public Class DI2008
     Friend _scanList As New List(Of IChannel)
     Private _gainList() As Double
     Private _offsetList() As Double
-    Private _asciiData As String = ""
+    Private _asciData As String = ""
     Private _digitalChannelEnabled As Boolean = False
     Private _BaseClockFrequency As Double = 8000
     Private _ClockDivider As List(Of Double)
@@ -367,7 +367,7 @@ Public Class DI2008
         _availableScans = 0
         _previousWrapCount = 0
         _currentWrapCount = 0
-        _asciiData = ""
+        _asciData = ""
         ResetChannels()
 
         ' Only channels 0 to 7 are counted for the rate derivation.

@@ -36,7 +36,7 @@ Namespace Devices
         Friend _scanList As List(Of IChannel)
         Private _gainList() As Double
         Private _offsetList() As Double
-        Private _asciiData As String = ""
+        Private _asciData As String = ""
         Private _digitalChannelEnabled As Boolean = False
         Private _BaseClockFrequency As Double = 8000.0
         Dim _ClockDivider As List(Of Double)
@@ -323,7 +323,7 @@ Namespace Devices
             _previousWrapCount = 0
             _currentWrapCount = 0
 
-            _asciiData = ""
+            _asciData = ""
             ResetChannels()
             Dim channelsEnabled As Integer = GetChannelsEnabled()
             DeriveSampleRate(_SampleRatePerChannel, channelsEnabled, _SF, _AF, _Sinc4)

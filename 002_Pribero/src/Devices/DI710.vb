@@ -56,7 +56,7 @@ Namespace Devices
         Private _DataBuffer As Short()
         ' The ring wrap count of the head; _previousWrapCount is the tail's.
         Friend _currentWrapCount As Integer = 0
-        Private _asciiData As String = ""
+        Private _asciData As String = ""
         ' _availableScans is a count of interleaved non-overridden scans in the ring buffer
         Private _availableScans As Integer = 0
         ''' <summary>
@@ -380,7 +380,7 @@ Namespace Devices
                 _availableScans = 0
                 _currentWrapCount = 0
                 _previousWrapCount = 0
-                _asciiData = ""
+                _asciData = ""
                 ' setup channel members
                 ResetChannels()
 

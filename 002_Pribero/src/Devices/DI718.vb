@@ -27,7 +27,7 @@ Public Class DI718
     Friend _channelsEnabled As Integer = 0
     Friend _currentWrapCount As Integer = 0
     Friend _previousWrapCount As Integer = 0
-    Private _asciiData As String = ""
+    Private _asciData As String = ""
     Private _availableScans As Integer = 0
     Friend _StorageEnabled As Integer = 0
     Friend _PGHFlag As Boolean = False
@@ -302,7 +302,7 @@ Public Class DI718
             _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
-            _asciiData = ""
+            _asciData = ""
             Me.ResetChannels()
             Dim expectedSampleRate As Double
             _channelsEnabled = ChannelsEnabled

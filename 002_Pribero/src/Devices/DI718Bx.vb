@@ -29,7 +29,7 @@ Public Class DI718Bx
     Friend _channelsEnabled As Integer
     Friend _currentWrapCount As Integer
     Friend _previousWrapCount As Integer
-    Private _asciiData As String
+    Private _asciData As String
     Private _availableScans As Integer
     Friend _StorageEnabled As Integer
     Friend _PGHFlag As Boolean '=true, PGH is OFF
@@ -77,7 +77,7 @@ Public Class DI718Bx
         _channelsEnabled = 0
         _currentWrapCount = 0
         _previousWrapCount = 0
-        _asciiData = ""
+        _asciData = ""
         _availableScans = 0
         _StorageEnabled = 0
         _PGHFlag = True
@@ -458,7 +458,7 @@ Public Class DI718Bx
             _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
-            _asciiData = ""
+            _asciData = ""
             ResetChannels()
             _channelsEnabled = ChannelsEnabled
             derivedSampleRate = DeriveSampleRate(_SampleRate)

@@ -1,7 +1,6 @@
 Imports Pribero.Channels
 Imports Pribero.Connections
 Imports System.ComponentModel
-Imports Pribero.Tasks
 
 Namespace Devices
     ''' <summary>

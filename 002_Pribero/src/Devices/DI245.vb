@@ -1,4 +1,3 @@
-Imports Pribero.Windows
 Imports System.Threading
 Imports Pribero.Channels
 Imports Pribero.Connections

@@ -169,7 +169,7 @@ Namespace Connections
         ''' <remarks></remarks>
         Public Sub Connect() Implements IConnection.Connect
 
-            'Reset timeout
+            'Reset the connect state
             Dim ConnectLoopCounter As Integer = 0
             Dim connected As Boolean = False
             ConnectLoopCounter = 0

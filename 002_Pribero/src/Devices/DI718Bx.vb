@@ -858,12 +858,12 @@ Public Class DI718Bx
         ' 29 characters: 5 for the echoed command, 1 separator, then 23 for eight two-digit hex
         ' bytes separated by spaces.
         If (Len(command) >= 29) Then
-            Dim echoIndex As Integer
+            Dim markerIndex As Integer
             Dim calstring As String
             Dim calTokens() As String
             Try
-                echoIndex = command.IndexOf("Y0008")
-                calstring = command.Substring(echoIndex + 6, 23)
+                markerIndex = command.IndexOf("Y0008")
+                calstring = command.Substring(markerIndex + 6, 23)
                 calTokens = Split(calstring)
                 ' Each word is little-endian, with the second token as the high byte. Example:
                 ' tokens "00 80" form &H8000 = 32768, giving a ratio of 1.0.
@@ -911,12 +911,12 @@ Public Class DI718Bx
         elapsedTimer.Stop()
         response = CType(_Connection, UsbConnection)._SerialPort.ReadExisting()
         If (Len(response) >= 29) Then
-            Dim echoIndex As Integer
+            Dim markerIndex As Integer
             Dim calstring As String
             Dim calTokens() As String
             Try
-                echoIndex = response.IndexOf("Y0008")
-                calstring = response.Substring(echoIndex + 6, 23)
+                markerIndex = response.IndexOf("Y0008")
+                calstring = response.Substring(markerIndex + 6, 23)
                 calTokens = Split(calstring)
                 response = "&H" & calTokens(1) & calTokens(0)
                 _CalConstant(0) = CInt(response) / 32768

@@ -1612,9 +1612,9 @@ Public Class DI161
             _timer.Start()
 
             ' The echo is read one byte at a time, and a byte that breaks the "S1" prefix drops the
-            ' first bytes collected until the rest is a prefix again. The loop ends when "S1" is seen, or after 10 seconds, which fails
-            ' the start. _acquiring is still False here, so OnNewData leaves these bytes for this
-            ' loop instead of decoding them as samples.
+            ' first bytes collected until the rest is a prefix again. The loop ends when "S1" is
+            ' seen, or after 10 seconds, which fails the start. _acquiring is still False here, so
+            ' OnNewData leaves these bytes for this loop instead of decoding them as samples.
             While echoFound = False And _timer.ElapsedMilliseconds < 10000
                 Thread.Sleep(5)
                 If CType(_Connection, IConnectionIO).Available > 0 Then

@@ -358,8 +358,8 @@ Public Class DI718
             Dim watch As New Stopwatch
             watch.Start()
             ' Bytes are read one at a time. Whenever the text so far stops being a prefix of "S1",
-            ' its first bytes are dropped, so stray bytes before the echo are skipped. Without the echo within 10
-            ' seconds, Start fails.
+            ' its first bytes are dropped, so stray bytes before the echo are skipped. Without the
+            ' echo within 10 seconds, Start fails.
             While responseFound = False And watch.ElapsedMilliseconds < 10000
                 Threading.Thread.Sleep(5)
 
